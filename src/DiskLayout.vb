@@ -1,0 +1,426 @@
+Option Explicit On
+Option Strict On
+
+Imports System.Runtime.InteropServices
+
+Module DiskLayout
+
+    Private Function ReadRangeTable(ByVal data As Byte(), ByVal offset As Integer) As ClusterRangeTable
+        Dim table As New ClusterRangeTable
+        AppState.CopyToStructure(data, CUInt(offset), CUInt(Marshal.SizeOf(table)), table)
+        Return table
+    End Function
+
+
+    Friend NotInheritable Class SectorScanner
+        Inherits ScanBase
+
+        Private nodeRecord As New CheckRecord
+        Private masterRecord As New BootRecord
+        Private header As New VolumeHeader
+
+        Public Sub New()
+            SetFileSystemType(FileSystemDefs.FsType.Hfs)
+
+            Dim i As Long
+            Dim counts As List(Of Long)
+            Dim minSize As Double = GlobalState.Geometry.GetDiskSize() / 5.0
+            Dim maxSize As Double = GlobalState.Geometry.GetDiskSize() * 5.0
+            Dim lowestCount As Long = CLng(Math.Floor(minSize / 65536.0))
+            Dim highestCount As Long = CLng(Math.Ceiling(maxSize / 65536.0))
+            counts = New List(Of Long)
+            For i = Math.Max(1L, lowestCount) To CLng(Math.Min(32768.0, CDbl(highestCount)))
+                counts.Add(i)
+            Next
+            GuessSpec.SetClusterCounts(counts)
+        End Sub
+
+
+        Private Sub ReadRawSector(ByVal key As CacheKey, ByVal offset As UInteger, ByVal length As UInteger, ByVal position As Long)
+            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, key, offset, length, position})
+        End Sub
+
+        Private Sub ReadRawSector(ByVal data1() As Byte, ByVal data2() As Byte, ByVal position As Long)
+            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data1, data2, position})
+        End Sub
+
+        Private Sub ReadFoundSector(ByVal data1() As Byte, ByVal data2() As Byte)
+            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data1, data2})
+        End Sub
+
+        Private Sub ReadInvalidSector(ByVal data As Byte(), ByVal localval As Boolean, ByVal position As Long)
+            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data, localval, position})
+        End Sub
+
+        Friend Overrides Sub ScanSectors(ByVal sect As Long, ByVal obj As AppInfo.SectorBuffer)
+            currentVolume = obj
+
+            Dim i As Integer
+            Dim j As Integer
+            Dim k As Long
+            Dim lbas As List(Of Byte())
+            Dim blk As Long
+            Dim cnt As Long
+            Dim treeBlk As Long
+            Dim treeCnt As Long
+
+            If sect < 4000 Then
+                AppState.CopyToStructure(currentVolume.Data, 0UI, CUInt(Marshal.SizeOf(header)), header)
+                If header.IsValidVolume(currentVolume) Then
+
+                    FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, sect)
+
+                    DebugLog.WriteFormatted(StringTable.GetString(-1732789940), header.GetTotalSectors(), sect, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+                    SetVolumeUsedBytes(header.ConvertClusterToSector(sect))
+                    SetVolumeDemandTotalBytes(header.GetTotalSectors())
+                    scanComplete = True
+
+                    For i = 0 To ClusterRangeTable.GetEntryCount() - 1
+                        If header.GetFatTable(currentVolume).GetLength(i) <> 0 Then
+                            blk = GetStartBlockOfExtent(header.GetFatTable(currentVolume).GetStartCluster(i))
+                            cnt = header.GetFatTable(currentVolume).GetLength(i) * GetBlockCount()
+                            DebugLog.WriteFormatted(StringTable.GetString(-1732789838), blk, cnt, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            BlockWriter.AddBlankRange(blk, cnt)
+                        End If
+                    Next
+
+                    For j = 0 To ClusterRangeTable.GetEntryCount() - 1
+                        If header.GetRootTable(currentVolume).GetLength(j) <> 0 Then
+                            treeBlk = GetStartBlockOfExtent(header.GetRootTable(currentVolume).GetStartCluster(j))
+                            treeCnt = header.GetRootTable(currentVolume).GetLength(j) * GetBlockCount()
+                            DebugLog.WriteFormatted(StringTable.GetString(-1732789870), treeBlk, treeCnt, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            BlockWriter.AddBlankRange(treeBlk, treeCnt)
+                        End If
+                    Next
+
+                    BlockWriter.Finish()
+                    Return
+                End If
+            End If
+
+            '
+            ' Is it an internal HFS+ file structure?
+            '
+            runOffsets.Clear()
+
+            Dim isFragmented As Boolean
+            lbas = GetBlocksForSector(sect, isFragmented, runOffsets)
+            If lbas IsNot Nothing Then
+                FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, sect)
+                For k = 0 To lbas.Count - 1
+                    ReadInvalidSector(lbas(CInt(k)), isFragmented, runOffsets(CInt(k)) + sect * 512)
+                Next
+            End If
+        End Sub
+
+
+        Protected Overrides Function IsAddHintData(ByVal data() As Byte, ByVal offset As Integer, ByVal length As Integer) As Boolean
+            If data(offset) <> 7 Then Return False
+            If length <> 20 Then Return False
+
+            Return True
+        End Function
+
+        <StructLayout(LayoutKind.Explicit, CharSet:=CharSet.Ansi, Pack:=1, Size:=102)> _
+        Friend NotInheritable Class BootRecord
+            '
+            ' Note this structure uses big endian (opposite of other little endian filesystems)
+            '
+            ' References:
+            ' FTP://ftp.apple.com/developer/Technical_Publications/Mac_OS_Tech_Pubs/MacOS8.1/Technotes/tn/tn1106.html
+            '
+            <FieldOffset(0)> _
+            Private Signature As Byte
+            <FieldOffset(1)> _
+            Private Signature2 As Byte
+            <FieldOffset(2)> _
+            Private SignatureMagic As Byte
+            <FieldOffset(3)> _
+            Private SignatureMagic2 As Byte
+            <FieldOffset(20)> _
+            Private CreationTime As UInt32
+            <FieldOffset(24)> _
+            Private ForkDataSize As UInt16
+            <FieldOffset(26)> _
+            Private TotalBlocks As UInt32
+            <FieldOffset(30)> _
+            Private NextAllocation As UInt32
+            <FieldOffset(34)> _
+            Private TotalExtentRecords As UInt16
+            <FieldOffset(36)> _
+            Private FreeBlocks As UInt32
+            <FieldOffset(40)> _
+            Private EndOfFile As UInt32
+            <FieldOffset(44)> _
+            Private ClumpSize As UInt32
+            <FieldOffset(48)> _
+            Private CatalogClumpSize As UInt32
+            <FieldOffset(52)> _
+            Private ExtentTreeClumpSize As UInt32
+            <FieldOffset(72)> _
+            <MarshalAs(UnmanagedType.ByValArray, ArraySubType:=UnmanagedType.U1, SizeConst:=26)> _
+            Private Reserved(25) As Byte
+
+            Friend Function GetSectorCount() As Long
+                Return AppState.SwapUInt32(CreationTime)
+            End Function
+            Friend Function GetPartitionSize() As Long
+                Return AppState.SwapUInt32(TotalBlocks)
+            End Function
+            Friend Function GetFreeCount() As UInteger
+                Return AppState.SwapUInt32(ClumpSize)
+            End Function
+            Friend Function GetTotalCount() As UInteger
+                Return AppState.SwapUInt32(CatalogClumpSize)
+            End Function
+            Friend Function GetLargerCount() As UInteger
+                Return Math.Max(GetFreeCount(), GetTotalCount())
+            End Function
+
+            Private Function GetFirstTable() As ClusterRangeTable
+                Return ReadRangeTable(Reserved, 2)
+            End Function
+            Private Function GetSecondTable() As ClusterRangeTable
+                Return ReadRangeTable(Reserved, 14)
+            End Function
+
+            Friend Function IsValid() As Boolean
+                '
+                ' Check to see if date has any meaning
+                '
+                If CreationTime = 0 Then Return False
+
+                '
+                ' Check Reserved
+                '
+                If SignatureMagic2 <> 0 Then Return False
+
+                '
+                ' Check next allocation
+                '
+                If GetPartitionSize() > AppState.SwapUInt32(NextAllocation) Then Return False
+                '
+                ' Check min clump sizes
+                '
+                If GetTotalCount() <> 0 And GetTotalCount() < 100 Then
+                    Return False
+                End If
+                If GetFreeCount() <> 0 And GetFreeCount() < 100 Then
+                    Return False
+                End If
+
+                '
+                ' Check extents
+                '
+                If GetFirstTable().IsConsistent() = False Then
+                    Return False
+                End If
+
+                Return True
+            End Function
+        End Class
+        <StructLayout(LayoutKind.Explicit, CharSet:=CharSet.Ansi, Pack:=1)> _
+        Friend NotInheritable Class CheckRecord
+            '
+            ' Note this structure uses big endian (opposite of other little endian filesystems)
+            '
+            ' References:
+            ' FTP://ftp.apple.com/developer/Technical_Publications/Mac_OS_Tech_Pubs/MacOS8.1/Technotes/tn/tn1150.html
+            '
+            <FieldOffset(0)> _
+            Private Signature As Byte
+            <FieldOffset(1)> _
+            Private Signature2 As Byte
+            <FieldOffset(2)> _
+            Private ReservedWord As UInt16
+            <FieldOffset(4)> _
+            Private NodeSize As UInt16
+            <FieldOffset(6)> _
+            Private TotalNodes As UInt32
+            <FieldOffset(10)> _
+            Private FreeNodes As UInt32
+            <FieldOffset(14)> _
+            Private ClumpSize As UInt32
+            <FieldOffset(18)> _
+            Private DepthNodeSize As UInt32
+
+            Friend Function HasValidCounts() As Boolean
+                If AppState.SwapUInt32(FreeNodes) < 100 And AppState.SwapUInt32(FreeNodes) <> 0 Then Return False
+                If AppState.SwapUInt32(ClumpSize) < 100 And AppState.SwapUInt32(ClumpSize) <> 0 Then Return False
+                If AppState.SwapUInt32(DepthNodeSize) < 100 And AppState.SwapUInt32(DepthNodeSize) <> 0 Then Return False
+                Return True
+            End Function
+
+            Friend Function GetRecordSize() As Long
+                Return AppState.SwapUInt32(TotalNodes)
+            End Function
+
+        End Class
+
+    End Class
+    <StructLayout(LayoutKind.Explicit, CharSet:=CharSet.Ansi, Pack:=1)> _
+    Private NotInheritable Class VolumeHeader
+        '
+        ' Note this structure uses big endian (opposite of other little endian filesystems)
+        '
+        ' References:
+        ' FTP://ftp.apple.com/developer/Technical_Publications/Mac_OS_Tech_Pubs/MacOS8.1/Technotes/tn/tn1150.html
+        '
+        <FieldOffset(0)> _
+        Private Signature As UInt16
+        <FieldOffset(2)> _
+        Private CreationTime As Integer
+        <FieldOffset(6)> _
+        Private ModificationTime As Integer
+
+        <FieldOffset(10)> _
+        Private VolumeAttributes As UInt16
+        <FieldOffset(12)> _
+        Private ReservedWORD6 As UInt16
+        <FieldOffset(14)> _
+        Private WhereNextAllocationBlock As UInt16
+        <FieldOffset(16)> _
+        Private TotalAllocationBlocksForFS As UInt16
+        <FieldOffset(18)> _
+        Private AllocationBlockSize As UInt16
+
+        <FieldOffset(20)> _
+        Private ClumpSize As UInt32
+        <FieldOffset(24)> _
+        Private StartingBlockOfVolumeBitMap As Integer
+        <FieldOffset(28)> _
+        Private NextCatalogNodeID As UInt16
+        <FieldOffset(30)> _
+        Private TotalFilesUsedInFS As Integer
+        <FieldOffset(34)> _
+        Private TotalFoldersUsedInFS As UInt16
+
+        <FieldOffset(64)> _
+        Private FinderInfo_directoryIDOfExecutable As Integer
+        <FieldOffset(68)> _
+        Private FinderInfo_directoryIDOfParent As UInt16
+        <FieldOffset(70)> _
+        Private FinderInfo_bootFileCreator As Integer
+        <FieldOffset(74)> _
+        Private FinderInfo_directoryIDOfOSX As Integer
+        <FieldOffset(78)> _
+        Private FinderInfo_directoryIDOfOSX9 As Integer
+        <FieldOffset(82)> _
+        Private ReservedNForFinderUsage1 As UInt16
+
+        <FieldOffset(84)> _
+        Private TotalVolumeSizeNotIncludingDriverSpace As UInt32
+        <FieldOffset(88)> _
+        Private VolumeBackupDate As UInt32
+
+        <FieldOffset(124)> _
+        Private FinderInfo_directoryIDOfFinder As UInt16
+        <FieldOffset(126)> _
+        Private FinderInfo_directoryIDOfFontPic As UInt16
+        <FieldOffset(128)> _
+        Private FinderInfo_directoryIDOfScrap As UInt16
+
+        Private Function GetSizeOfUsableSpaceWithoutExtTree() As Long
+            Return AppState.SwapUInt16(WhereNextAllocationBlock)
+        End Function
+        Private Function GetVolumeBitmapAllocationBlockCount() As Long
+            Dim _TotalBitsUsed As Long = AppState.SwapUInt16(AllocationBlockSize)
+            Dim _TotalBytesUsed As Long = _TotalBitsUsed \ 8
+            If _TotalBitsUsed Mod 8 <> 0 Then _TotalBytesUsed += 1
+            Dim _TotalSectorsUsed As Long = _TotalBytesUsed \ 512
+            If _TotalBytesUsed Mod 512 <> 0 Then _TotalSectorsUsed += 1
+
+            Return _TotalSectorsUsed
+        End Function
+        Friend Function ConvertClusterToSector(ByVal pSector As Long) As Long
+            Return pSector - 2 + GetSizeOfUsableSpaceWithoutExtTree() + GetVolumeBitmapAllocationBlockCount()
+        End Function
+        Private Function GetVolumeSizeInBytes() As Long
+            Return AppState.SwapUInt32(ClumpSize)
+        End Function
+        Friend Function GetTotalSectors() As Long
+            Return GetVolumeSizeInBytes() \ 512
+        End Function
+        Friend Function GetFatTable(ByVal obj As AppInfo.SectorBuffer) As ClusterRangeTable
+            Return ReadRangeTable(obj.Data, 150)
+        End Function
+        Friend Function GetRootTable(ByVal obj As AppInfo.SectorBuffer) As ClusterRangeTable
+            Return ReadRangeTable(obj.Data, 134)
+        End Function
+
+        Friend Function IsValidVolume(ByVal obj As AppInfo.SectorBuffer) As Boolean
+            If Signature <> &H4442 Then Return False
+            If WhereNextAllocationBlock = 0 Then Return False
+
+            '
+            ' Check size of file header
+            '
+            If AppState.SwapUInt16(WhereNextAllocationBlock) > GlobalState.Geometry.GetDiskSize() * 1.1 Then Return False
+            If AppState.SwapUInt16(AllocationBlockSize) < 10 Then Return False
+            '
+            ' Check size of file system
+            '
+            If GetTotalSectors() = 0 Then Return False
+            If GetVolumeSizeInBytes() Mod 512 <> 0 Then Return False
+            If AppState.SwapUInt16(ReservedNForFinderUsage1) > AppState.SwapUInt32(VolumeBackupDate) Then Return False
+            If AppState.SwapUInt32(TotalVolumeSizeNotIncludingDriverSpace) > 65536.0 Then Return False
+            '
+            ' Check file extents
+            '
+            If GetFatTable(obj).IsConsistent() = False Then Return False
+
+            Return True
+        End Function
+
+    End Class
+
+    <StructLayout(LayoutKind.Explicit, CharSet:=CharSet.Ansi, Pack:=1, Size:=12)> _
+    Private NotInheritable Class ClusterRangeTable
+        '
+        ' Note this structure uses big endian (opposite of other little endian filesystems)
+        '
+        <FieldOffset(0)> _
+        <MarshalAs(UnmanagedType.ByValArray, ArraySubType:=UnmanagedType.U2, SizeConst:=6)> _
+        Private Files(5) As UInt16
+
+        Friend Shared Function GetEntryCount() As Integer
+            Return 3
+        End Function
+        Friend Function GetStartCluster(ByVal pNo As Integer) As Long
+            Trace.Assert(pNo >= 0)
+            Trace.Assert(pNo < GetEntryCount())
+
+            Return AppState.SwapUInt16(Files(pNo * 2))
+        End Function
+        Friend Function GetLength(ByVal pNo As Integer) As Long
+            Trace.Assert(pNo >= 0)
+            Trace.Assert(pNo < GetEntryCount())
+
+            Return AppState.SwapUInt16(Files(pNo * 2 + 1))
+        End Function
+        Friend Function IsConsistent() As Boolean
+            '
+            ' Check joint file sizes
+            '
+            For i As Integer = 0 To GetEntryCount() - 1
+                If GetStartCluster(i) = 0 Xor GetLength(i) = 0 Then Return False
+                If GetStartCluster(i) + GetLength(i) > GlobalState.Geometry.GetDiskSize() * 1.1 Then Return False
+            Next
+            '
+            ' Check arrangement
+            '
+            If GetStartCluster(0) = 0 Then
+                If GetStartCluster(1) <> 0 Then Return False
+                If GetStartCluster(2) <> 0 Then Return False
+            Else
+                If GetStartCluster(1) = 0 Then
+                    If GetStartCluster(2) <> 0 Then Return False
+                End If
+            End If
+
+            Return True
+        End Function
+    End Class
+
+End Module

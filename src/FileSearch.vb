@@ -1,0 +1,403 @@
+Partial Friend Module FileSearch
+    Private _syncRoot As New Object
+    Friend _filters As New List(Of SearchFilter)
+    Friend NotInheritable Class SearchFilter
+        Implements ITreeBinder
+
+        Private _pattern As String
+        Friend Function GetPattern() As String
+            Return _pattern
+        End Function
+        Private _dirty As Boolean = True
+        Private _kind As lv
+        Private _rootFolder As ak.ExplorerItem = Nothing
+        Private _minSize As Long = -1
+        Private _maxSize As Long = -1
+        Private _violationFilter As lw
+        Public Sub New(ByVal pattern As String, ByVal kind As lv, ByVal rootFolder As ak.ExplorerItem, ByVal violationFilter As lw, ByVal minSize As Long, ByVal maxSize As Long)
+            MyBase.New()
+            _pattern = pattern
+            _hasWildcards = _pattern.IndexOf(StringTable.djw(-1732819406)) >= 0 Or _pattern.IndexOf(StringTable.djw(-1732797613)) >= 0
+            _kind = kind
+            _rootFolder = rootFolder
+            _violationFilter = violationFilter
+            _minSize = minSize
+            _maxSize = maxSize
+        End Sub
+        Private _matches As New ItemList
+        Private _hasWildcards As Boolean
+        Public ReadOnly Property IsDirty() As Boolean
+            Get
+                Return _dirty
+            End Get
+        End Property
+        Friend Function GetRootFolder() As ak.ExplorerItem
+            Return _rootFolder
+        End Function
+        Private Function WildcardMatch(ByVal name As String, ByVal pattern As String) As Boolean
+            If pattern = String.Empty Then Return False
+
+            pattern = pattern.ToLower
+            name = name.ToLower
+
+            If name.IndexOf(StringTable.djw(-1732819553)) < 0 Then name += StringTable.djw(-1732819553)
+
+            Do While Len(pattern) > 0 And Len(name) > 0
+                If pattern(0) = StringTable.djw(-1732797613) Then
+                    pattern = pattern.Remove(0, 1)
+                    name = name.Remove(0, 1)
+                ElseIf pattern = StringTable.djw(-1732819406) Then
+                    Return True
+                ElseIf pattern(0) = StringTable.djw(-1732819406) Then
+                    Dim position As Integer = name.IndexOf(pattern(1))
+                    If position < 0 Then Return False
+                    pattern = pattern.Remove(0, 1)
+                    name = name.Remove(0, position)
+
+                Else
+                    If pattern(0) <> name(0) Then Return False
+                    pattern = pattern.Remove(0, 1)
+                    name = name.Remove(0, 1)
+                End If
+
+            Loop
+
+            If Len(pattern) = 0 Then
+
+                If name = String.Empty Then Return True
+
+
+                If name = StringTable.djw(-1732819553) Then Return True
+
+                Return False
+
+            Else
+
+                If Len(name) = 0 Then
+                    For Each c As Char In pattern
+                        If c <> "*"c Then Return False
+                    Next
+                    Return True
+                End If
+
+                Return True
+
+            End If
+        End Function
+        Friend Function Matches(ByVal item As CacheKey) As Boolean
+            If item.__n2794b6b2e70cb33251b61e30 = 0 Then Return False
+            If _minSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 < _minSize Then Return False
+            If _maxSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 > _maxSize Then Return False
+            Select Case _kind
+                Case lv.FilesFoldersLinks
+                Case lv.OnlyFiles
+                    If TypeOf item Is ak.ExplorerItem Then Return False
+                Case lv.OnlyFolders
+                    If Not TypeOf item Is ak.ExplorerItem Then Return False
+            End Select
+            Select Case _violationFilter
+                Case lw.OnlyAuthorisedEntries
+                Case lw.OnlyCurrentViolations
+                    If Not item.__n0233ea7fa203b516e3f7274e Then Return False
+                Case lw.OnlyFoundViolations
+                    If item.__n0233ea7fa203b516e3f7274e Then Return False
+            End Select
+            If _rootFolder IsNot Nothing Then
+                Dim parent As ak.ExplorerItem = item.__ne9d1f78da1cd36adb31c52f7
+                Do
+                    If parent Is Nothing Then Return False
+                    If parent.Equals(_rootFolder) Then Exit Do
+                    parent = parent.__ne9d1f78da1cd36adb31c52f7
+                Loop
+
+
+            End If
+            If _hasWildcards Then
+
+                Return WildcardMatch(item.__n94f1d934b16149ca18d39cbe, _pattern)
+
+
+            Else
+                Return (item.__n94f1d934b16149ca18d39cbe.ToLower.IndexOf(_pattern.ToLower) >= 0)
+
+            End If
+        End Function
+        Private Sub AddMatch(ByVal item As CacheKey)
+            SyncLock FileSearch._syncRoot
+                If _matches.dma(item) Then Return
+                _matches.dly(item)
+            End SyncLock
+        End Sub
+        Private Sub RemoveMatch(ByVal item As CacheKey)
+            SyncLock FileSearch._syncRoot
+                If Not _matches.dma(item) Then Return
+                _matches.dlz(item)
+            End SyncLock
+        End Sub
+        Friend Sub UpdateMatch(ByVal item As CacheKey)
+            Dim isMatch As Boolean = Matches(item)
+            SyncLock FileSearch._syncRoot
+                If Not (isMatch Xor _matches.dma(item)) Then Return
+
+                If isMatch And _matches.dlw < 12000 Then
+                    AddMatch(item)
+                ElseIf Not isMatch Then
+                    RemoveMatch(item)
+                End If
+                _dirty = True
+            End SyncLock
+        End Sub
+        Friend Sub FillListView2(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView))
+            SyncLock GlobalState.ListLock
+                SyncLock FileSearch._syncRoot
+                    If Not IsDirty() Then Return
+                    items.Clear()
+                    For Each match As CacheKey In GetMatches
+                        items.Add(New ListHelpers.ItemView(match))
+                    Next
+                    items.Sort(ItemComparer.awh)
+                    listView.VirtualListSize = 0
+                    listView.VirtualListSize = items.Count
+                    If listView.VirtualListSize > 0 Then listView.RedrawItems(0, listView.VirtualListSize - 1, False)
+                    _dirty = False
+                End SyncLock
+            End SyncLock
+        End Sub
+        Private Sub CollectMatches(ByVal folder As ak.ExplorerItem)
+            If folder.__n2794b6b2e70cb33251b61e30 = 0 Then Return
+            If ActionScope.bjo Then Return
+            AppState.esw()
+            For Each child In folder.__n0e1a3829edc0e6d694799b0c
+                If TypeOf child Is ak.ExplorerItem Then CollectMatches(child)
+                If _matches.dlw < 12000 AndAlso Matches(child) Then AddMatch(child)
+                If _matches.dlw = 12000 Then Return
+            Next
+        End Sub
+        Friend Sub Search(ByVal folder As ak.ExplorerItem)
+            SyncLock FileSearch._syncRoot
+                CollectMatches(folder)
+            End SyncLock
+        End Sub
+        Public ReadOnly Property GetMatches() As ItemList
+            Get
+                SyncLock FileSearch._syncRoot
+                    Return _matches
+                End SyncLock
+            End Get
+        End Property
+        Public ReadOnly Property MatchCount() As Integer
+            Get
+                Return _matches.dlw()
+            End Get
+        End Property
+        Public Sub BindNode(ByVal node As TreeNode) Implements ITreeBinder.BindNode
+            node.Text = StringTable.djw(-1732797621) & _pattern
+            node.ImageIndex = 2
+            node.SelectedImageIndex = node.ImageIndex
+            node.Tag = Me
+        End Sub
+        Public Sub FillListView(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView)) Implements ITreeBinder.FillListView
+            If listView.Columns.Count < 5 Then listView.Columns.Add(StringTable.djw(-1732797514), 100, HorizontalAlignment.Left)
+            _dirty = True
+            FillListView2(listView, items)
+            listView.Columns(listView.Columns.Count - 1).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
+        End Sub
+        Friend ReadOnly Property GetTotalSize() As Long
+            Get
+                Dim total As Long = 0
+                For Each match In GetMatches()
+                    total += match.__n2794b6b2e70cb33251b61e30()
+                Next
+                Return total
+            End Get
+        End Property
+        Friend Function GetDisplayName() As String
+            Return AppState.esq(StringTable.djw(-1732797527) & _pattern)
+        End Function
+        Public ReadOnly Property IsFolder() As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public Function GetChildren() As List(Of ITreeBinder) Implements ITreeBinder.GetChildren
+            Return New List(Of ITreeBinder)
+        End Function
+        Public Function Clone() As ITreeBinder Implements ITreeBinder.Clone
+            Return Nothing
+        End Function
+    End Class
+End Module
+Friend NotInheritable Class FloatValue
+    Inherits FieldValue
+    Private _value As Single
+
+    Public Function GetSingleValue() As Single
+        Return _value
+    End Function
+    Public Sub SetSingleValue(ByVal value As Single)
+        _value = value
+    End Sub
+    Public Overrides Function GetBoxedValue() As Object
+        Return GetSingleValue()
+    End Function
+    Public Overrides Sub SetBoxedValue(ByVal value As Object)
+        SetSingleValue(Convert.ToSingle(value))
+    End Sub
+
+    Public Overrides Function Clone() As FieldValue
+        Dim copy As New FloatValue
+        copy.SetSingleValue(_value)
+        copy.fhy(fhx)
+        Return copy
+    End Function
+
+
+    Public Overrides ReadOnly Property GetTypeCode() As Integer
+        Get
+            Return 4
+        End Get
+    End Property
+
+    Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
+        fhy(source.fhx)
+        Select Case source.GetTypeCode()
+            Case 4
+                SetSingleValue(DirectCast(source, FloatValue).GetSingleValue())
+            Case 0
+                SetSingleValue(DirectCast(source, BoolField).cnt())
+            Case 7
+                SetSingleValue(DirectCast(source, ShortField).fwh())
+            Case 13
+                SetSingleValue(DirectCast(source, Int64Value).ahl())
+            Case 23
+                SetSingleValue(DirectCast(source, ByteField).azm())
+            Case 22
+                SetSingleValue(DirectCast(source, SByteValue).GetSByteValue())
+            Case 6
+                SetSingleValue(DirectCast(source, Int16Value).cmw())
+            Case 18
+                SetSingleValue(DirectCast(source, ByteOperand).agz())
+            Case 1
+                SetSingleValue(DirectCast(source, BoolOperand).ahf())
+            Case 11
+                SetSingleValue(DirectCast(source, UInt32Value).ahc())
+            Case 9
+                SetSingleValue(Convert.ToSingle(DirectCast(source, EnumWrapper).GetEnumValue()))
+            Case 14
+                SetSingleValue(DirectCast(source, ObjectBox).GetValue())
+            Case Else
+                Throw New ArgumentOutOfRangeException()
+        End Select
+        Return Me
+
+    End Function
+End Class
+Friend NotInheritable Class SByteValue
+    Inherits FieldValue
+    Private _value As SByte
+
+    Public Function GetSByteValue() As SByte
+        Return _value
+    End Function
+    Public Sub SetSByteValue(ByVal value As SByte)
+        _value = value
+    End Sub
+    Public Overrides Function GetBoxedValue() As Object
+        Return GetSByteValue()
+    End Function
+    Public Overrides Sub SetBoxedValue(ByVal value As Object)
+        If TypeOf value Is Byte Then
+            SetSByteValue(DirectCast(value, Byte))
+
+
+        ElseIf TypeOf value Is Int16 Then
+            SetSByteValue(DirectCast(value, Int16))
+
+
+        ElseIf TypeOf value Is Int32 Then
+            SetSByteValue(DirectCast(value, Int32))
+
+
+        ElseIf TypeOf value Is Int64 Then
+            SetSByteValue(DirectCast(value, Int64))
+
+
+        ElseIf TypeOf value Is UInt16 Then
+            SetSByteValue(DirectCast(value, UInt16))
+
+
+        ElseIf TypeOf value Is UInt32 Then
+            SetSByteValue(DirectCast(value, UInt32))
+
+
+        ElseIf TypeOf value Is [UInt64] Then
+            SetSByteValue(DirectCast(value, [UInt64]))
+
+
+        ElseIf TypeOf value Is [Single] Then
+            SetSByteValue(CSByte(Fix(DirectCast(value, [Single]))))
+
+
+        ElseIf TypeOf value Is [Double] Then
+            SetSByteValue(CSByte(Fix(DirectCast(value, [Double]))))
+
+
+        Else
+            SetSByteValue(Convert.ToSByte(value))
+
+        End If
+
+    End Sub
+
+    Public Overrides Function Clone() As FieldValue
+        Dim copy As New SByteValue
+        copy.SetSByteValue(_value)
+        copy.fhy(fhx)
+        Return copy
+    End Function
+
+    Public Overrides ReadOnly Property GetTypeCode() As Integer
+        Get
+            Return 22
+        End Get
+    End Property
+
+
+    Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
+        fhy(source.fhx)
+        Select Case source.GetTypeCode()
+            Case 12
+                SetSByteValue(Convert.ToSByte(DirectCast(source, ShortOperand).azv()))
+            Case 22
+                SetSByteValue(DirectCast(source, SByteValue).GetSByteValue())
+            Case 9
+                SetSByteValue(Convert.ToSByte(DirectCast(source, EnumWrapper).GetEnumValue()))
+            Case 0
+                SetSByteValue(DirectCast(source, BoolField).cnt())
+            Case 7
+                SetSByteValue(DirectCast(source, ShortField).fwh())
+            Case 13
+                SetSByteValue(DirectCast(source, Int64Value).ahl())
+            Case 6
+                SetSByteValue(DirectCast(source, Int16Value).cmw())
+            Case 18
+                SetSByteValue(DirectCast(source, ByteOperand).agz())
+            Case 23
+                SetSByteValue(DirectCast(source, ByteField).azm())
+            Case 1
+                SetSByteValue(DirectCast(source, BoolOperand).ahf())
+            Case 14
+                SetSByteValue(Convert.ToSByte(DirectCast(source, ObjectBox).GetValue()))
+            Case 20
+                SetSByteValue(CSByte(CInt(DirectCast(source, IntPtrOperand).dec())))
+            Case 4
+                SetSByteValue(CSByte(Fix(DirectCast(source, FloatValue).GetSingleValue())))
+            Case 11
+                SetSByteValue(DirectCast(source, UInt32Value).ahc())
+            Case Else
+                Throw New ArgumentOutOfRangeException()
+        End Select
+        Return Me
+
+    End Function
+End Class

@@ -1,0 +1,138 @@
+Imports FileSystemDefs
+
+''' <summary>
+''' Shared scanner instances, the lookup table and the pending-item queue. CreateDrivers fills the
+''' Drivers slots, and BindDrivers then copies them into the typed fields below.
+''' </summary>
+Friend Module GlobalState
+	Friend ActiveHost As AppInfo.Disk = Nothing
+	Friend TypeHandlers As New SortedList(Of FsType, ak.ExplorerItem)
+	''' <summary>
+	''' 17 slots indexed by FsType values. CreateDrivers fills only some of them, so any loop over
+	''' Drivers must skip Nothing entries.
+	''' </summary>
+	Friend Drivers(16) As FileSystemDefs.ChangeNotifier
+	Friend Reader As fy.VolumeReader = Nothing
+	Friend Journal As FatVolumeHelper.VolumeReader = Nothing
+	Friend Scanner As bc.SectorScanner = Nothing
+	Friend Tracker As DiskLayout.SectorScanner = Nothing
+	Friend Catalog As FileCatalog = Nothing
+	Friend Recovery As BigEndianFileSystem = Nothing
+	Friend Writer As WriteBuffer = Nothing
+	Friend Indexer As IndexBuilder = Nothing
+	Friend Sessions As SessionManager = Nothing
+	Friend Logger As rg.LogWriter = Nothing
+	Friend Reporter As rt.ReportBuilder = Nothing
+	Friend Options As kv.OptionsStore = Nothing
+	Friend Finder As FileDiagnostics.ItemFinder = Nothing
+	Friend Ticks As Long = 0
+	Private QueueLock As New Object
+	Private PendingItems As New AppState.ByteSet(Of ak.ExplorerItem)
+	Friend Progress As Double = 0
+	Friend ListLock As New Object
+	Friend IsRunning As Boolean = False
+	Friend IsCancelled As Boolean = False
+	Friend IsScanned As Boolean = False
+	Friend BytesRead As Long = 0
+	Friend BytesWritten As Long = 0
+	Friend ErrorCount As Long = 0
+
+	Friend Sub ResetDrivers()
+		TypeHandlers.Clear()
+		' Drivers whose alo() reports RAW are skipped here.
+		For Each driver In Drivers
+			If driver IsNot Nothing AndAlso driver.alo() <> FsType.RAW Then
+				driver.__n7cb9bd9416224fb48f08f590()
+			End If
+		Next
+		' The LargeFile entry gets the call no matter what its alo() returns. If that is not RAW,
+		' it was already called once in the loop above.
+		If Drivers(FsType.LargeFile) IsNot Nothing Then
+			Drivers(FsType.LargeFile).__n7cb9bd9416224fb48f08f590()
+		End If
+		FileDiagnostics.djh()
+	End Sub
+
+	''' <summary>
+	''' Needs Finder bound first and a RAW entry in TypeHandlers. The SortedList indexer throws
+	''' KeyNotFoundException when that key is missing.
+	''' </summary>
+	Friend Sub QueueRecoverableItems()
+		Dim seen As New AppState.ByteSet(Of Integer)
+		For Each result In FileEnums.coh
+			' seen is keyed on CInt(crm), so only the first result for each value is processed and
+			' later duplicates are skipped.
+			If result.crk AndAlso Not seen.evp(CInt(result.crm)) Then
+				Dim item = Finder.__n975fefb16f0941d219ea461e(-CInt(result.crm))
+				item.__nd3cd318ea496829e2944e0bf(result.cre)
+				item.__ncb5bf7384f6c3c5a15188d0d(TypeHandlers(FsType.RAW))
+				seen.evq(CInt(result.crm))
+			End If
+		Next
+	End Sub
+
+	Friend Sub CreateDrivers()
+		Drivers(FsType.WinSwap) = New fy.VolumeReader
+		Drivers(FsType.Swap) = New FatVolumeHelper.VolumeReader
+		Drivers(FsType.FAT) = New IndexBuilder
+		Drivers(FsType.RFS) = New SessionManager
+		Drivers(FsType.WinExt) = New bc.SectorScanner
+		Drivers(FsType.NTFS) = New DiskLayout.SectorScanner
+		Drivers(FsType.Fossil) = New FileCatalog
+		Drivers(FsType.Ext2) = New BigEndianFileSystem
+		Drivers(FsType.CD) = New WriteBuffer
+		Drivers(FsType.XFS) = New rt.ReportBuilder
+		Drivers(FsType.Squash) = New kv.OptionsStore
+		Drivers(FsType.Ext4) = New rg.LogWriter
+		Drivers(FsType.LargeFile) = New FileDiagnostics.ItemFinder
+	End Sub
+
+	''' <summary>
+	''' Must run after CreateDrivers. DirectCast throws InvalidCastException if a slot holds a
+	''' different type, and an empty slot just gives Nothing.
+	''' </summary>
+	Friend Sub BindDrivers()
+		Reader = DirectCast(Drivers(FsType.WinSwap), fy.VolumeReader)
+		Journal = DirectCast(Drivers(FsType.Swap), FatVolumeHelper.VolumeReader)
+		Scanner = DirectCast(Drivers(FsType.WinExt), bc.SectorScanner)
+
+		Tracker = DirectCast(Drivers(FsType.NTFS), DiskLayout.SectorScanner)
+
+		Catalog = DirectCast(Drivers(FsType.Fossil), FileCatalog)
+
+		Recovery = DirectCast(Drivers(FsType.Ext2), BigEndianFileSystem)
+		Writer = DirectCast(Drivers(FsType.CD), WriteBuffer)
+		Indexer = DirectCast(Drivers(FsType.FAT), IndexBuilder)
+
+		Sessions = DirectCast(Drivers(FsType.RFS), SessionManager)
+		Reporter = DirectCast(Drivers(FsType.XFS), rt.ReportBuilder)
+
+		Options = DirectCast(Drivers(FsType.Squash), kv.OptionsStore)
+
+		Logger = DirectCast(Drivers(FsType.Ext4), rg.LogWriter)
+
+		Finder = DirectCast(Drivers(FsType.LargeFile), FileDiagnostics.ItemFinder)
+	End Sub
+
+	Public Sub Enqueue(item As ak.ExplorerItem)
+		' Nothing is dropped here, so DequeueAll never returns Nothing entries from Enqueue.
+		If item Is Nothing Then Return
+		SyncLock QueueLock
+			PendingItems.evq(item)
+		End SyncLock
+	End Sub
+
+	Public Function DequeueAll() As ak.ExplorerItem()
+		' Sizing, copying and clearing happen under one lock. An item enqueued by another thread
+		' cannot slip in between the copy and the clear and be lost.
+		SyncLock QueueLock
+			' When evr is 0 the upper bound is -1, which gives an empty array and skips the copy.
+			Dim items As ak.ExplorerItem() = New ak.ExplorerItem(PendingItems.evr - 1) {}
+			If PendingItems.evr > 0 Then
+				PendingItems.evu(items, 0)
+			End If
+			PendingItems.evs()
+			Return items
+		End SyncLock
+	End Function
+End Module

@@ -1,0 +1,87 @@
+Partial Friend Module SettingsStore
+    Private _syncRoot As New Object
+    Private _loaded As Boolean
+    Private _stores As New Dictionary(Of SettingsScope, SortedList)
+    Private _changed As Boolean = False
+    Private _firstPath As String = String.Empty
+    Private _secondPath As String = String.Empty
+    Friend Sub SetValue(ByVal key As String, ByVal scope As SettingsScope, ByVal value As Object)
+        If Not _loaded Then
+            DebugLog.WriteLine(StringTable.djw(-1732814839))
+            Return
+        End If
+        key = key.ToLower
+        SyncLock _syncRoot
+            _stores(scope)(key) = value
+        End SyncLock
+    End Sub
+    Friend Function GetValue(ByVal key As String, ByVal scope As SettingsScope) As Object
+        If Not _loaded Then
+            DebugLog.WriteLine(StringTable.djw(-1732814752))
+            Return Nothing
+        End If
+        key = key.ToLower
+        SyncLock _syncRoot
+            If Not _stores(scope).ContainsKey(key) Then
+                Return Nothing
+            Else
+                Return _stores(scope)(key)
+            End If
+        End SyncLock
+    End Function
+
+    Private Sub Scramble(ByRef data() As Byte)
+        Dim key As Byte = &HAB
+        For index As Integer = LBound(data) To UBound(data)
+            data(index) = data(index) Xor key
+            key = CByte((key + 1) Mod 256)
+        Next
+    End Sub
+    Private Sub LoadStore(ByVal scope As SettingsScope, ByVal path As String)
+        Try
+            Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            Dim file As IO.FileStream = New IO.FileStream(path, IO.FileMode.Open)
+            Dim buffer As New IO.MemoryStream
+            Dim data(CInt(file.Length - 1)) As Byte
+            file.Read(data, 0, CInt(file.Length))
+            file.Close()
+            Scramble(data)
+            buffer.Write(data, 0, data.Length)
+            buffer.Seek(0, IO.SeekOrigin.Begin)
+            _stores(scope) = DirectCast(formatter.Deserialize(buffer), SortedList)
+            buffer.Close()
+        Catch
+
+        End Try
+    End Sub
+    Friend Sub Notify(ByVal message As String)
+        Dispatcher.bhf().btb(Dispatcher.bhg(), Nothing, New Object(0) {message})
+    End Sub
+    Private Sub SaveStore(ByVal scope As SettingsScope, ByVal path As String)
+        Try
+            Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
+            Dim file As New IO.FileStream(path, IO.FileMode.Create)
+            Dim buffer As New IO.MemoryStream
+            formatter.Serialize(buffer, _stores(scope))
+            Dim data(CInt(buffer.Length - 1)) As Byte
+            buffer.Seek(0, IO.SeekOrigin.Begin)
+            buffer.Read(data, 0, CInt(buffer.Length))
+            Scramble(data)
+            file.Write(data, 0, data.Length)
+            file.Close()
+            buffer.Close()
+        Catch
+
+        End Try
+    End Sub
+    Friend Sub SaveAll()
+        SyncLock _syncRoot
+            SaveStore(SettingsScope.Nome, _firstPath)
+            SaveStore(SettingsScope.Verso, _secondPath)
+
+        End SyncLock
+    End Sub
+    Friend Sub Save()
+        SaveAll()
+    End Sub
+End Module

@@ -210,7 +210,7 @@ Friend NotInheritable Class BinaryValueReader
         ' Length of string is stored as a 7-bit encoded Int32
         byteLen = Read7BitEncodedInt()
         ' A five-byte prefix can set bit 31, which yields a negative length.
-        If byteLen < 0 Then Throw New IO.IOException(String.Format(Globalization.CultureInfo.CurrentCulture, StringTable.djw(-1732819380)), byteLen)
+        If byteLen < 0 Then Throw New IO.IOException(String.Format(Globalization.CultureInfo.CurrentCulture, StringTable.djw(-1732819380), byteLen))
 
         If byteLen = 0 Then ' string with length 0, return empty string
             Return String.Empty
@@ -473,4 +473,76 @@ Friend NotInheritable Class BinaryValueReader
         <FieldOffset(0)> Public UIntBits As UInteger
     End Structure
 
+End Class
+
+''' <summary>
+''' An in-memory stream (a MemoryStream) under the short member names BinaryValueReader uses.
+''' </summary>
+Friend Class ByteStream
+    Inherits IO.MemoryStream
+
+    Friend ReadOnly Property eef As Boolean
+        Get
+            Return CanRead
+        End Get
+    End Property
+
+    Friend ReadOnly Property eeg As Boolean
+        Get
+            Return CanSeek
+        End Get
+    End Property
+
+    Friend Sub eei()
+        Close()
+    End Sub
+
+    ''' <summary>The buffer behind the stream.</summary>
+    Friend ReadOnly Property eem As Byte()
+        Get
+            Return GetBuffer()
+        End Get
+    End Property
+
+    Friend ReadOnly Property eeo As Integer
+        Get
+            Return CInt(Position)
+        End Get
+    End Property
+
+    ''' <summary>Reads a little-endian Int32.</summary>
+    Friend Function eep() As Integer
+        Dim b(3) As Byte
+        If Read(b, 0, 4) < 4 Then Throw New IO.EndOfStreamException()
+        Return BitConverter.ToInt32(b, 0)
+    End Function
+
+    ''' <summary>Skips up to count bytes without copying them; returns how many were skipped.</summary>
+    Friend Function eeq(ByVal count As Integer) As Integer
+        Dim n As Integer = CInt(Math.Max(0L, Math.Min(CLng(count), Length - Position)))
+        Position += n
+        Return n
+    End Function
+
+    Friend ReadOnly Property eeu As Long
+        Get
+            Return Position
+        End Get
+    End Property
+
+    Friend Sub eev(ByVal value As Long)
+        Position = value
+    End Sub
+
+    Friend Function eew(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
+        Return Read(buffer, offset, count)
+    End Function
+
+    Friend Function eex() As Integer
+        Return ReadByte()
+    End Function
+
+    Friend Function eey(ByVal offset As Long, ByVal origin As IO.SeekOrigin) As Long
+        Return Seek(offset, origin)
+    End Function
 End Class

@@ -141,7 +141,7 @@ Partial Module CacheModule
       End Get
     End Property
 
-    Friend Overrides Function RenderGrid() As String
+    Friend Overrides Function DescribeLayout() As String
       Dim sReturn As String = String.Empty
 
       'Id numbers start from 1.
@@ -590,6 +590,22 @@ Partial Module CacheModule
     Public Function CompareTo(ByVal other As OffsetSegment) As Integer Implements System.IComparable(Of OffsetSegment).CompareTo
       ' This orders segments by start offset. other must not be Nothing.
       Return Me.StartOffset().CompareTo(other.StartOffset())
+    End Function
+
+    ''' <summary>
+    ''' Two segments are equal when they cover the same start and length of the same disk (the
+    ''' same object, or one with the same config text).
+    ''' </summary>
+    Public Overrides Function Equals(ByVal obj As Object) As Boolean
+      Dim other As OffsetSegment = TryCast(obj, OffsetSegment)
+      If other Is Nothing OrElse other._startOffset <> _startOffset OrElse other._length <> _length Then Return False
+      If Children(0) Is other.Children(0) Then Return True
+      If Children(0) Is Nothing OrElse other.Children(0) Is Nothing Then Return False
+      Return Children(0).ToConfigText() <> String.Empty AndAlso Children(0).ToConfigText() = other.Children(0).ToConfigText()
+    End Function
+
+    Public Overrides Function GetHashCode() As Integer
+      Return _startOffset.GetHashCode() Xor _length.GetHashCode()
     End Function
 
   End Class

@@ -252,7 +252,7 @@ Partial Module CacheModule
         ''' A bare group has no size or single-sector read of its own. DefaultDevice does not
         ''' override these, so asking it throws.
         ''' </summary>
-        Friend Overrides ReadOnly Property SectorCount As Long
+        Friend Overrides ReadOnly Property Capacity As Long
             Get
                 Throw New InvalidOperationException
             End Get
@@ -617,7 +617,7 @@ Partial Module CacheModule
             Return strOutput
         End Function
 
-        Friend Overrides ReadOnly Property SectorCount() As Long
+        Friend Overrides ReadOnly Property Capacity() As Long
             Get
                 ' Needs at least one child. Every drive counts only up to the size of the smallest
                 ' member.

@@ -200,7 +200,7 @@ Partial Friend Module CacheModule
             Return ok
         End Function
 
-        Friend Overrides Function VerifyBlock(ByVal position As Long, ByVal block As AppInfo.SectorBuffer) As String
+        Friend Overrides Function DescribeAt(ByVal position As Long, ByVal block As AppInfo.SectorBuffer) As String
             If GetNote(position) <> String.Empty Then Return GetNote(position)
             Dim result As String = String.Empty
             Dim childOffset As Long
@@ -374,10 +374,10 @@ Partial Friend Module CacheModule
             writer.WriteEndElement()
         End Sub
 
-        Friend Overrides ReadOnly Property Description() As String
+        Friend Overrides ReadOnly Property Label() As String
             Get
-                If (Not (MyBase.Description = String.Empty)) And (Not (MyBase.Description.ToLower() = StringTable.Lookup(-1732882912))) Then
-                    Return MyBase.Description
+                If (Not (MyBase.Label = String.Empty)) And (Not (MyBase.Label.ToLower() = StringTable.Lookup(-1732882912))) Then
+                    Return MyBase.Label
                 End If
                 Dim businterleavedesc As String = StringTable.Lookup(-1732882923)
                 Dim subtitle As String = StringTable.Lookup(-1732882943)
@@ -391,7 +391,7 @@ Partial Friend Module CacheModule
                 If (_stride <> 1) Then
                     subtitle = String.Format(StringTable.Lookup(-1732882853), _stride, _copies)
                 End If
-                Return String.Format(StringTable.Lookup(-1732882879), Children.Count, AppState.FormatSize(_size * 512), businterleavedesc, _loadMode.ToString(), subtitle, MyBase.Description)
+                Return String.Format(StringTable.Lookup(-1732882879), Children.Count, AppState.FormatSize(_size * 512), businterleavedesc, _loadMode.ToString(), subtitle, MyBase.Label)
             End Get
         End Property
 
@@ -474,11 +474,11 @@ Partial Friend Module CacheModule
             Return StringTable.Lookup(-1732883501)
         End Function
 
-        Friend Overrides Function VerifyBlock(ByVal position As Long, ByVal block As AppInfo.SectorBuffer) As String
+        Friend Overrides Function DescribeAt(ByVal position As Long, ByVal block As AppInfo.SectorBuffer) As String
             Return StringTable.Lookup(-1732883501)
         End Function
 
-        Friend Overrides Property Kind() As AppInfo.NodeKind3
+        Friend Overrides Property DeviceKind() As AppInfo.NodeKind3
             Get
                 Return AppInfo.NodeKind3.Recovery_Strategy
             End Get

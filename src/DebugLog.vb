@@ -121,11 +121,11 @@ Friend Module DebugLog
         Dim CmdLine As String
         For Each CmdLine In Environment.GetCommandLineArgs()
             CmdLine = CmdLine.ToLower
-            If Left(CmdLine, 5) = "/debug" _
+            If Left(CmdLine, 6) = "/debug" _
                     Or _
-                Left(CmdLine, 5) = "-debug" Then
+                Left(CmdLine, 6) = "-debug" Then
 
-                DebugFile = CmdLine.Remove(0, 5)
+                DebugFile = CmdLine.Remove(0, 6)
                 Exit For
             End If
         Next

@@ -53,7 +53,7 @@ Module DirectoryHelpers
             ' Attempt 0 tries the plain path, then "path - 1)" up to "path - 99)", 100 tries in
             ' all.
             If (attempt > 0) Then candidate = path & " - " & attempt.ToString & ")"
-            DebugLog.WriteFormatted("ensuring pathExists [{0}] exists...", candidate)
+            DebugLog.WriteFormatted("ensuring pathExists [{0}] exists...", candidate, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             exists = System.IO.Directory.Exists(candidate)
 
@@ -64,20 +64,20 @@ Module DirectoryHelpers
                     ' prefixed form needs an absolute path.
                     If Not NativeFileMethods.CreateDirectory("\\?\" & candidate, IntPtr.Zero) Then
                         lastError = Marshal.GetLastWin32Error
-                        DebugLog.WriteFormatted("lastError={0}", lastError)
+                        DebugLog.WriteFormatted("lastError={0}", lastError, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         If lastError = AlreadyExistsError Then
                             Dim fileAttributes As UInteger = NativeFileMethods.GetFileAttributes("\\?\" & candidate)
                             ' An existing entry with the directory attribute counts as success; an
                             ' existing file keeps the error, so the next numbered name is tried.
                             If (fileAttributes And &H10UI) <> 0UI Then lastError = 0
-                            DebugLog.WriteFormatted("fileAttributes={0} lastError={1}", fileAttributes, lastError)
+                            DebugLog.WriteFormatted("fileAttributes={0} lastError={1}", fileAttributes, lastError, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         End If
                     End If
 
                     exists = (lastError = 0)
 
                 Catch ex As Exception
-                    DebugLog.WriteFormatted("EXCEPTION: {0}", ex.Message)
+                    DebugLog.WriteFormatted("EXCEPTION: {0}", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
             End If
 

@@ -10,7 +10,7 @@ Friend Module DiskImageTools
     Private PowersOfTwo() As Integer = New Integer() {1, 2, 4, 8, 16, 32, 64, 128, 256, 512, 1024, 2048, 4096, 8192, 16384, 32768}
 
     Friend Function GetResourceText(ByVal ndxSource As Integer) As String
-        Return DirectCast(Dispatcher.bhf().bwy(Dispatcher.bhg(), "BkSJ.(`=52", New Object() {ndxSource}), String)
+        Return StringTable.GetString(ndxSource)
     End Function
 
     Friend Sub FixSectorTrailers(ByRef buff() As Byte)
@@ -510,6 +510,14 @@ Friend Module DiskImageTools
         <FieldOffset(16)> Friend Address As UInteger
         <FieldOffset(20)> Friend Index As UShort
     End Class
+
+    ''' <summary>Name space of an NTFS file name, as stored in the entry.</summary>
+    Friend Enum SegmentKind
+        FILE_NAME_POSIX = 0
+        FILE_NAME_NTFS = 1
+        FILE_NAME_DOS = 2
+        FILE_NAME_DOS_AND_NTFS = 3
+    End Enum
 
     Friend NotInheritable Class ExtractInfo
         Friend FirstOffset As Long

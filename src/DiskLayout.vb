@@ -18,6 +18,9 @@ Module DiskLayout
         Private nodeRecord As New CheckRecord
         Private masterRecord As New BootRecord
         Private header As New VolumeHeader
+        Private fileKeys As New Dictionary(Of Long, CacheKey)
+        Private pendingExtents As New Dictionary(Of Long, List(Of Long()))
+        Private Shared ReadOnly MacRoman As System.Text.Encoding = System.Text.Encoding.GetEncoding(10000)
 
         Public Sub New()
             SetFileSystemType(FileSystemDefs.FsType.Hfs)
@@ -36,20 +39,142 @@ Module DiskLayout
         End Sub
 
 
+        ''' <summary>
+        ''' One extent of a file's data fork: length allocation blocks from block offset, holding the
+        ''' file's blocks from block position on. Runs stay in file order; one already known is skipped.
+        ''' </summary>
         Private Sub ReadRawSector(ByVal key As CacheKey, ByVal offset As UInteger, ByVal length As UInteger, ByVal position As Long)
-            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, key, offset, length, position})
+            Dim runs As List(Of Long()) = key.cvg.Runs
+            Dim index As Integer = 0
+            Dim block As Long = 0
+            While index < runs.Count AndAlso block < position
+                block += runs(index)(1) \ SectorsPerCluster()
+                index += 1
+            End While
+            If block <> position OrElse index < runs.Count Then Return
+            key.cvg.AddRun(GetStartBlockOfExtent(offset), length * SectorsPerCluster())
         End Sub
 
+        ''' <summary>
+        ''' A catalog leaf record: data1 is the key (length, reserved, parent folder id, name as a
+        ''' length byte and Mac Roman text), data2 the record, position its byte offset on the disk.
+        ''' </summary>
         Private Sub ReadRawSector(ByVal data1() As Byte, ByVal data2() As Byte, ByVal position As Long)
-            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data1, data2, position})
+            If data1.Length < 7 OrElse 7 + data1(6) > data1.Length Then Return
+            Dim parentId As Long = AppState.SwapUInt32(BitConverter.ToUInt32(data1, 2))
+            Dim name As String = AppState.esk(data1, 7, data1(6), MacRoman)
+            ' The volume's root folder (id 2, parent 1) is this driver's root (id 0).
+            If parentId = 2 Then parentId = 0
+            Select Case data2(0)
+                Case 1
+                    If data2.Length < 70 Then Return
+                    AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(nodeRecord)), nodeRecord)
+                    If Not nodeRecord.HasValidCounts() OrElse nodeRecord.GetRecordSize() <= 2 Then Return
+                    Dim folder As ak.ExplorerItem = __n975fefb16f0941d219ea461e(nodeRecord.GetRecordSize())
+                    folder.__nd3cd318ea496829e2944e0bf(name)
+                    folder.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(parentId))
+                Case 2
+                    If data2.Length < 102 Then Return
+                    AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(masterRecord)), masterRecord)
+                    If Not masterRecord.IsValid() Then Return
+                    Dim fileId As Long = masterRecord.GetSectorCount()
+                    Dim key As CacheKey = Nothing
+                    If Not fileKeys.TryGetValue(fileId, key) Then
+                        key = New CacheKey(FileSystemDefs.FsType.Hfs)
+                        key.cvg = New di.SectorRequest()
+                        fileKeys.Add(fileId, key)
+                        FsRegistry.edu(FileSystemDefs.FsType.Hfs)
+                    End If
+                    key.__nd3cd318ea496829e2944e0bf(name)
+                    key.__n42e9704823703ced61c2f33b(masterRecord.GetPartitionSize())
+                    ' Dates count seconds from 1 January 1904.
+                    key.cvh = New lq.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetFreeCount()), position)
+                    key.cvi = New lq.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetTotalCount()), position)
+                    key.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(parentId))
+                    ' The first three extents of the data fork, then those the extents file held.
+                    Dim table As ClusterRangeTable = ReadRangeTable(data2, 74)
+                    Dim fileBlock As Long = 0
+                    For i As Integer = 0 To ClusterRangeTable.GetEntryCount() - 1
+                        If table.GetLength(i) <> 0 Then
+                            ReadRawSector(key, CUInt(table.GetStartCluster(i)), CUInt(table.GetLength(i)), fileBlock)
+                            fileBlock += table.GetLength(i)
+                        End If
+                    Next
+                    Dim pending As List(Of Long()) = Nothing
+                    If pendingExtents.TryGetValue(fileId, pending) Then
+                        pendingExtents.Remove(fileId)
+                        pending.Sort(Function(a, b) a(0).CompareTo(b(0)))
+                        For Each extent As Long() In pending
+                            ReadRawSector(key, CUInt(extent(1)), CUInt(extent(2)), extent(0))
+                        Next
+                    End If
+            End Select
         End Sub
 
+        ''' <summary>
+        ''' An extents-overflow record: data1 is the key (length, fork type, file id, first file
+        ''' block), data2 three extents. Data-fork extents go to the file, or wait for its record.
+        ''' </summary>
         Private Sub ReadFoundSector(ByVal data1() As Byte, ByVal data2() As Byte)
-            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data1, data2})
+            If data1.Length < 8 OrElse data1(1) <> 0 OrElse data2.Length < 12 Then Return
+            Dim fileId As Long = AppState.SwapUInt32(BitConverter.ToUInt32(data1, 2))
+            Dim fileBlock As Long = AppState.SwapUInt16(BitConverter.ToUInt16(data1, 6))
+            Dim table As ClusterRangeTable = ReadRangeTable(data2, 0)
+            Dim key As CacheKey = Nothing
+            fileKeys.TryGetValue(fileId, key)
+            For i As Integer = 0 To ClusterRangeTable.GetEntryCount() - 1
+                If table.GetLength(i) <> 0 Then
+                    If key IsNot Nothing Then
+                        ReadRawSector(key, CUInt(table.GetStartCluster(i)), CUInt(table.GetLength(i)), fileBlock)
+                    Else
+                        If Not pendingExtents.ContainsKey(fileId) Then pendingExtents.Add(fileId, New List(Of Long()))
+                        pendingExtents(fileId).Add(New Long() {fileBlock, table.GetStartCluster(i), table.GetLength(i)})
+                    End If
+                    fileBlock += table.GetLength(i)
+                End If
+            Next
         End Sub
 
+        ''' <summary>
+        ''' One B-tree node. Its descriptor (links, kind, height, record count) must be a leaf's;
+        ''' the record offsets, read backwards from the node's end, must rise from 14. Each record
+        ''' is split into key and data (the data starts on an even offset) and read as an
+        ''' extents-overflow record (localval: the node holds some) or a catalog record.
+        ''' </summary>
         Private Sub ReadInvalidSector(ByVal data As Byte(), ByVal localval As Boolean, ByVal position As Long)
-            Dispatcher.GetInstance().Post(Dispatcher.GetContext(), "", New Object() {Me, data, localval, position})
+            If data Is Nothing OrElse data.Length < 512 Then Return
+            If data(8) <> &HFF OrElse data(9) <> 1 Then Return
+            Dim count As Integer = AppState.SwapUInt16(BitConverter.ToUInt16(data, 10))
+            If count = 0 OrElse 14 + 2 * (count + 1) > data.Length Then Return
+            Dim offsets(count) As Integer
+            For i As Integer = 0 To count
+                offsets(i) = AppState.SwapUInt16(BitConverter.ToUInt16(data, data.Length - 2 * (i + 1)))
+                If i = 0 AndAlso offsets(i) <> 14 Then Return
+                If i > 0 AndAlso (offsets(i) <= offsets(i - 1) OrElse offsets(i) > data.Length - 2 * (count + 1)) Then Return
+            Next
+            For i As Integer = 0 To count - 1
+                Dim start As Integer = offsets(i)
+                Dim length As Integer = offsets(i + 1) - start
+                Dim keyLength As Integer = data(start) + 1
+                Dim dataStart As Integer = start + ((keyLength + 1) And Not 1)
+                If keyLength < 2 OrElse dataStart >= start + length Then Continue For
+                Dim key(keyLength - 1) As Byte
+                Array.Copy(data, start, key, 0, keyLength)
+                Dim record(start + length - dataStart - 1) As Byte
+                Array.Copy(data, dataStart, record, 0, record.Length)
+                If localval AndAlso IsAddHintData(data, start, length) Then
+                    ReadFoundSector(key, record)
+                Else
+                    ReadRawSector(key, record, position + start)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>Also forgets the files and waiting extents of the last scan.</summary>
+        Friend Overrides Sub Reset()
+            MyBase.Reset()
+            fileKeys.Clear()
+            pendingExtents.Clear()
         End Sub
 
         Friend Overrides Sub ScanSectors(ByVal sect As Long, ByVal obj As AppInfo.SectorBuffer)

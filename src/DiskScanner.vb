@@ -358,10 +358,9 @@ Friend Module DiskScanner
                 If Not volumeLength = 0I Then offset = volumeSets(setKey).Item(slot).ByteOffset
                 If volumeLength = 0I Then span = drive.TotalSectors
                 If entries.Values((0I)).ChunkSize > 0 Then
-                    ' Spans are cut to whole chunks, and one more chunk is dropped when the span
-                    ' is already exact. With chunk size 128, both 1000 and 1024 become 896.
+                    ' Spans are cut to whole chunks (md's rounding). With chunk size 128, 1000
+                    ' becomes 896 and 1024 stays 1024.
                     chunks = span \ entries.Values((0I)).ChunkSize
-                    If span Mod entries.Values((0I)).ChunkSize = 0 Then chunks -= 1I
                     span = chunks * entries.Values((0I)).ChunkSize
                 End If
             Else

@@ -15,17 +15,14 @@ Partial Friend Module DistanceTables
         End Sub
 
         Friend Overrides Sub NotifyAdded()
-            Dispatcher.Current().Report(Dispatcher.CallerType() _
-                , "TellStreamMightChange" _
-                , _
-                New Object() {Me})
+            ' A new scan reads the FAT of the disk now open.
+            tablesBuilt = False
         End Sub
 
         Friend Overrides Sub NotifyRemoved()
-            Dispatcher.Current().Report(Dispatcher.CallerType() _
-                , "TellNoLongerLockContent" _
-                , _
-                New Object() {Me})
+            ' The chain roots only place folders while sectors come in. The links stay:
+            ' CollectSteps follows them when a found file is read back.
+            ReDim chainRoots(1)
         End Sub
 
         Friend Overrides Function IsAvailable() As Boolean
@@ -33,10 +30,7 @@ Partial Friend Module DistanceTables
         End Function
 
         Friend Overrides Sub NotifyUpdated()
-            Dispatcher.Current().Report(Dispatcher.CallerType() _
-                , "FlushOutput" _
-                , _
-                New Object() {Me})
+            ' Nothing is held back: the tables are built when the first folder table needs them.
         End Sub
 
         ''' <summary>
@@ -177,7 +171,6 @@ Partial Friend Module DistanceTables
             '----Inits.
             If tablesBuilt Then Exit Sub
 
-            tablesBuilt = True
             AppState.Busy = True
 
 
@@ -205,7 +198,7 @@ Partial Friend Module DistanceTables
                 For sector = 0 To scanLimit
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If GlobalState.ActiveHost.TryReadSector(sector, buffer) Then
+                    If GlobalState.ActiveHost.TryReadBlock(sector, buffer) Then
                         For entry = 0 To 255
                             shortEntries(entry) = _
                                 System.BitConverter.ToUInt16(buffer.Data, (entry * 2))
@@ -338,7 +331,7 @@ Partial Friend Module DistanceTables
 
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If Not GlobalState.ActiveHost.TryReadSector( _
+                    If Not GlobalState.ActiveHost.TryReadBlock( _
                         fatSector, buffer) _
                         Then
                         Continue For
@@ -378,6 +371,7 @@ Partial Friend Module DistanceTables
                 Next
 
                 ResolveChains()
+                tablesBuilt = True
 
                 DebugLog.WriteLine(StringTable.Lookup(-1732790059) _
                     & timer.Elapsed().ToString() _
@@ -399,10 +393,9 @@ Partial Friend Module DistanceTables
         End Sub
 
         Protected Overrides Sub NotifyReset()
-            Dispatcher.Current().Report(Dispatcher.CallerType() _
-                , "pnRelease" _
-                , _
-                New Object() {Me})
+            tablesBuilt = False
+            ReDim fatLinks(1)
+            ReDim chainRoots(1)
         End Sub
 
         Protected Function CollectSteps(ByVal cluster As Int64 _

@@ -210,7 +210,7 @@ Friend Module DuplicateScanner
 	''' size to that entry's counter. Segments of unlisted entries are ignored. Segments are not
 	''' descended, and non-CacheNode children are skipped.
 	''' </summary>
-	Private Sub TALLYSEGMENTS(ByVal node As CacheModule.CacheNode, ByVal itemsFilter As Dictionary(Of String, AppState.TallyCounter))
+	Private Sub TALLYSEGMENTS(ByVal node As CacheModule.CacheNode, ByVal itemsFilter As Dictionary(Of String, IntervalSet))
 
 		If TypeOf node Is CacheModule.OffsetSegment Then
 			Dim segment As CacheModule.OffsetSegment = DirectCast(node, CacheModule.OffsetSegment)
@@ -218,7 +218,7 @@ Friend Module DuplicateScanner
 			If Not itemsFilter.ContainsKey(key) Then
 				Return
 			End If
-			itemsFilter(key).AddRange(segment.StartOffset(), segment.GetSize())
+			itemsFilter(key).AddRange(segment.StartOffset() * 512L, segment.GetSize())
 			Return
 		End If
 
@@ -230,13 +230,13 @@ Friend Module DuplicateScanner
 	End Sub
 
 	Private Sub REMOVEDUPLICATES(ByVal ALIST As ListView)
-		Dim itemsFilter As New Dictionary(Of String, AppState.TallyCounter)
+		Dim itemsFilter As New Dictionary(Of String, IntervalSet)
 
 		For Each l As ListViewItem In ALIST.Items
 			Dim item As AppInfo.Disk = DirectCast(l.Tag, AppInfo.Disk)
 			' Entries with the same config text share one counter, because a later assignment
 			' replaces the earlier one.
-			itemsFilter(item.ToConfigText()) = New AppState.TallyCounter()
+			itemsFilter(item.ToConfigText()) = New IntervalSet()
 		Next
 
 		Dim item__ As AppInfo.Disk
@@ -315,8 +315,8 @@ Friend Module DuplicateScanner
 				' Every listed entry got a counter in the first pass, so this lookup finds one.
 				' The +1 keeps a zero-size entry from giving NaN. For example, 980 bytes written
 				' of 1000 gives 980 / 1001 ≈ 0.979, which is above 0.95, so the entry is removed.
-				Dim counter As AppState.TallyCounter = itemsFilter(item.ToConfigText())
-				Dim al As Double = counter.GetWrittenBytes() / (item.GetSize() + 1L)
+				Dim counter As IntervalSet = itemsFilter(item.ToConfigText())
+				Dim al As Double = counter.CountValues() / (item.GetSize() + 1L)
 
 				If al > 0.95 Then
 					ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, String.Format(StringTable.GetString(-1732808013), al), True)
@@ -328,7 +328,7 @@ Friend Module DuplicateScanner
 					' Drive letters are excluded. Other sized entries are compared as one segment
 					' spanning offset 0 to their size.
 					If TypeOf item Is AppInfo.SizedFileEntry AndAlso Not TypeOf item Is AppInfo.CharNode Then
-						Dim segment As New CacheModule.OffsetSegment(0L, item.GetSize(), item, String.Empty)
+						Dim segment As New CacheModule.OffsetSegment(0L, item.TotalSectors, item, String.Empty)
 						If CONTAININTOLIST(segment) Then
 							ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732807960), True)
 							ALIST.Items.RemoveAt(index)

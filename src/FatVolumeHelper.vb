@@ -5,7 +5,19 @@ Friend Module FatVolumeHelper
     Private _fileAttributes As New AppState.ByteSet(Of Byte)
 
     Friend Sub Initialize()
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "n5g\R(`=52", Nothing)
+        ' Cluster sizes a FAT volume may have, in sectors: 1, 2, 4 ... 128.
+        _candidateOffsets.Clear()
+        For size = 0 To 7
+            _candidateOffsets.Add(1L << size)
+        Next
+        ' Attribute bytes of a folder entry: the directory bit 0x10 with any of read-only,
+        ' hidden, system and archive, never the volume-label bit 0x08.
+        _fileAttributes.evs()
+        For value = 0 To 63
+            If (value And &H10) <> 0 AndAlso (value And &H8) = 0 Then
+                _fileAttributes.evq(CByte(value))
+            End If
+        Next
     End Sub
 
     ''' <summary>
@@ -171,14 +183,23 @@ Friend Module FatVolumeHelper
         <System.Runtime.InteropServices.FieldOffset(22)> Friend _sectorsPerFat As UInt16
         <System.Runtime.InteropServices.FieldOffset(24)> Friend _sectorsPerTrack As UInt16
         <System.Runtime.InteropServices.FieldOffset(26)> Friend _headCount As UInt16
-        <System.Runtime.InteropServices.FieldOffset(32)> Friend _hiddenSectors As UInt32
-        <System.Runtime.InteropServices.FieldOffset(36)> Friend _totalSectors32 As UInt32
+        <System.Runtime.InteropServices.FieldOffset(28)> Friend _hiddenSectors As UInt32
+        <System.Runtime.InteropServices.FieldOffset(32)> Friend _totalSectors32 As UInt32
+        <System.Runtime.InteropServices.FieldOffset(36)> Friend _sectorsPerFat32 As UInt32
         <System.Runtime.InteropServices.FieldOffset(44)> Friend _volumeId As UInt32
         <System.Runtime.InteropServices.FieldOffset(510)> Friend _signature As UInt16
     End Class
 
     Public NotInheritable Partial Class VolumeReader
         Inherits DistanceTables.DistanceTable
+
+        ''' <summary>
+        ''' How far the geometry of the volume is known. Ordered: a later step never undoes it.
+        ''' </summary>
+        Private Enum ScanState
+            None
+            Located
+        End Enum
 
         Private _state As ScanState = ScanState.None
         Private _startSector As Long = 0
@@ -192,19 +213,25 @@ Friend Module FatVolumeHelper
 
         Public Sub New()
             alp(FileSystemDefs.FsType.FAT)
-            ala.faw(_candidateOffsets)
+            FatVolumeHelper.Initialize()
+            GuessSpec.SetClusterCounts(_candidateOffsets)
         End Sub
 
         Friend Overrides Sub NotifyAdded()
-            Dim args As Object() = New Object(0) {}
-            args(0) = Me
-            Dispatcher.bhf().btb(Dispatcher.bhg(), "O[1'2(`=52", args)
+            ' A new scan looks for the volume afresh.
+            _state = ScanState.None
+            _startSector = 0
+            _endSector = 0
+            _primaryCache = New SectorCache(StringTable.djw(-1732788937), 50, 3)
+            _secondaryCache = New SectorCache(StringTable.djw(-1732788953), 50, 3)
+            _currentSector = AppInfo.dri
+            MyBase.NotifyAdded()
         End Sub
 
         Friend Overrides Sub NotifyRemoved()
-            Dim args As Object() = New Object(0) {}
-            args(0) = Me
-            Dispatcher.bhf().btb(Dispatcher.bhg(), "Z?IB4(`=52", args)
+            ' The last sector of the scan is no longer needed.
+            _currentSector = AppInfo.dri
+            MyBase.NotifyRemoved()
         End Sub
 
         Protected Overrides Sub ProcessBlock(ByVal first As Long, ByVal second As Long, ByVal fatSize As Long)
@@ -232,10 +259,45 @@ Friend Module FatVolumeHelper
         End Sub
 
         Private Sub InspectEarlySector(ByVal sector As AppInfo.SectorBuffer)
-            Dim args As Object() = New Object(1) {}
-            args(0) = Me
-            args(1) = sector
-            Dispatcher.bhf().btb(Dispatcher.bhg(), "#@S\r(`=52", args)
+            ' The first boot sector that passes places the volume, as in ProcessBlock.
+            If _state >= ScanState.Located Then
+                Return
+            End If
+            Dim boot As New BootSector()
+            sector.dsl(0, 512, boot)
+            If boot._signature <> &HAA55 OrElse boot._bytesPerSector <> 512 Then
+                Return
+            End If
+            If Not _candidateOffsets.Contains(boot._sectorsPerCluster) Then
+                Return
+            End If
+            If boot._reservedSectors = 0 OrElse boot._fatCount = 0 OrElse boot._fatCount > 2 Then
+                Return
+            End If
+            If boot._mediaType <> &HF0 AndAlso boot._mediaType < &HF8 Then
+                Return
+            End If
+            ' FAT32 keeps the FAT length in a 32-bit field and has no fixed root folder area.
+            Dim fatLength As Long = boot._sectorsPerFat
+            If fatLength = 0 Then
+                fatLength = boot._sectorsPerFat32
+            End If
+            Dim totalSectors As Long = boot._totalSectors16
+            If totalSectors = 0 Then
+                totalSectors = boot._totalSectors32
+            End If
+            If fatLength = 0 OrElse totalSectors = 0 Then
+                Return
+            End If
+            ' The hidden sectors place the boot sector on the disk. Cluster 2 follows the reserved
+            ' sectors, the FAT copies and the root folder area; cluster 0 lies two clusters before.
+            Dim rootLength As Long = (CLng(boot._rootEntryCount) * 32 + 511) \ 512
+            _startSector = boot._hiddenSectors
+            _endSector = _startSector + totalSectors - 1
+            Dim dataStart As Long = _startSector + boot._reservedSectors + boot._fatCount * fatLength + rootLength
+            __n6eeadd1b1d164aacf8787911(dataStart - 2L * boot._sectorsPerCluster)
+            __n9490e618e033b8aa2d007a64(CLng(boot._sectorsPerCluster))
+            _state = ScanState.Located
         End Sub
 
         Private Sub ScanDirectory(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
@@ -284,7 +346,7 @@ Friend Module FatVolumeHelper
             If parentCluster = 2 Then
                 Dim rootSector As Long = __n9ac7ebbc82b36e0ce3ca4bb3(2)
                 Dim rootBuffer As AppInfo.SectorBuffer = AppInfo.dri
-                If GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(rootSector, rootBuffer) Then
+                If GlobalState.ActiveHost.TryReadBlock(rootSector, rootBuffer) Then
                     subDirectory = New DirectorySector()
                     subDirectory.LoadFrom(rootBuffer)
                     If subDirectory.IsWellFormed() AndAlso subDirectory.GetEntry(0).GetBaseName() <> StringTable.djw(-1732819553) Then
@@ -376,12 +438,30 @@ Friend Module FatVolumeHelper
             key.cvi = New lq.ClusterRange(AppState.etu(entry.WriteDate, entry.WriteTime), entryOffset)
         End Sub
 
+        ''' <summary>
+        ''' A "." entry sits in the first sector of its own cluster. For each cluster size that
+        ''' pair places cluster 0 somewhere; only the true size puts the "." entries of different
+        ''' folders at one place, so that place collects the votes.
+        ''' </summary>
         Private Sub HandleDotEntry(ByVal entry As DirectoryEntry, ByVal sectorNumber As Long)
-            Dim args As Object() = New Object(2) {}
-            args(0) = Me
-            args(1) = entry
-            args(2) = sectorNumber
-            Dispatcher.bhf().btb(Dispatcher.bhg(), "q1Bb2(`=52", args)
+            Dim cluster As Long = entry.GetFirstCluster()
+            If cluster < 2 OrElse _state >= ScanState.Located Then
+                Return
+            End If
+            For Each size In _candidateOffsets
+                _primaryCache.Add(sectorNumber - cluster * size)
+            Next
+            Dim votes As Long
+            Dim origin As Long = _primaryCache.Highest(votes)
+            If votes < 3 OrElse (sectorNumber - origin) Mod cluster <> 0 Then
+                Return
+            End If
+            Dim clusterSize As Long = (sectorNumber - origin) \ cluster
+            If _candidateOffsets.Contains(clusterSize) Then
+                __n6eeadd1b1d164aacf8787911(origin)
+                __n9490e618e033b8aa2d007a64(clusterSize)
+                _state = ScanState.Located
+            End If
         End Sub
 
         Friend Overrides Sub OnSectorRead(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)

@@ -147,7 +147,7 @@ Partial Friend Module FileSearch
                 _dirty = True
             End SyncLock
         End Sub
-        Friend Sub FillListView2(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView))
+        Friend Sub FillListView2(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView)) Implements ITreeBinder.FillListView2
             SyncLock GlobalState.ListLock
                 SyncLock FileSearch._syncRoot
                     If Not IsDirty() Then Return
@@ -214,7 +214,7 @@ Partial Friend Module FileSearch
         Friend Function GetDisplayName() As String
             Return AppState.esq(StringTable.djw(-1732797527) & _pattern)
         End Function
-        Public ReadOnly Property IsFolder() As Boolean
+        Public ReadOnly Property IsFolder() As Boolean Implements ITreeBinder.IsFolder
             Get
                 Return False
             End Get
@@ -227,177 +227,3 @@ Partial Friend Module FileSearch
         End Function
     End Class
 End Module
-Friend NotInheritable Class FloatValue
-    Inherits FieldValue
-    Private _value As Single
-
-    Public Function GetSingleValue() As Single
-        Return _value
-    End Function
-    Public Sub SetSingleValue(ByVal value As Single)
-        _value = value
-    End Sub
-    Public Overrides Function GetBoxedValue() As Object
-        Return GetSingleValue()
-    End Function
-    Public Overrides Sub SetBoxedValue(ByVal value As Object)
-        SetSingleValue(Convert.ToSingle(value))
-    End Sub
-
-    Public Overrides Function Clone() As FieldValue
-        Dim copy As New FloatValue
-        copy.SetSingleValue(_value)
-        copy.fhy(fhx)
-        Return copy
-    End Function
-
-
-    Public Overrides ReadOnly Property GetTypeCode() As Integer
-        Get
-            Return 4
-        End Get
-    End Property
-
-    Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
-        fhy(source.fhx)
-        Select Case source.GetTypeCode()
-            Case 4
-                SetSingleValue(DirectCast(source, FloatValue).GetSingleValue())
-            Case 0
-                SetSingleValue(DirectCast(source, BoolField).cnt())
-            Case 7
-                SetSingleValue(DirectCast(source, ShortField).fwh())
-            Case 13
-                SetSingleValue(DirectCast(source, Int64Value).ahl())
-            Case 23
-                SetSingleValue(DirectCast(source, ByteField).azm())
-            Case 22
-                SetSingleValue(DirectCast(source, SByteValue).GetSByteValue())
-            Case 6
-                SetSingleValue(DirectCast(source, Int16Value).cmw())
-            Case 18
-                SetSingleValue(DirectCast(source, ByteOperand).agz())
-            Case 1
-                SetSingleValue(DirectCast(source, BoolOperand).ahf())
-            Case 11
-                SetSingleValue(DirectCast(source, UInt32Value).ahc())
-            Case 9
-                SetSingleValue(Convert.ToSingle(DirectCast(source, EnumWrapper).GetEnumValue()))
-            Case 14
-                SetSingleValue(DirectCast(source, ObjectBox).GetValue())
-            Case Else
-                Throw New ArgumentOutOfRangeException()
-        End Select
-        Return Me
-
-    End Function
-End Class
-Friend NotInheritable Class SByteValue
-    Inherits FieldValue
-    Private _value As SByte
-
-    Public Function GetSByteValue() As SByte
-        Return _value
-    End Function
-    Public Sub SetSByteValue(ByVal value As SByte)
-        _value = value
-    End Sub
-    Public Overrides Function GetBoxedValue() As Object
-        Return GetSByteValue()
-    End Function
-    Public Overrides Sub SetBoxedValue(ByVal value As Object)
-        If TypeOf value Is Byte Then
-            SetSByteValue(DirectCast(value, Byte))
-
-
-        ElseIf TypeOf value Is Int16 Then
-            SetSByteValue(DirectCast(value, Int16))
-
-
-        ElseIf TypeOf value Is Int32 Then
-            SetSByteValue(DirectCast(value, Int32))
-
-
-        ElseIf TypeOf value Is Int64 Then
-            SetSByteValue(DirectCast(value, Int64))
-
-
-        ElseIf TypeOf value Is UInt16 Then
-            SetSByteValue(DirectCast(value, UInt16))
-
-
-        ElseIf TypeOf value Is UInt32 Then
-            SetSByteValue(DirectCast(value, UInt32))
-
-
-        ElseIf TypeOf value Is [UInt64] Then
-            SetSByteValue(DirectCast(value, [UInt64]))
-
-
-        ElseIf TypeOf value Is [Single] Then
-            SetSByteValue(CSByte(Fix(DirectCast(value, [Single]))))
-
-
-        ElseIf TypeOf value Is [Double] Then
-            SetSByteValue(CSByte(Fix(DirectCast(value, [Double]))))
-
-
-        Else
-            SetSByteValue(Convert.ToSByte(value))
-
-        End If
-
-    End Sub
-
-    Public Overrides Function Clone() As FieldValue
-        Dim copy As New SByteValue
-        copy.SetSByteValue(_value)
-        copy.fhy(fhx)
-        Return copy
-    End Function
-
-    Public Overrides ReadOnly Property GetTypeCode() As Integer
-        Get
-            Return 22
-        End Get
-    End Property
-
-
-    Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
-        fhy(source.fhx)
-        Select Case source.GetTypeCode()
-            Case 12
-                SetSByteValue(Convert.ToSByte(DirectCast(source, ShortOperand).azv()))
-            Case 22
-                SetSByteValue(DirectCast(source, SByteValue).GetSByteValue())
-            Case 9
-                SetSByteValue(Convert.ToSByte(DirectCast(source, EnumWrapper).GetEnumValue()))
-            Case 0
-                SetSByteValue(DirectCast(source, BoolField).cnt())
-            Case 7
-                SetSByteValue(DirectCast(source, ShortField).fwh())
-            Case 13
-                SetSByteValue(DirectCast(source, Int64Value).ahl())
-            Case 6
-                SetSByteValue(DirectCast(source, Int16Value).cmw())
-            Case 18
-                SetSByteValue(DirectCast(source, ByteOperand).agz())
-            Case 23
-                SetSByteValue(DirectCast(source, ByteField).azm())
-            Case 1
-                SetSByteValue(DirectCast(source, BoolOperand).ahf())
-            Case 14
-                SetSByteValue(Convert.ToSByte(DirectCast(source, ObjectBox).GetValue()))
-            Case 20
-                SetSByteValue(CSByte(CInt(DirectCast(source, IntPtrOperand).dec())))
-            Case 4
-                SetSByteValue(CSByte(Fix(DirectCast(source, FloatValue).GetSingleValue())))
-            Case 11
-                SetSByteValue(DirectCast(source, UInt32Value).ahc())
-            Case Else
-                Throw New ArgumentOutOfRangeException()
-        End Select
-        Return Me
-
-    End Function
-End Class

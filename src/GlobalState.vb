@@ -12,9 +12,9 @@ Friend Module GlobalState
 	''' Drivers must skip Nothing entries.
 	''' </summary>
 	Friend Drivers(16) As FileSystemDefs.ChangeNotifier
-	Friend Reader As fy.VolumeReader = Nothing
+	Friend Reader As FatVolumeHelper.VolumeReader = Nothing
 	Friend Journal As FatVolumeHelper.VolumeReader = Nothing
-	Friend Scanner As bc.SectorScanner = Nothing
+	Friend Scanner As DiskLayout.SectorScanner = Nothing
 	Friend Tracker As DiskLayout.SectorScanner = Nothing
 	Friend Catalog As FileCatalog = Nothing
 	Friend Recovery As BigEndianFileSystem = Nothing
@@ -42,13 +42,13 @@ Friend Module GlobalState
 		' Drivers whose alo() reports RAW are skipped here.
 		For Each driver In Drivers
 			If driver IsNot Nothing AndAlso driver.alo() <> FsType.RAW Then
-				driver.__n7cb9bd9416224fb48f08f590()
+				driver.Reset()
 			End If
 		Next
 		' The LargeFile entry gets the call no matter what its alo() returns. If that is not RAW,
 		' it was already called once in the loop above.
 		If Drivers(FsType.LargeFile) IsNot Nothing Then
-			Drivers(FsType.LargeFile).__n7cb9bd9416224fb48f08f590()
+			Drivers(FsType.LargeFile).Reset()
 		End If
 		FileDiagnostics.djh()
 	End Sub
@@ -72,14 +72,13 @@ Friend Module GlobalState
 	End Sub
 
 	Friend Sub CreateDrivers()
-		Drivers(FsType.WinSwap) = New fy.VolumeReader
-		Drivers(FsType.Swap) = New FatVolumeHelper.VolumeReader
+		' One instance per driver, in the slot of the type its found files carry (GetFsType).
+		Drivers(FsType.File) = New FatVolumeHelper.VolumeReader
 		Drivers(FsType.FAT) = New IndexBuilder
 		Drivers(FsType.RFS) = New SessionManager
-		Drivers(FsType.WinExt) = New bc.SectorScanner
-		Drivers(FsType.NTFS) = New DiskLayout.SectorScanner
+		Drivers(FsType.Hfs) = New DiskLayout.SectorScanner
 		Drivers(FsType.Fossil) = New FileCatalog
-		Drivers(FsType.Ext2) = New BigEndianFileSystem
+		Drivers(FsType.UfsBE) = New BigEndianFileSystem
 		Drivers(FsType.CD) = New WriteBuffer
 		Drivers(FsType.XFS) = New rt.ReportBuilder
 		Drivers(FsType.Squash) = New kv.OptionsStore
@@ -92,15 +91,15 @@ Friend Module GlobalState
 	''' different type, and an empty slot just gives Nothing.
 	''' </summary>
 	Friend Sub BindDrivers()
-		Reader = DirectCast(Drivers(FsType.WinSwap), fy.VolumeReader)
-		Journal = DirectCast(Drivers(FsType.Swap), FatVolumeHelper.VolumeReader)
-		Scanner = DirectCast(Drivers(FsType.WinExt), bc.SectorScanner)
+		Reader = DirectCast(Drivers(FsType.File), FatVolumeHelper.VolumeReader)
+		Journal = Reader
+		Scanner = DirectCast(Drivers(FsType.Hfs), DiskLayout.SectorScanner)
 
-		Tracker = DirectCast(Drivers(FsType.NTFS), DiskLayout.SectorScanner)
+		Tracker = Scanner
 
 		Catalog = DirectCast(Drivers(FsType.Fossil), FileCatalog)
 
-		Recovery = DirectCast(Drivers(FsType.Ext2), BigEndianFileSystem)
+		Recovery = DirectCast(Drivers(FsType.UfsBE), BigEndianFileSystem)
 		Writer = DirectCast(Drivers(FsType.CD), WriteBuffer)
 		Indexer = DirectCast(Drivers(FsType.FAT), IndexBuilder)
 
@@ -135,4 +134,16 @@ Friend Module GlobalState
 			Return items
 		End SyncLock
 	End Function
+
+	''' <summary>Sizes of the open disk.</summary>
+	Friend NotInheritable Class Geometry
+		Private Sub New()
+		End Sub
+
+		''' <summary>Sectors of GlobalState.ActiveHost, 0 with no disk open.</summary>
+		Friend Shared Function GetDiskSize() As Long
+			If ActiveHost Is Nothing Then Return 0
+			Return ActiveHost.GetBlockCount()
+		End Function
+	End Class
 End Module

@@ -269,3 +269,14 @@ Friend NotInheritable Class IntervalSet
   End Function
 
 End Class
+
+''' <summary>One range of an IntervalSet: its first value and how many values it holds.</summary>
+Friend Structure ValueRange
+  Friend Start As Long
+  Friend Count As Long
+
+  Friend Sub New(ByVal start As Long, ByVal count As Long)
+    Me.Start = start
+    Me.Count = count
+  End Sub
+End Structure

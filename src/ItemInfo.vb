@@ -31,4 +31,8 @@ Friend NotInheritable Class ItemInfo
 	End Sub
 	Public Sub New()
 	End Sub
+
+	''' <summary>What an ItemInfo names as its parent; it holds nothing of its own.</summary>
+	Friend NotInheritable Class ItemParent
+	End Class
 End Class

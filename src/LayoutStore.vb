@@ -446,7 +446,7 @@ Partial Friend Module CacheModule
             End If
 
             ' A member index outside Children, or a placeholder EmptyNode, counts as missing.
-            Dim md As AppInfo.EmptyNode = TryCast(Children(member_count), AppInfo.EmptyNode)
+            Dim md As AppInfo.EmptyDevice = TryCast(Children(member_count), AppInfo.EmptyDevice)
             If md IsNot Nothing Then
                 Return True
             Else
@@ -454,7 +454,7 @@ Partial Friend Module CacheModule
             End If
         End Function
 
-        Friend Overrides ReadOnly Property __n650e19854cbad4739433adb2() As AppInfo.NodeKind
+        Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
             Get
                 Dim ret As ChunkState = ComputeStatus()
                 Select Case ret
@@ -687,7 +687,7 @@ Partial Friend Module CacheModule
             IsFinal = LongIO.fzg()
         End Sub
 
-        Friend Function TryReadBlock(pos As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
+        Friend Overrides Function TryReadBlock(pos As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
             mj = AppInfo.dri
             If pos < 0 Then
                 Return False
@@ -708,7 +708,7 @@ Partial Friend Module CacheModule
             Return False
         End Function
 
-        Friend Function TryReadBlock(vol As String, sector As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
+        Friend Overloads Function TryReadBlock(vol As String, sector As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
             mj = AppInfo.dri
             If sector < 0 Then
                 Return False
@@ -753,7 +753,7 @@ Partial Friend Module CacheModule
         ''' <summary>
         ''' Assignments are ignored, so the kind is always Group.
         ''' </summary>
-        Friend Overrides Property Kind() As AppInfo.NodeKind3
+        Friend Overrides Property DeviceKind() As AppInfo.NodeKind3
             Get
                 Return AppInfo.NodeKind3.Group
             End Get
@@ -781,7 +781,7 @@ Partial Friend Module CacheModule
         End Sub
 
         ' First the Health state of this raid then ,Accumulate the state of the raid group
-        Friend Overrides ReadOnly Property __n650e19854cbad4739433adb2() As AppInfo.NodeKind
+        Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
             Get
                 Dim _count_of_fail As Integer = 0
                 Dim _occur_of_warning As Boolean = False
@@ -874,7 +874,7 @@ Partial Friend Module CacheModule
             _byteCount = LongIO.fyw()
         End Sub
 
-        Friend Overrides ReadOnly Property __n650e19854cbad4739433adb2() As AppInfo.NodeKind
+        Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
             Get
                 Return AppInfo.NodeKind.Unknow
             End Get
@@ -900,7 +900,7 @@ Partial Friend Module CacheModule
             Return _byteCount
         End Function
 
-        Friend Overrides ReadOnly Property __n6c9a12fffae6674a0a7c8b0c() As Long
+        Friend Overrides ReadOnly Property Capacity() As Long
             Get
                 Dim _capacity = 0L
                 If Children.Count <= 1 Then
@@ -927,7 +927,7 @@ Partial Friend Module CacheModule
             End Get
         End Property
 
-        Friend Overrides Function BuildSequence() As String
+        Friend Overrides Function DescribeLayout() As String
             Diagnostics.Trace.Assert(GetMode() = PlacementMode.Near)
 
             Dim _layout = String.Empty
@@ -1023,7 +1023,7 @@ Partial Friend Module CacheModule
 
         End Function
 
-        Friend Overrides Function DescribeOffset(pos As Long, mj As AppInfo.SectorBuffer) As String
+        Friend Overrides Function DescribeAt(pos As Long, mj As AppInfo.SectorBuffer) As String
             ' A non-empty description from dzu takes precedence over the mapped copies.
             If dzu(pos) <> String.Empty Then
                 Return dzu(pos)

@@ -123,6 +123,8 @@ Partial Friend NotInheritable Class MainForm2
 		'LargeIcons
 		'
 		Me.LargeIcons.ImageStream = CType(resources.GetObject(StringTable.GetString(-1732831565)), System.Windows.Forms.ImageListStreamer)
+		' Without the art in the resources the list gets blank images, so the key names below have a place.
+		If Me.LargeIcons.Images.Count = 0 Then Me.LargeIcons.Images.AddStrip(New System.Drawing.Bitmap(12 * Me.LargeIcons.ImageSize.Width, Me.LargeIcons.ImageSize.Height))
 		Me.LargeIcons.TransparentColor = System.Drawing.Color.Magenta
 		Me.LargeIcons.Images.SetKeyName(0, StringTable.GetString(-1732831601))
 		Me.LargeIcons.Images.SetKeyName(1, StringTable.GetString(-1732831494))
@@ -140,6 +142,7 @@ Partial Friend NotInheritable Class MainForm2
 		'SmallIcons
 		'
 		Me.SmallIcons.ImageStream = CType(resources.GetObject(StringTable.GetString(-1732831360)), System.Windows.Forms.ImageListStreamer)
+		If Me.SmallIcons.Images.Count = 0 Then Me.SmallIcons.Images.AddStrip(New System.Drawing.Bitmap(3 * Me.SmallIcons.ImageSize.Width, Me.SmallIcons.ImageSize.Height))
 		Me.SmallIcons.TransparentColor = System.Drawing.Color.Magenta
 		Me.SmallIcons.Images.SetKeyName(0, StringTable.GetString(-1732831270))
 		Me.SmallIcons.Images.SetKeyName(1, StringTable.GetString(-1732831289))
@@ -331,7 +334,8 @@ Partial Friend NotInheritable Class MainForm2
 		'OpenFilesDialog
 		'
 		Me.OpenFilesDialog.AddExtension = False
-		Me.OpenFilesDialog.Filter = StringTable.GetString(-1732832371)
+		' The hidden filter text holds no "|" pattern, which the Filter setter requires: each gets "all files".
+		Me.OpenFilesDialog.Filter = StringTable.GetString(-1732832371) & "|*.*"
 		Me.OpenFilesDialog.FilterIndex = 2
 		Me.OpenFilesDialog.Multiselect = True
 		Me.OpenFilesDialog.ReadOnlyChecked = True
@@ -341,20 +345,20 @@ Partial Friend NotInheritable Class MainForm2
 		'SaveFileDialog
 		'
 		Me.SaveFileDialog.DefaultExt = StringTable.GetString(-1732833258)
-		Me.SaveFileDialog.Filter = StringTable.GetString(-1732833268)
+		Me.SaveFileDialog.Filter = StringTable.GetString(-1732833268) & "|*.*"
 		Me.SaveFileDialog.FilterIndex = 0
 		Me.SaveFileDialog.RestoreDirectory = True
 		'
 		'ExportFileDialog
 		'
 		Me.ExportFileDialog.AddExtension = False
-		Me.ExportFileDialog.Filter = StringTable.GetString(-1732833182)
+		Me.ExportFileDialog.Filter = StringTable.GetString(-1732833182) & "|*.*"
 		Me.ExportFileDialog.RestoreDirectory = True
 		Me.ExportFileDialog.Title = StringTable.GetString(-1732833208)
 		'
 		'ImportFileDialog
 		'
-		Me.ImportFileDialog.Filter = StringTable.GetString(-1732833101)
+		Me.ImportFileDialog.Filter = StringTable.GetString(-1732833101) & "|*.*"
 		Me.ImportFileDialog.Title = StringTable.GetString(-1732833131)
 		'
 		'ViewTabs

@@ -1,6 +1,22 @@
 Partial Friend NotInheritable Class MergedDictionary(Of T0, T1)
 	Implements IEnumerable(Of KeyValuePair(Of T0, T1))
 
+    ''' <summary>The merged dictionaries, enumerated one after another.</summary>
+    Private ReadOnly parts As New List(Of Dictionary(Of T0, T1))
+
+    ''' <summary>Adds to the last dictionary, making one if there is none.</summary>
+    Friend Sub Add(ByVal key As T0, ByVal value As T1)
+        If parts.Count = 0 Then parts.Add(New Dictionary(Of T0, T1))
+        parts(parts.Count - 1).Add(key, value)
+    End Sub
+
+    Friend Function GetEnumerator() As IEnumerator(Of KeyValuePair(Of T0, T1)) Implements IEnumerable(Of KeyValuePair(Of T0, T1)).GetEnumerator
+        Return New Enumerator2(parts)
+    End Function
+
+    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return GetEnumerator()
+    End Function
 
     ''' Класс для последовательного перечисления элементов вложенных коллекций. Реализует IEnumerator.
     Friend Class Enumerator2

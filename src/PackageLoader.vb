@@ -522,19 +522,19 @@ NextSector:
                 If (TypeOf composite.Children(n) Is CacheModule.OffsetSegment) Then
 
                     [single] = composite.Children(n)
-                    Call DebugLog.WriteFormatted(StringTable.GetString(-1732837117), n, [single].StartOffset(), AppState.FormatSize([single].Size()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    Call DebugLog.WriteFormatted(StringTable.GetString(-1732837117), n, [single].StartOffset(), AppState.FormatSize([single].GetSize()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 ElseIf (TypeOf composite.Children(n) Is CacheModule.NamedReadPlan) Then
 
                     stripedPlan = composite.Children(n)
-                    Call DebugLog.WriteFormatted(StringTable.GetString(-1732837034), n, stripedPlan.Children.Count, AppState.FormatSize(stripedPlan.Size()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    Call DebugLog.WriteFormatted(StringTable.GetString(-1732837034), n, stripedPlan.Children.Count, AppState.FormatSize(stripedPlan.GetSize()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     For m = 0 To stripedPlan.Children.Count - 1
                         stripeSegment = stripedPlan.Children(m)
-                        Call DebugLog.WriteFormatted(StringTable.GetString(-1732836949), m, stripeSegment.StartOffset(), AppState.FormatSize(stripeSegment.Size()), stripeSegment.Children(0).GetName(), stripeSegment.Children(0).ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        Call DebugLog.WriteFormatted(StringTable.GetString(-1732836949), m, stripeSegment.StartOffset(), AppState.FormatSize(stripeSegment.GetSize()), stripeSegment.Children(0).GetName(), stripeSegment.Children(0).ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                         stripeSegment = stripeSegment.Children(0)
-                        Call DebugLog.WriteFormatted(StringTable.GetString(-1732836872), m, stripeSegment.StartOffset(), AppState.FormatSize(stripeSegment.Size()), stripeSegment.Children(0).GetName(), stripeSegment.Children(0).ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        Call DebugLog.WriteFormatted(StringTable.GetString(-1732836872), m, stripeSegment.StartOffset(), AppState.FormatSize(stripeSegment.GetSize()), stripeSegment.Children(0).GetName(), stripeSegment.Children(0).ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     Next
 
@@ -569,7 +569,7 @@ NextSector:
         If (tokens.Count < start + 2) Then Return False
         If (tokens(start + 1) <> StringTable.GetString(-1732833787)) Then Return False
 
-        name = tokens(0)
+        name = tokens(start)
         body = New List(Of String)
         Dim position As Integer = start + 2, depth As Integer = 0
 
@@ -626,7 +626,7 @@ NextSector:
         If (_guiFiles.ContainsKey(volumeId)) Then
 
             Dim segment As CacheModule.OffsetSegment = New CacheModule.OffsetSegment(peStart, peCount * extentSize, _guiFiles.Item(volumeId), StringTable.GetString(-1732833619))
-            Call DebugLog.WriteFormatted(StringTable.GetString(-1732833633), peCount, extentSize, AppState.FormatSize(segment.Size()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Call DebugLog.WriteFormatted(StringTable.GetString(-1732833633), peCount, extentSize, AppState.FormatSize(segment.GetSize()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return segment
         End If
         Return Nothing

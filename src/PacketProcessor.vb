@@ -799,7 +799,7 @@ Throw New Exception()
         End Function
 
         Friend Function ReadPayload() As Byte()
-            Dim flag As Boolean
+            Dim flag As AppInfo.SectorBuffer = Nothing
             ' AllocSize counts 512-byte units, so 8 reads 4096 bytes at GetTimestamp's position.
             ' CInt throws OverflowException once AllocSize reaches 4194304.
             Return GlobalState.ActiveHost.dzw(GetTimestamp(), 0, CInt(GetPosition() * 512), flag)

@@ -8,6 +8,11 @@ Partial Public Module Persistence
         Friend Weight As Int64
         Friend Items As New List(Of Integer)
 
+        ''' <summary>The category of a saved search, stored as its number.</summary>
+        Friend Enum Kind
+            None = 0
+        End Enum
+
         Friend Function Serialize() As String
             Dim builder As New StringBuilder
 

@@ -54,8 +54,28 @@ Partial Friend Module SettingsStore
 
         End Try
     End Sub
+    ' A change to report: the store is marked changed and the message goes to the debug log.
     Friend Sub Notify(ByVal message As String)
-        Dispatcher.bhf().btb(Dispatcher.bhg(), Nothing, New Object(0) {message})
+        SyncLock _syncRoot
+            _changed = True
+        End SyncLock
+        DebugLog.WriteLine(message)
+    End Sub
+    ' Each scope has its own file in the user's application data folder. A missing or unreadable
+    ' file leaves its scope empty; values can be set and read once this has run.
+    Friend Sub Load()
+        SyncLock _syncRoot
+            Dim folder As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), My.Application.Info.AssemblyName)
+            IO.Directory.CreateDirectory(folder)
+            _firstPath = IO.Path.Combine(folder, SettingsScope.Nome.ToString().ToLower() & ".dat")
+            _secondPath = IO.Path.Combine(folder, SettingsScope.Verso.ToString().ToLower() & ".dat")
+            _stores(SettingsScope.Nome) = New SortedList
+            _stores(SettingsScope.Verso) = New SortedList
+            If IO.File.Exists(_firstPath) Then LoadStore(SettingsScope.Nome, _firstPath)
+            If IO.File.Exists(_secondPath) Then LoadStore(SettingsScope.Verso, _secondPath)
+            _changed = False
+            _loaded = True
+        End SyncLock
     End Sub
     Private Sub SaveStore(ByVal scope As SettingsScope, ByVal path As String)
         Try

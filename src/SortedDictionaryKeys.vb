@@ -28,7 +28,7 @@ Module SortedDictionaryKeys
             End Get
         End Property
 
-        Friend Function MoveNext() As Boolean Implements IEnumerator(Of DictionaryKey).MoveNext
+        Friend Function MoveNext() As Boolean
             Me.index = Me.index + 1
             ' Index keeps rising past the end, so Current keeps throwing until Reset.
             Return Me.index <= UBound(Me.keyArray)
@@ -38,7 +38,7 @@ Module SortedDictionaryKeys
             Return Me.MoveNext()
         End Function
 
-        Friend Sub Reset() Implements IEnumerator(Of DictionaryKey).Reset
+        Friend Sub Reset()
             Me.index = -1
             ' On an empty dictionary this gives an empty array with UBound -1, so the first
             ' MoveNext returns False.
@@ -67,6 +67,10 @@ Module SortedDictionaryKeys
         Private keyArray() As DictionaryKey
         Private index As Integer = -1
         Private disposed As Boolean = False
+    End Class
+
+    ''' <summary>A key of the sorted dictionary; the order comes from the dictionary's comparer.</summary>
+    Friend NotInheritable Class DictionaryKey
     End Class
 
 End Module

@@ -37,10 +37,10 @@ Partial Friend Module TextExtractor
                 Return s.ToString
             Dim idxLocOfPlcfTxt As Integer = CInt(wordTextHere._directoryOffset)
 
-            ' Entries whose first byte is 1 are skipped. The next byte is taken as their length,
-            ' so each step moves 2 + that byte.
+            ' Entries whose first byte is 1 are skipped. The next two bytes are their length,
+            ' so each step moves 3 + that length.
             Do While idxLocOfPlcfTxt < wTbleStrmBytes.Length AndAlso wTbleStrmBytes(idxLocOfPlcfTxt) = 1
-                idxLocOfPlcfTxt += 2 + wTbleStrmBytes(idxLocOfPlcfTxt)
+                idxLocOfPlcfTxt += 3 + BitConverter.ToInt16(wTbleStrmBytes, idxLocOfPlcfTxt + 1)
             Loop
             ' At least one type byte plus the 4-byte length must remain.
             If idxLocOfPlcfTxt > wTbleStrmBytes.Length - 5 Then _
@@ -72,19 +72,21 @@ Partial Friend Module TextExtractor
                     + (lcb + 1) * 4 + i * 8
                 ' The file offset starts 2 bytes into each 8-byte descriptor.
                 lfc = BitConverter.ToUInt32(wTbleStrmBytes, fcrLoc + 2)
-                ' Bit 30 marks 8-bit text, decoded as code page 1252. Without it the bytes are
-                ' read as UTF-16.
+                ' Bit 30 marks 8-bit text, decoded as code page 1252, at half the offset. Without
+                ' it the bytes are read as UTF-16, two for each CP.
                 Dim bIsCompressed As Boolean = (lfc And &H40000000UI) = &H40000000UI
                 ' Descriptors with bit 31 set are skipped, so the masked offset below always fits
                 ' a non-negative Integer.
                 If (lfc And &H80000000UI) <> 0UI Then _
                     Continue For
                 Dim iOffsetFc As Integer = CInt(lfc And &HBFFFFFFFUI)
+                If bIsCompressed Then iOffsetFc \= 2
 
-                ' The CP difference is used directly as the byte count. Only sizes from 1 byte to
+                ' The CP difference is the byte count of 8-bit text. Only sizes from 1 byte to
                 ' just under 10 MiB that fit inside the document stream from the offset are
                 ' copied.
                 Dim bytSiz As Long = CLng(iFoffFinish) - CLng(iFoffStart)
+                If Not bIsCompressed Then bytSiz *= 2
                 If bytSiz > 0 And bytSiz < 1024 * 1024 * 10 AndAlso _
                     wDocStrmBytes IsNot Nothing AndAlso bytSiz <= CLng(wDocStrmBytes.Length) - iOffsetFc Then
                     Dim txtBytes(CInt(bytSiz) - 1) As Byte

@@ -20,41 +20,36 @@ Friend MustInherit Class UfsVolume
     End Sub
 #End Region
 
+    ''' <summary>Before the first sector: nothing is pending, each superblock found queues its groups.</summary>
     Friend Overrides Sub ReportVolume()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "9hcZN(`=52", args)
     End Sub
 
+    ''' <summary>After the scan: the groups queued were all read, nothing is left to do.</summary>
     Friend Overrides Sub ReportHeader()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "nn0!c(`=52", args)
     End Sub
 
+    ''' <summary>After the last sector: the files found under this driver's root go to the debug log.</summary>
     Friend Overrides Sub ReportGeometry()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "QIR#u(`=52", args)
+        If Not GlobalState.TypeHandlers.ContainsKey(alo()) Then Return
+        Dim count As Integer = 0
+        SyncItem(count, GlobalState.TypeHandlers(alo()))
+        DebugLog.WriteLine(alo().ToString() & " " & count.ToString())
     End Sub
 
 #Region "Syncronization"
     ''' <summary>
-    ''' The value makes a round trip through args(1). Whatever sits there after the dispatched call
-    ''' is written back to value in Finally, even when the call throws.
+    ''' Adds the files in item and in the folders below it to value; True when item holds any.
     ''' </summary>
     Private Function SyncItem(ByRef value As Integer, ByVal item As ak.ExplorerItem) As Boolean
-        Dim args As Object() = New Object(2) {}
-        args(0) = Me
-        args(1) = value
-        args(2) = item
-        Dim invoker As HostInvoker = Dispatcher.bhf()
-        Dim stream As System.IO.Stream = Dispatcher.bhg()
-        Try
-            Return CBool(invoker.bwy(stream, "?n<BA(`=52", args))
-        Finally
-            value = CInt(args(1))
-        End Try
+        Dim before As Integer = value
+        For Each entry As CacheKey In item.GetMatches()
+            If TypeOf entry Is ak.ExplorerItem Then
+                SyncItem(value, DirectCast(entry, ak.ExplorerItem))
+            Else
+                value += 1
+            End If
+        Next
+        Return value > before
     End Function
 #End Region
 
@@ -158,7 +153,7 @@ Friend MustInherit Class UfsVolume
 #End Region
 
             Dim partitionSectorBuff As AppInfo.SectorBuffer = AppInfo.dri
-            GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(offset + labelOffset, partitionSectorBuff)
+            GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(labelOffset, partitionSectorBuff)
             AppState.esd(partitionSectorBuff.dsj, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
 
 #Region "Is this a group header?"
@@ -255,16 +250,13 @@ Friend MustInherit Class UfsVolume
         End Get
     End Property
 
+    ''' <summary>Reset: the overlays are refilled for every candidate, so nothing is kept between scans.</summary>
     Protected Overrides Sub ReportLabel()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "f,YqT(`=52", args)
     End Sub
 
+    ''' <summary>Lets the scan read the group positions just queued, lowest first.</summary>
     Private Sub CommitBlocks()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Dispatcher.bhf().btb(Dispatcher.bhg(), "G7Pc;(`=52", args)
+        BlockWriter.Finish()
     End Sub
 
 #Region "UFS"
@@ -696,13 +688,45 @@ Friend MustInherit Class UfsVolume
             End Get
         End Property
 
+        ''' <summary>
+        ''' The record's blocks into descriptor, in file order: the 12 direct slots, then the single,
+        ''' double and triple indirect blocks. A slot counts fragments from the partition start at
+        ''' position and names one whole block; the first empty slot ends the list.
+        ''' </summary>
         Friend Overrides Sub ProcessSector(ByVal descriptor As SectorDescriptor, ByVal position As Long)
-            Dim args As Object() = New Object(2) {}
-            args(0) = Me
-            args(1) = descriptor
-            args(2) = position
-            Dispatcher.bhf().btb(Dispatcher.bhg(), """^2ui(`=52", args)
+            Dim remaining As Long = (TotalSize + descriptor.Geometry.TotalBlocks * 512 - 1) \ (descriptor.Geometry.TotalBlocks * 512)
+            For i As Integer = 0 To CInt(SlotCount - 1)
+                If Not AddBlocks(descriptor, position, GetPrimarySlot(i), 0, remaining) Then Return
+            Next
+            For level As Integer = 1 To 3
+                If Not AddBlocks(descriptor, position, GetSecondarySlot(level - 1), level, remaining) Then Return
+            Next
         End Sub
+
+        ''' <summary>
+        ''' Adds a block (level 0) or the blocks an indirect block of this level names, while the
+        ''' file has blocks left. False once the list ends.
+        ''' </summary>
+        Private Function AddBlocks(ByVal descriptor As SectorDescriptor, ByVal position As Long, ByVal block As Long, ByVal level As Integer, ByRef remaining As Long) As Boolean
+            If remaining <= 0 OrElse block = 0 Then Return False
+            Dim blockSectors As Long = descriptor.Geometry.TotalBlocks
+            Dim sector As Long = position + block * descriptor.Geometry.ChunkBlocks
+            If level = 0 Then
+                remaining -= 1
+                Dim runs As List(Of Long()) = descriptor.Runs
+                If runs.Count > 0 AndAlso runs(runs.Count - 1)(0) + runs(runs.Count - 1)(1) = sector Then
+                    runs(runs.Count - 1)(1) += blockSectors
+                Else
+                    descriptor.AddRun(sector, blockSectors)
+                End If
+                Return True
+            End If
+            Dim slots As Byte() = GlobalState.ActiveHost.dzw(sector, 0, CInt(blockSectors * 512), Nothing)
+            For i As Integer = 0 To slots.Length \ 4 - 1
+                If Not AddBlocks(descriptor, position, SwapUInt32(BitConverter.ToUInt32(slots, i * 4)), level - 1, remaining) Then Return False
+            Next
+            Return True
+        End Function
     End Class
 #End Region
 #End Region

@@ -9,6 +9,8 @@ End Structure
 Friend Interface ITreeBinder
     Sub BindNode(node As TreeNode)
     Sub FillListView(view As ListView, items As List(Of ListHelpers.ItemView))
+    Sub FillListView2(view As ListView, items As List(Of ListHelpers.ItemView))
+    ReadOnly Property IsFolder() As Boolean
 
     Function GetChildren() As List(Of ITreeBinder)
     Function Clone() As ITreeBinder

@@ -1,0 +1,167 @@
+''' <summary>
+''' Objects found by type: what the drivers report (djg) and the files ItemFinder finds by their
+''' signature at the start of a sector. Each type has a folder (id -type) that
+''' GlobalState.QueueRecoverableItems puts under the RAW root at the end of the scan.
+''' </summary>
+Friend Module FileDiagnostics
+
+    ''' <summary>The data of a FAT file: its first cluster.</summary>
+    Friend Class StreamSource
+        Inherits di.SectorRequest
+        Friend djm As Long
+
+        Public Sub New(ByVal cluster As Long)
+            djm = cluster
+        End Sub
+    End Class
+
+    ''' <summary>Forgets the types found in the last scan.</summary>
+    Friend Sub djh()
+        For Each record As FileEnums.TypeRecord In FileEnums.coh
+            record.crk = False
+        Next
+    End Sub
+
+    ''' <summary>A driver reports an object of this type at this sector.</summary>
+    Friend Sub djg(ByVal type As FileEnums.FileType, ByVal sector As Long)
+        If GlobalState.Finder IsNot Nothing Then GlobalState.Finder.AddObject(type, sector, 512)
+    End Sub
+
+    Friend Sub ReportObject(ByVal type As FileEnums.FileType, ByVal sector As Long)
+        djg(type, sector)
+    End Sub
+
+    ''' <summary>The RAW driver: files found by signature; their keys carry FsType.LargeFile.</summary>
+    Friend NotInheritable Class ItemFinder
+        Inherits FileSystemDefs.ChangeNotifier
+
+        Private Const MaxObjectBytes As Long = 104857600
+
+        Public Sub New()
+            alp(FileSystemDefs.FsType.RAW)
+        End Sub
+
+        Friend Overrides Sub Reset()
+            MyBase.Reset()
+            __n975fefb16f0941d219ea461e(0)
+        End Sub
+
+        Friend Sub AddObject(ByVal type As FileEnums.FileType, ByVal sector As Long, ByVal size As Long)
+            Dim key As New CacheKey(FileSystemDefs.FsType.LargeFile)
+            key.cvg = New di.SectorRequest(sector)
+            key.__nd3cd318ea496829e2944e0bf(sector.ToString() & "." & type.ToString().ToLower())
+            key.__n42e9704823703ced61c2f33b(size)
+            key.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(-CInt(type)))
+            For Each record As FileEnums.TypeRecord In FileEnums.coh
+                If record.crm = type Then record.crk = True
+            Next
+            If type <> FileEnums.FileType.AnyObject Then FsRegistry.edu(FileSystemDefs.FsType.RAW)
+        End Sub
+
+        Friend Overrides Sub OnSectorRead(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
+            Dim data As Byte() = sector.Data
+            Dim type As FileEnums.FileType
+            If data(0) = &H89 AndAlso data(1) = &H50 AndAlso data(2) = &H4E AndAlso data(3) = &H47 AndAlso data(4) = &HD AndAlso data(5) = &HA AndAlso data(6) = &H1A AndAlso data(7) = &HA Then
+                type = FileEnums.FileType.Png
+            ElseIf data(0) = &HFF AndAlso data(1) = &HD8 AndAlso data(2) = &HFF Then
+                type = FileEnums.FileType.Jpg
+            ElseIf data(0) = &H42 AndAlso data(1) = &H4D AndAlso BitConverter.ToUInt32(data, 6) = 0 Then
+                type = FileEnums.FileType.Bmp
+            ElseIf (data(0) = &H49 AndAlso data(1) = &H49 AndAlso data(2) = 42 AndAlso data(3) = 0) OrElse (data(0) = &H4D AndAlso data(1) = &H4D AndAlso data(2) = 0 AndAlso data(3) = 42) Then
+                type = FileEnums.FileType.Tif
+            Else
+                Return
+            End If
+            Dim source As New PreviewWriter.IRandomAccessSource
+            Dim reach As Long = Math.Min(MaxObjectBytes, (GlobalState.ActiveHost.GetBlockCount() - sectorNumber) * 512)
+            source.AddRun(0, reach, sectorNumber * 512, reach, PreviewWriter.RunKind.Any, 0)
+            Dim size As Long = -1
+            Select Case type
+                Case FileEnums.FileType.Png
+                    size = PngSize(source, reach)
+                Case FileEnums.FileType.Jpg
+                    size = JpegSize(source, reach)
+                Case FileEnums.FileType.Bmp
+                    size = BitConverter.ToUInt32(data, 2)
+                    If size < 26 OrElse size > reach OrElse BitConverter.ToUInt32(data, 10) >= size Then size = -1
+                Case FileEnums.FileType.Tif
+                    Dim dataEnd As Long
+                    If TiffParser.ParseFile(source, -1, dataEnd) = AppState.ParseResult.noE Then size = dataEnd
+            End Select
+            If size > 0 Then AddObject(type, sectorNumber, size)
+        End Sub
+
+        ''' <summary>Walks the chunks up to IEND; -1 when they do not hold together.</summary>
+        Private Shared Function PngSize(ByVal source As PreviewWriter.IRandomAccessSource, ByVal reach As Long) As Long
+            Dim position As Long = 8
+            Dim head(7) As Byte
+            While position + 12 <= reach
+                If Not source.ewy(position, 8, head, 0) Then Return -1
+                Dim length As Long = CLng(head(0)) << 24 Or CLng(head(1)) << 16 Or CLng(head(2)) << 8 Or head(3)
+                For i As Integer = 4 To 7
+                    If Not Char.IsLetter(ChrW(head(i))) Then Return -1
+                Next
+                position += 12 + length
+                If head(4) = &H49 AndAlso head(5) = &H45 AndAlso head(6) = &H4E AndAlso head(7) = &H44 Then
+                    If position > reach Then Return -1
+                    Return position
+                End If
+            End While
+            Return -1
+        End Function
+
+        ''' <summary>Walks the segments, then the scan data up to the end marker FF D9.</summary>
+        Private Shared Function JpegSize(ByVal source As PreviewWriter.IRandomAccessSource, ByVal reach As Long) As Long
+            Dim position As Long = 2
+            Dim head(3) As Byte
+            Do
+                If position + 4 > reach OrElse Not source.ewy(position, 4, head, 0) Then Return -1
+                If head(0) <> &HFF Then Return -1
+                Dim length As Long = CLng(head(2)) << 8 Or head(3)
+                If head(1) = &HD9 Then Return position + 2
+                If length < 2 Then Return -1
+                position += 2 + length
+                If head(1) = &HDA Then Exit Do
+            Loop
+            Dim buffer(65535) As Byte
+            Dim previous As Byte = 0
+            While position < reach
+                Dim count As Integer = CInt(Math.Min(buffer.Length, reach - position))
+                If Not source.ewy(position, count, buffer, 0) Then Return -1
+                For i As Integer = 0 To count - 1
+                    If previous = &HFF AndAlso buffer(i) = &HD9 Then Return position + i + 1
+                    previous = buffer(i)
+                Next
+                position += count
+            End While
+            Return -1
+        End Function
+    End Class
+End Module
+
+''' <summary>The types of objects found, and one record per type for the RAW tree.</summary>
+Friend Module FileEnums
+    Friend Enum FileType
+        AnyObject = 1
+        Png
+        Jpg
+        Bmp
+        Tif
+    End Enum
+
+    ''' <summary>crm the type, cre the name of its folder, crk whether the scan found one.</summary>
+    Friend Class TypeRecord
+        Friend crk As Boolean
+        Friend crm As FileType
+        Friend cre As String
+
+        Public Sub New(ByVal type As FileType)
+            crm = type
+            cre = type.ToString()
+        End Sub
+    End Class
+
+    Friend coh As New List(Of TypeRecord) From {
+        New TypeRecord(FileType.AnyObject), New TypeRecord(FileType.Png), New TypeRecord(FileType.Jpg),
+        New TypeRecord(FileType.Bmp), New TypeRecord(FileType.Tif)}
+End Module

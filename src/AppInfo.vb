@@ -606,6 +606,9 @@ Partial Friend Module AppInfo
         If lv IsNot Nothing AndAlso lv.LargeImageList IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.LargeImageList.Images.Count Then
             item.ImageIndex = CInt(disk.GetNodeKind())
         End If
+        If lv IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.Groups.Count Then
+            item.Group = lv.Groups(CInt(disk.GetNodeKind()))
+        End If
         Return item
     End Function
 

@@ -268,13 +268,17 @@ Friend Class SectorCache
         Return best
     End Function
 
-    ''' <summary>The lowest value seen at least half as often as the most frequent one.</summary>
+    ''' <summary>
+    ''' The lowest value other than the most frequent one seen at least half as often as it (the
+    ''' most frequent one when there is none): the other FAT copy, whichever of the two leads.
+    ''' </summary>
     Friend Function Lowest(ByRef count As Long) As Long
         Dim peak As Long
-        Dim best As Long = Highest(peak)
+        Dim top As Long = Highest(peak)
+        Dim best As Long = top
         count = peak
         For Each pair In _counts
-            If pair.Value * 2 >= peak AndAlso pair.Key < best Then
+            If pair.Value * 2 >= peak AndAlso pair.Key <> top AndAlso (best = top OrElse pair.Key < best) Then
                 best = pair.Key
                 count = pair.Value
             End If

@@ -200,12 +200,33 @@ Friend Module FsRegistry
 End Module
 
 ''' <summary>
-''' A long action of the window (a search, a list build): Start/Begin, the loop asks
-''' IsCancelled, Finish ends it. Closing the program cancels it.
+''' A long action of the window (a search, a list build, a save): Start/Begin, the loop asks
+''' IsCancelled (and pumps events), Finish ends it. A cancellable action shows a small window
+''' titled title whose Cancel button cancels it; closing the program cancels it too.
 ''' </summary>
 Friend Module ActionScope
+    Private _cancelled As Boolean
+    Private _window As Form
+
     Friend Sub Start(ByVal title As String, ByVal modal As Boolean, ByVal cancellable As Boolean, ByVal owner As Object)
         Cursor.Current = Cursors.WaitCursor
+        CloseWindow()
+        _cancelled = False
+        If Not cancellable Then Return
+        _window = New Form With {.Text = title, .FormBorderStyle = FormBorderStyle.FixedToolWindow, .ControlBox = False,
+            .ShowInTaskbar = False, .StartPosition = FormStartPosition.CenterScreen, .ClientSize = New Size(240, 40)}
+        Dim cancel As New Button With {.Text = "Cancel", .Dock = DockStyle.Fill}
+        AddHandler cancel.Click, Sub() _cancelled = True
+        _window.Controls.Add(cancel)
+        _window.Show(TryCast(owner, IWin32Window))
+        Application.DoEvents()
+    End Sub
+
+    Private Sub CloseWindow()
+        If _window Is Nothing Then Return
+        _window.Close()
+        _window.Dispose()
+        _window = Nothing
     End Sub
 
     Friend Sub Begin(ByVal title As String, ByVal modal As Boolean, ByVal cancellable As Boolean, ByVal owner As Object)
@@ -213,7 +234,7 @@ Friend Module ActionScope
     End Sub
 
     Friend Function IsCancelled() As Boolean
-        Return AppState.IsShuttingDown
+        Return _cancelled OrElse AppState.IsShuttingDown
     End Function
 
     Friend Function WasCancelled() As Boolean
@@ -229,6 +250,7 @@ Friend Module ActionScope
     End Function
 
     Friend Sub Finish()
+        CloseWindow()
         Cursor.Current = Cursors.Default
     End Sub
 End Module

@@ -1,0 +1,166 @@
+''' <summary>Issue 5: scans of images made here, run as opendisk runs them (TestImages.Scan).</summary>
+Public Class ScanTests
+	Implements IDisposable
+
+	Private ReadOnly hello As Byte() = System.Text.Encoding.ASCII.GetBytes("hello" & vbLf)
+	Private ReadOnly gone As Byte() = System.Text.Encoding.ASCII.GetBytes("gone" & vbLf)
+	Private ReadOnly big As Byte() = TestImages.Bytes(3000)
+
+	''' <summary>An image file whose sectors BadFrom..BadTo-1 cannot be read, and which pauses the scan when PauseAt is read.</summary>
+	Private Class TestDisk
+		Inherits AppInfo.SizedFileEntry
+		Friend BadFrom As Long = -1, BadTo As Long = -1, PauseAt As Long = -1
+
+		Friend Sub New(ByVal path As String)
+			MyBase.New(path)
+		End Sub
+
+		Friend Overrides Function TryReadBlock(ByVal sector As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
+			If sector = PauseAt Then AppState.IsPaused = True
+			If sector >= BadFrom AndAlso sector < BadTo Then
+				block = AppInfo.dri
+				Return False
+			End If
+			Return MyBase.TryReadBlock(sector, block)
+		End Function
+	End Class
+
+	Public Sub Dispose() Implements IDisposable.Dispose
+		TestImages.EndScan()
+	End Sub
+
+	<Theory>
+	<InlineData(16)>
+	<InlineData(32)>
+	Public Sub FatVolumeIsFoundWithItsFolderLongNameAndDeletedFile(ByVal bits As Integer)
+		' The long-named file first, so that on FAT16 the folder does not start at cluster 2.
+		Scan(New AppInfo.SizedFileEntry(MakeFat(bits, FileOf("A long file name.bin", big), Folder("DOCS"),
+			FileOf("DOCS/HELLO.TXT", hello), FileOf("GONE.TXT", gone, True))))
+
+		' Token effects: 8.3 names are joined with the "." token, a deleted entry's first letter
+		' is a token, and a folder's own "." entry is not told apart (its name is compared with the
+		' token) so it renames the folder "." (its files stay in it).
+		Dim dot As String = StringTable.djw(-1732819553)
+		Dim goneName As String = StringTable.djw(-1732792126) & "ONE" & dot & "TXT"
+		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
+		Assert.Equal(New String() {".", "A long file name.bin", goneName}.OrderBy(Function(n) n, StringComparer.Ordinal), Names(root))
+		Assert.Equal(New String() {"HELLO" & dot & "TXT"}, Names(Find(root, ".")))
+		Assert.Equal(6L, Find(root, ".", "HELLO" & dot & "TXT").__n2794b6b2e70cb33251b61e30)
+
+		Dim longName As CacheKey = Find(root, "A long file name.bin")
+		Assert.Equal(3000L, longName.__n2794b6b2e70cb33251b61e30)
+		Assert.False(longName.__n0233ea7fa203b516e3f7274e)
+		Assert.Equal(big, ReadBack(longName))
+
+		Dim deleted As CacheKey = Find(root, goneName)
+		Assert.True(deleted.__n0233ea7fa203b516e3f7274e)
+		Assert.Equal(gone, ReadBack(deleted))
+		Assert.Equal(3L, FsRegistry.CountOf(FileSystemDefs.FsType.FAT))
+	End Sub
+
+	<Fact>
+	Public Sub Fat16FolderOverTwoClustersKeepsItsFilesWhenTheFirstFatCopyLeads()
+		' 78 links of CHAIN.BIN let the FAT be rebuilt; MANY needs two 2 KiB clusters.
+		Dim chain As Byte() = TestImages.Bytes(160000, 3)
+		Dim entries As New List(Of Entry) From {FileOf("CHAIN.BIN", chain), Folder("MANY")}
+		For n = 1 To 70
+			entries.Add(FileOf("MANY/F" & n & ".TXT", hello))
+		Next
+		Dim img As String = MakeFat(16, entries.ToArray())
+		' A damaged link in the second FAT copy (after the reserved sectors and the first copy)
+		' leaves the first copy with the most votes.
+		Using fs As New FileStream(img, FileMode.Open)
+			Dim boot(511) As Byte
+			fs.Read(boot, 0, 512)
+			fs.Position = (BitConverter.ToUInt16(boot, 14) + BitConverter.ToUInt16(boot, 22)) * 512L + 10 * 2
+			fs.Write(New Byte(1) {}, 0, 2)
+		End Using
+		Scan(New AppInfo.SizedFileEntry(img))
+
+		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
+		Assert.Equal(70, Names(Find(root, ".")).Length)
+		Assert.Equal(chain, ReadBack(Find(root, "CHAIN" & StringTable.djw(-1732819553) & "BIN")))
+	End Sub
+
+	<Fact>
+	Public Sub HfsVolumeIsFoundWithItsFolderAndFiles()
+		Scan(New AppInfo.SizedFileEntry(MakeHfs(Folder("Docs"), FileOf("Docs/Hello.txt", hello), FileOf("A long file name.bin", big))))
+
+		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.Hfs)
+		Assert.Equal(New String() {"A long file name.bin", "Docs"}, Names(root))
+		Assert.Equal(New String() {"Hello.txt"}, Names(Find(root, "Docs")))
+		Assert.Equal(hello, ReadBack(Find(root, "Docs", "Hello.txt")))
+		Assert.Equal(3000L, Find(root, "A long file name.bin").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(big, ReadBack(Find(root, "A long file name.bin")))
+		Assert.Equal(2L, FsRegistry.CountOf(FileSystemDefs.FsType.Hfs))
+	End Sub
+
+	<Fact>
+	Public Sub BigEndianUfsVolumeIsFoundAndAFileBeyondTheDirectBlocksReadsBack()
+		' 70000 bytes need more than the 12 direct 4 KiB blocks: the rest comes from the indirect block.
+		Dim large As Byte() = TestImages.Bytes(70000, 2)
+		Scan(New AppInfo.SizedFileEntry(MakeUfs(Folder("Docs"), FileOf("Docs/Hello.txt", hello), FileOf("A long file name.bin", big), FileOf("large.bin", large))))
+
+		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.UfsBE)
+		Assert.Equal(New String() {"A long file name.bin", "Docs", "large.bin"}, Names(root))
+		Assert.Equal(New String() {"Hello.txt"}, Names(Find(root, "Docs")))
+		Assert.Equal(6L, Find(root, "Docs", "Hello.txt").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(3000L, Find(root, "A long file name.bin").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(large, ReadBack(Find(root, "large.bin")))
+		Assert.Equal(3L, FsRegistry.CountOf(FileSystemDefs.FsType.UfsBE))
+	End Sub
+
+	<Theory>
+	<InlineData(1000, False)>
+	<InlineData(1001, True)>
+	Public Sub MoreThanAThousandFatFilesShowTheEditionNotice(ByVal count As Integer, ByVal shown As Boolean)
+		Dim entries As New List(Of Entry) From {Folder("MANY")}
+		For n = 1 To count
+			entries.Add(FileOf("MANY/F" & n & ".TXT", hello))
+		Next
+		Scan(New AppInfo.SizedFileEntry(MakeFat(16, entries.ToArray())))
+		Assert.Equal(CLng(count), FsRegistry.CountOf(FileSystemDefs.FsType.FAT))
+
+		' No licence here: the edition is the lowest, below what Windows file systems need.
+		Using form As New MainForm2()
+			GetType(MainForm2).GetMethod("checksupport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, Nothing)
+			Assert.Equal(shown, form.InfoLabel.Available)
+			If shown Then Assert.EndsWith(VolumeProbe.GetKindName(DiskKind.Windows).ToUpper(), form.InfoLabel.Text)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub UnreadableSectorsAreCountedAndTheScanGoesOn()
+		Dim disk As New TestDisk(MakeFat(16, FileOf("HELLO.TXT", hello))) With {.BadFrom = 1000, .BadTo = 1100}
+		Scan(disk)
+
+		Assert.Equal(100L, BlockWriter.FailedBlocks)
+		Assert.Equal(100L, GlobalState.ErrorCount)
+		Assert.Equal((disk.Capacity - 100) * 512, GlobalState.BytesRead)
+		Assert.Equal(1.0, GlobalState.Progress)
+		Assert.NotNull(Find(GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT), "HELLO" & StringTable.djw(-1732819553) & "TXT"))
+	End Sub
+
+	<Fact>
+	Public Sub APausedScanDoesNotAdvanceUntilResumed()
+		' The disk pauses the scan (as ToggleButton does) when sector 2000 is read.
+		Scan(New TestDisk(MakeFat(16, FileOf("HELLO.TXT", hello))) With {.PauseAt = 2000}, False)
+		Dim until As Date = Now.AddSeconds(30)
+		While Not BlockWriter.Suspended AndAlso Now < until
+			Threading.Thread.Sleep(10)
+		End While
+		Threading.Thread.Sleep(200)
+		Dim read As Long = GlobalState.BytesRead, progress As Double = GlobalState.Progress
+		Threading.Thread.Sleep(300)
+
+		Assert.True(GlobalState.IsCancelled, "the scan should still be running")
+		Assert.Equal(read, GlobalState.BytesRead)
+		Assert.Equal(progress, GlobalState.Progress)
+		Assert.True(progress < 1.0)
+
+		AppState.IsPaused = False
+		WaitForScan()
+		Assert.Equal(1.0, GlobalState.Progress)
+	End Sub
+
+End Class

@@ -366,14 +366,6 @@ Partial Friend Module AppInfo
             Return String.Empty
         End Function
 
-        Friend Function RenderGrid() As String
-            Return DescribeLayout()
-        End Function
-
-        Friend Function BuildSequence() As String
-            Return DescribeLayout()
-        End Function
-
         Friend Overridable ReadOnly Property Suffix As String
             Get
                 Return _path
@@ -429,14 +421,8 @@ Partial Friend Module AppInfo
             Return String.Empty
         End Function
 
-        ''' <summary>Checks whole sectors from address against buffer; first difference wins.</summary>
+        ''' <summary>Checks sectors from address against buffer (CacheNode does); empty: no difference.</summary>
         Friend Overridable Function WriteBlocks(ByVal address As Long, ByVal buffer() As Byte) As String
-            For index As Long = 0 To (buffer.Length \ 512) - 1
-                Dim block As SectorBuffer = NewSectorBuffer()
-                Array.Copy(buffer, index * 512, block.Data, 0, 512)
-                Dim message As String = DescribeAt(address + index, block)
-                If message <> String.Empty Then Return message
-            Next
             Return String.Empty
         End Function
 
@@ -511,15 +497,8 @@ Partial Friend Module AppInfo
             Open()
         End Sub
 
-        ''' <summary>A disk over an open stream; path names it (a file or a device path).</summary>
-        Friend Sub New(ByVal stream As IO.Stream, ByVal path As String)
-            SetPath(path)
-            Caption = path
-            _stream = stream
-        End Sub
-
         ''' <summary>Opens the file or device at GetPath(); LoadState calls it again.</summary>
-        Protected Overridable Sub Open()
+        Protected Sub Open()
             If GetPath().StartsWith("\\.\") Then
                 _stream = HostDrives.OpenDevice(GetPath())
             Else
@@ -603,10 +582,10 @@ Partial Friend Module AppInfo
         item.SubItems.Add(disk.Summary)
         item.ToolTipText = disk.ToSummary()
         item.Tag = disk
-        If lv IsNot Nothing AndAlso lv.LargeImageList IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.LargeImageList.Images.Count Then
+        If lv.LargeImageList IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.LargeImageList.Images.Count Then
             item.ImageIndex = CInt(disk.GetNodeKind())
         End If
-        If lv IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.Groups.Count Then
+        If CInt(disk.GetNodeKind()) < lv.Groups.Count Then
             item.Group = lv.Groups(CInt(disk.GetNodeKind()))
         End If
         Return item

@@ -75,10 +75,6 @@ Partial Friend Module CacheModule
             Name = StringTable.Lookup(-1732823347) & _chunk.ToString()
         End Sub
 
-        Friend Function ChunkSize() As Long
-            Return _chunk
-        End Function
-
         Friend Overrides ReadOnly Property Capacity As Long
             Get
                 If Children.Count = 0 Then Return 0
@@ -364,7 +360,7 @@ Partial Friend Module CacheModule
     ''' other node.
     ''' </summary>
     Friend Function ParseNode(ByVal node As XmlNode) As AppInfo.Disk
-        If node Is Nothing OrElse node.NodeType <> XmlNodeType.Element Then Return Nothing
+        If node.NodeType <> XmlNodeType.Element Then Return Nothing
         Dim result As CacheNode = Nothing
         Dim name As String = node.Name
 
@@ -524,27 +520,11 @@ Partial Friend Module CacheModule
 
     ''' <summary>Status messages of the scans and the start page's removal notes.</summary>
     Friend NotInheritable Class ListViewHelper
-        Private Shared _lastStatus As String = String.Empty
-
         Private Sub New()
         End Sub
 
-        ''' <summary>The last status shown, for the main window's status line.</summary>
-        Friend Shared ReadOnly Property LastStatus As String
-            Get
-                Return _lastStatus
-            End Get
-        End Property
-
         Friend Shared Sub ShowStatus(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
-            Dim text As String
-            Try
-                text = String.Format(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8)
-            Catch ex As FormatException
-                text = format
-            End Try
-            _lastStatus = text
-            DebugLog.WriteLine(text)
+            DebugLog.WriteFormatted(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, Nothing, Nothing, Nothing)
         End Sub
 
         Friend Shared Sub AddMessage(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
@@ -557,7 +537,7 @@ Partial Friend Module CacheModule
 
         ''' <summary>A notice for something found but not supported.</summary>
         Friend Shared Sub ShowNotice(ByVal text As String)
-            ShowStatus(text)
+            DebugLog.WriteLine(text)
         End Sub
 
         ''' <summary>Notes why an entry leaves the list (the caller removes it).</summary>

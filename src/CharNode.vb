@@ -24,10 +24,6 @@ Partial Friend Module AppInfo
 			If Not HostDrives.GetVolumeExtent(letter, _diskNumber, _startByte, _lengthBytes) Then _diskNumber = -1
 		End Sub
 
-		Protected Overrides Sub Open()
-			_stream = HostDrives.OpenDevice(GetPath())
-		End Sub
-
 		''' <summary>
 		''' The volume's boot sector, read when the letter was opened.
 		''' </summary>

@@ -136,21 +136,16 @@ Module DiskLayout
         End Sub
 
         ''' <summary>
-        ''' One B-tree node. Its descriptor (links, kind, height, record count) must be a leaf's;
-        ''' the record offsets, read backwards from the node's end, must rise from 14. Each record
-        ''' is split into key and data (the data starts on an even offset) and read as an
+        ''' One B-tree node, checked by GetBlocksForSector; only a leaf (kind FF, height 1) is read.
+        ''' Each record is split into key and data (the data starts on an even offset) and read as an
         ''' extents-overflow record (localval: the node holds some) or a catalog record.
         ''' </summary>
         Private Sub ReadInvalidSector(ByVal data As Byte(), ByVal localval As Boolean, ByVal position As Long)
-            If data Is Nothing OrElse data.Length < 512 Then Return
             If data(8) <> &HFF OrElse data(9) <> 1 Then Return
             Dim count As Integer = AppState.SwapUInt16(BitConverter.ToUInt16(data, 10))
-            If count = 0 OrElse 14 + 2 * (count + 1) > data.Length Then Return
             Dim offsets(count) As Integer
             For i As Integer = 0 To count
                 offsets(i) = AppState.SwapUInt16(BitConverter.ToUInt16(data, data.Length - 2 * (i + 1)))
-                If i = 0 AndAlso offsets(i) <> 14 Then Return
-                If i > 0 AndAlso (offsets(i) <= offsets(i - 1) OrElse offsets(i) > data.Length - 2 * (count + 1)) Then Return
             Next
             For i As Integer = 0 To count - 1
                 Dim start As Integer = offsets(i)

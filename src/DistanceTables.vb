@@ -171,6 +171,7 @@ Partial Friend Module DistanceTables
             '----Inits.
             If tablesBuilt Then Exit Sub
 
+            tablesBuilt = True
             AppState.Busy = True
 
 
@@ -198,7 +199,7 @@ Partial Friend Module DistanceTables
                 For sector = 0 To scanLimit
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If GlobalState.ActiveHost.TryReadBlock(sector, buffer) Then
+                    If GlobalState.ActiveHost.TryReadSector(sector, buffer) Then
                         For entry = 0 To 255
                             shortEntries(entry) = _
                                 System.BitConverter.ToUInt16(buffer.Data, (entry * 2))
@@ -331,7 +332,7 @@ Partial Friend Module DistanceTables
 
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If Not GlobalState.ActiveHost.TryReadBlock( _
+                    If Not GlobalState.ActiveHost.TryReadSector( _
                         fatSector, buffer) _
                         Then
                         Continue For
@@ -371,7 +372,6 @@ Partial Friend Module DistanceTables
                 Next
 
                 ResolveChains()
-                tablesBuilt = True
 
                 DebugLog.WriteLine(StringTable.Lookup(-1732790059) _
                     & timer.Elapsed().ToString() _

@@ -21,7 +21,6 @@ Friend MustInherit Class ScanBase
         MyBase.Reset()
         scanComplete = False
         currentVolume = Nothing
-        runOffsets.Clear()
     End Sub
 
     ''' <summary>Whether the record at offset, length bytes long, is an extents record.</summary>
@@ -39,7 +38,7 @@ Friend MustInherit Class ScanBase
     ''' </summary>
     Protected Function GetBlocksForSector(ByVal sect As Long, ByRef isFragmented As Boolean, ByVal offsets As List(Of Long)) As List(Of Byte())
         isFragmented = False
-        If Not scanComplete OrElse currentVolume Is Nothing Then Return Nothing
+        If Not scanComplete Then Return Nothing
         Dim data As Byte() = currentVolume.Data
         If data(8) > 2 AndAlso data(8) <> &HFF Then Return Nothing
         If data(9) > 16 Then Return Nothing
@@ -55,7 +54,7 @@ Friend MustInherit Class ScanBase
             previous = offset
         Next
         offsets.Add(0)
-        Return New List(Of Byte()) From {CType(data.Clone(), Byte())}
+        Return New List(Of Byte()) From {data}
     End Function
 End Class
 
@@ -132,7 +131,7 @@ Friend MustInherit Class DiskBase
             AppState.esd(data, CUInt(i * size), CUInt(tableSize), table)
             If Not table.IsLabelValid Then Continue For
             Dim inode As Long = group * geometry.MinBlocks + i
-            Dim descriptor As New SectorDescriptor(geometry, partitionStart)
+            Dim descriptor As New SectorDescriptor(geometry)
             table.ProcessSector(descriptor, partitionStart)
             Dim item As CacheKey
             If table.IsBootable Then
@@ -224,16 +223,14 @@ End Class
 
 ''' <summary>
 ''' Where a file record's data lies: runs of sectors (AddRun), with the volume's Geometry
-''' (ChunkBlocks sectors a fragment, TotalBlocks a block) and the partition's first sector.
+''' (ChunkBlocks sectors a fragment, TotalBlocks a block).
 ''' </summary>
 Friend Class SectorDescriptor
     Inherits di.SectorRequest
     Friend Geometry As IVolumeGeometry
-    Friend PartitionStart As Long
 
-    Public Sub New(ByVal geometry As IVolumeGeometry, ByVal partitionStart As Long)
+    Public Sub New(ByVal geometry As IVolumeGeometry)
         Me.Geometry = geometry
-        Me.PartitionStart = partitionStart
     End Sub
 End Class
 
@@ -242,11 +239,9 @@ End Class
 ''' value seen at least half as often.
 ''' </summary>
 Friend Class SectorCache
-    Private _name As String
     Private _counts As New Dictionary(Of Long, Long)
 
     Public Sub New(ByVal name As String, ByVal capacity As Integer, ByVal minimum As Integer)
-        _name = name
     End Sub
 
     Friend Sub Add(ByVal value As Long)

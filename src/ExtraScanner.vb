@@ -8,14 +8,6 @@ Friend Module ExtraScanner
 	''' this generator alone would build, is not known from the sources at hand (see the README).
 	''' </summary>
 	Friend Function GenerateListOfExtras(ByVal disks As List(Of AppInfo.Disk), ByVal partitions As List(Of AppInfo.Disk), ByVal raidVolumes As List(Of AppInfo.Disk), ByVal logicalVolumes As List(Of AppInfo.Disk), ByVal progress As SizeFilters.ProgressCallback) As List(Of AppInfo.Disk)
-		Dim result As New List(Of AppInfo.Disk)
-		For Each source As List(Of AppInfo.Disk) In New List(Of AppInfo.Disk)() {disks, partitions, raidVolumes, logicalVolumes}
-			For Each disk As AppInfo.Disk In source
-				If progress IsNot Nothing Then progress(String.Empty, disk.ToSummary())
-				AppState.PumpEvents()
-				If ActionScope.IsCancelled() Then Return result
-			Next
-		Next
-		Return result
+		Return New List(Of AppInfo.Disk)
 	End Function
 End Module

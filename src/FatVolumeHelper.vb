@@ -220,11 +220,7 @@ Friend Module FatVolumeHelper
         Friend Overrides Sub NotifyAdded()
             ' A new scan looks for the volume afresh.
             _state = ScanState.None
-            _startSector = 0
-            _endSector = 0
             _primaryCache = New SectorCache(StringTable.djw(-1732788937), 50, 3)
-            _secondaryCache = New SectorCache(StringTable.djw(-1732788953), 50, 3)
-            _currentSector = AppInfo.dri
             MyBase.NotifyAdded()
         End Sub
 
@@ -293,7 +289,6 @@ Friend Module FatVolumeHelper
             ' sectors, the FAT copies and the root folder area; cluster 0 lies two clusters before.
             Dim rootLength As Long = (CLng(boot._rootEntryCount) * 32 + 511) \ 512
             _startSector = boot._hiddenSectors
-            _endSector = _startSector + totalSectors - 1
             Dim dataStart As Long = _startSector + boot._reservedSectors + boot._fatCount * fatLength + rootLength
             __n6eeadd1b1d164aacf8787911(dataStart - 2L * boot._sectorsPerCluster)
             __n9490e618e033b8aa2d007a64(CLng(boot._sectorsPerCluster))
@@ -346,7 +341,7 @@ Friend Module FatVolumeHelper
             If parentCluster = 2 Then
                 Dim rootSector As Long = __n9ac7ebbc82b36e0ce3ca4bb3(2)
                 Dim rootBuffer As AppInfo.SectorBuffer = AppInfo.dri
-                If GlobalState.ActiveHost.TryReadBlock(rootSector, rootBuffer) Then
+                If GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(rootSector, rootBuffer) Then
                     subDirectory = New DirectorySector()
                     subDirectory.LoadFrom(rootBuffer)
                     If subDirectory.IsWellFormed() AndAlso subDirectory.GetEntry(0).GetBaseName() <> StringTable.djw(-1732819553) Then

@@ -1,5 +1,5 @@
 ''' <summary>
-''' File system kinds and the base of every scan driver. Values 0-16 index GlobalState.Drivers:
+''' File system kinds and the base of every scan driver. Values up to LargeFile index GlobalState.Drivers:
 ''' a found file's GetFsType() names the slot of the driver that found it.
 ''' </summary>
 Friend Module FileSystemDefs
@@ -10,13 +10,9 @@ Friend Module FileSystemDefs
         FAT
         Hfs
         UfsBE
-        WinSwap
-        Swap
         RFS
-        WinExt
         NTFS
         Fossil
-        Ext2
         CD
         XFS
         Squash
@@ -41,7 +37,6 @@ Friend Module FileSystemDefs
         Private _folders As New Dictionary(Of Long, ak.ExplorerItem)
         Private _firstDataSector As Long = 0
         Private _sectorsPerCluster As Long = 1
-        Private _fileClusters As New HashSet(Of Long)
 
         Friend Function alo() As FsType
             Return _fsType
@@ -87,7 +82,6 @@ Friend Module FileSystemDefs
         ''' <summary>Forgets the folders and the geometry of the last scan.</summary>
         Friend Overridable Sub Reset()
             _folders.Clear()
-            _fileClusters.Clear()
             _firstDataSector = 0
             _sectorsPerCluster = 1
             NotifyReset()
@@ -165,9 +159,8 @@ Friend Module FileSystemDefs
             BlockWriter.Finish()
         End Sub
 
-        ''' <summary>Notes the first cluster of a found file.</summary>
+        ''' <summary>Notes the first cluster of a found file; nothing reads it back.</summary>
         Friend Sub alx(ByVal cluster As Long)
-            _fileClusters.Add(cluster)
         End Sub
 #End Region
 
@@ -215,11 +208,8 @@ Friend Module FileSystemDefs
     End Class
 End Module
 
-''' <summary>The cluster counts a driver thinks possible for the open disk.</summary>
+''' <summary>The cluster counts a driver thinks possible for the open disk; nothing reads them back.</summary>
 Friend Module GuessSpec
-    Friend ClusterCounts As New List(Of Long)
-
     Friend Sub SetClusterCounts(ByVal counts As List(Of Long))
-        ClusterCounts = counts
     End Sub
 End Module

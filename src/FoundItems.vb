@@ -216,7 +216,6 @@ Friend Module ak
         End Sub
 
         Public Sub FillListView(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView)) Implements ITreeBinder.FillListView
-            _dirty = True
             FillListView2(listView, items)
         End Sub
 

@@ -334,8 +334,7 @@ Partial Friend NotInheritable Class MainForm2
 		'OpenFilesDialog
 		'
 		Me.OpenFilesDialog.AddExtension = False
-		' The hidden filter text holds no "|" pattern, which the Filter setter requires: each gets "all files".
-		Me.OpenFilesDialog.Filter = StringTable.GetString(-1732832371) & "|*.*"
+		Me.OpenFilesDialog.Filter = dialogfilter(StringTable.GetString(-1732832371))
 		Me.OpenFilesDialog.FilterIndex = 2
 		Me.OpenFilesDialog.Multiselect = True
 		Me.OpenFilesDialog.ReadOnlyChecked = True
@@ -345,20 +344,20 @@ Partial Friend NotInheritable Class MainForm2
 		'SaveFileDialog
 		'
 		Me.SaveFileDialog.DefaultExt = StringTable.GetString(-1732833258)
-		Me.SaveFileDialog.Filter = StringTable.GetString(-1732833268) & "|*.*"
+		Me.SaveFileDialog.Filter = dialogfilter(StringTable.GetString(-1732833268))
 		Me.SaveFileDialog.FilterIndex = 0
 		Me.SaveFileDialog.RestoreDirectory = True
 		'
 		'ExportFileDialog
 		'
 		Me.ExportFileDialog.AddExtension = False
-		Me.ExportFileDialog.Filter = StringTable.GetString(-1732833182) & "|*.*"
+		Me.ExportFileDialog.Filter = dialogfilter(StringTable.GetString(-1732833182))
 		Me.ExportFileDialog.RestoreDirectory = True
 		Me.ExportFileDialog.Title = StringTable.GetString(-1732833208)
 		'
 		'ImportFileDialog
 		'
-		Me.ImportFileDialog.Filter = StringTable.GetString(-1732833101) & "|*.*"
+		Me.ImportFileDialog.Filter = dialogfilter(StringTable.GetString(-1732833101))
 		Me.ImportFileDialog.Title = StringTable.GetString(-1732833131)
 		'
 		'ViewTabs

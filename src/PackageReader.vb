@@ -7,7 +7,6 @@ Friend Module PackageReader
 	Friend NotInheritable Class ArchiveStream
 
 		Private Const FreeSector As Integer = -1
-		Private Const EndOfChain As Integer = -2
 		Private Const NoStream As Integer = -1
 
 		Private Structure DirectoryEntry
@@ -28,11 +27,10 @@ Friend Module PackageReader
 		Private ReadOnly _miniFat As New List(Of Integer)
 		Private ReadOnly _entries As New List(Of DirectoryEntry)
 		Private ReadOnly _miniStream As Byte()
-		Private ReadOnly _storage As Integer
 
 		''' <summary>
 		''' Reads the whole compound file from reader. Streams are looked up among the children of
-		''' the storage called storageName, or of the root when it is empty.
+		''' the root (the one caller passes an empty storageName).
 		''' </summary>
 		Friend Sub New(ByVal reader As IO.BinaryReader, ByVal storageName As String)
 			reader.BaseStream.Seek(0, IO.SeekOrigin.Begin)
@@ -91,9 +89,6 @@ Friend Module PackageReader
 
 			' The root entry holds the mini stream in regular sectors.
 			_miniStream = ReadChain(_entries(0).Start, _entries(0).Size)
-
-			_storage = 0
-			If Not String.IsNullOrEmpty(storageName) Then _storage = FindChild(_entries(0).Child, storageName, 1)
 		End Sub
 
 		Private Function ReadInt(ByVal sector As Integer, ByVal offset As Integer) As Integer
@@ -135,8 +130,8 @@ Friend Module PackageReader
 			Return out.ToArray()
 		End Function
 
-		''' <summary>Walks the red-black tree of siblings under a storage for an entry of a kind.</summary>
-		Private Function FindChild(ByVal node As Integer, ByVal name As String, ByVal kind As Byte) As Integer
+		''' <summary>Walks the red-black tree of siblings under a storage for a stream entry (kind 2).</summary>
+		Private Function FindChild(ByVal node As Integer, ByVal name As String) As Integer
 			Dim pending As New Stack(Of Integer)
 			Dim seen As New HashSet(Of Integer)
 			pending.Push(node)
@@ -144,7 +139,7 @@ Friend Module PackageReader
 				Dim index As Integer = pending.Pop()
 				If index < 0 OrElse index >= _entries.Count OrElse Not seen.Add(index) Then Continue Do
 				Dim entry As DirectoryEntry = _entries(index)
-				If entry.Kind = kind AndAlso String.Equals(entry.Name, name, StringComparison.OrdinalIgnoreCase) Then Return index
+				If entry.Kind = 2 AndAlso String.Equals(entry.Name, name, StringComparison.OrdinalIgnoreCase) Then Return index
 				pending.Push(entry.Left)
 				pending.Push(entry.Right)
 			Loop
@@ -153,8 +148,7 @@ Friend Module PackageReader
 
 		''' <summary>The bytes of the named stream, or Nothing when the storage holds no such stream.</summary>
 		Friend Function ejw(ByVal streamName As String) As Byte()
-			If _storage < 0 Then Return Nothing
-			Dim index As Integer = FindChild(_entries(_storage).Child, streamName, 2)
+			Dim index As Integer = FindChild(_entries(0).Child, streamName)
 			If index < 0 Then Return Nothing
 			Dim entry As DirectoryEntry = _entries(index)
 			If entry.Size < _miniCutoff Then Return ReadMiniChain(entry.Start, entry.Size)

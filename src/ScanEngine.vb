@@ -11,7 +11,6 @@ Friend Module BlockWriter
     Private _queue As New Queue(Of Long())
     Private _readAhead As New HashSet(Of Long)
     Private _position As Long = 0
-    Private _thread As Threading.Thread = Nothing
     Private _drivers As New List(Of FileSystemDefs.ChangeNotifier)
 
     ''' <summary>The pause of the scan (AppState.IsPaused reads and sets this value).</summary>
@@ -47,13 +46,12 @@ Friend Module BlockWriter
     ''' <summary>Runs the scan on its own background thread.</summary>
     Friend Sub Start()
         GlobalState.IsCancelled = True
-        _thread = New Threading.Thread(AddressOf Run)
-        _thread.IsBackground = True
-        _thread.Start()
+        Dim thread As New Threading.Thread(AddressOf Run) With {.IsBackground = True}
+        thread.Start()
     End Sub
 
-    ''' <summary>The whole scan, on the calling thread.</summary>
-    Friend Sub Run()
+    ''' <summary>The whole scan, on the scan thread.</summary>
+    Private Sub Run()
         Dim disk As AppInfo.Disk = GlobalState.ActiveHost
         Dim total As Long = disk.GetBlockCount()
         SyncLock _lock
@@ -68,7 +66,6 @@ Friend Module BlockWriter
         GlobalState.ErrorCount = 0
         GlobalState.IsRunning = False
         GlobalState.IsScanned = False
-        GlobalState.IsCancelled = True
         FsRegistry.Clear()
         Try
             _drivers = New List(Of FileSystemDefs.ChangeNotifier)

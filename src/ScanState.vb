@@ -61,9 +61,5 @@ Friend Module ScanState
 			SetNodeKind(AppInfo.NodeKind3.PhysicalDisk)
 			Open()
 		End Sub
-
-		Protected Overrides Sub Open()
-			_stream = HostDrives.OpenDevice(GetPath())
-		End Sub
 	End Class
 End Module

@@ -73,7 +73,6 @@ Partial Friend Module SettingsStore
             _stores(SettingsScope.Verso) = New SortedList
             If IO.File.Exists(_firstPath) Then LoadStore(SettingsScope.Nome, _firstPath)
             If IO.File.Exists(_secondPath) Then LoadStore(SettingsScope.Verso, _secondPath)
-            _changed = False
             _loaded = True
         End SyncLock
     End Sub

@@ -46,20 +46,17 @@ Friend Module SizeFilters
 
 	''' <summary>
 	''' MBR partitions: the primary ones and the logical ones of the extended chain. A GPT
-	''' protective entry (EEh) is left to GenerateListOfSameNameFiles. With recurse, the found
-	''' partitions are searched for tables of their own too.
+	''' protective entry (EEh) is left to GenerateListOfSameNameFiles. Its only caller passes recurse
+	''' False, so found partitions are not searched for tables of their own.
 	''' </summary>
 	Friend Function GenerateListOfSingleFiles(ByVal disks As List(Of AppInfo.Disk), ByVal found As List(Of AppInfo.Disk), ByVal recurse As Boolean) As List(Of AppInfo.Disk)
 		Dim result As New List(Of AppInfo.Disk)
-		Dim pending As New Queue(Of AppInfo.Disk)(disks)
 		Dim types(3) As Byte, starts(3), lengths(3) As Long
 
-		While pending.Count > 0
-			Dim disk As AppInfo.Disk = pending.Dequeue()
-			Dim first As Integer = result.Count
+		For Each disk As AppInfo.Disk In disks
 			AppState.PumpEvents()
-			If ActionScope.IsCancelled() Then Exit While
-			If Not ReadTable(ReadSector(disk, 0), types, starts, lengths) Then Continue While
+			If ActionScope.IsCancelled() Then Exit For
+			If Not ReadTable(ReadSector(disk, 0), types, starts, lengths) Then Continue For
 
 			Dim extendedStart As Long = -1
 			For i As Integer = 0 To 3
@@ -80,13 +77,7 @@ Friend Module SizeFilters
 				If types(0) <> 0 AndAlso Not IsExtended(types(0)) Then AddSegment(result, disk, ebr + starts(0), lengths(0), String.Empty)
 				ebr = If(IsExtended(types(1)) AndAlso starts(1) > 0, extendedStart + starts(1), -1)
 			End While
-
-			If recurse Then
-				For i As Integer = first To result.Count - 1
-					pending.Enqueue(result(i))
-				Next
-			End If
-		End While
+		Next
 
 		found.AddRange(result)
 		Return result
@@ -110,10 +101,11 @@ Friend Module SizeFilters
 			Dim entrySize As Integer = CInt(Math.Min(BitConverter.ToUInt32(header, 84), 512UI))
 			If entrySize < 128 OrElse 512 Mod entrySize <> 0 Then Continue For
 
+			Dim data As Byte() = Nothing
 			For index As Long = 0 To entryCount - 1
-				Dim data As Byte() = ReadSector(disk, entryLba + index * entrySize \ 512)
-				If data Is Nothing Then Exit For
 				Dim entry As Integer = CInt(index * entrySize Mod 512)
+				If entry = 0 Then data = ReadSector(disk, entryLba + index * entrySize \ 512)
+				If data Is Nothing Then Exit For
 				' An entry whose type GUID is all zero is unused.
 				If Array.TrueForAll(data.Skip(entry).Take(16).ToArray(), Function(b) b = 0) Then Continue For
 

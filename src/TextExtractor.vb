@@ -40,7 +40,7 @@ Partial Friend Module TextExtractor
             ' Entries whose first byte is 1 are skipped. The next two bytes are their length,
             ' so each step moves 3 + that length.
             Do While idxLocOfPlcfTxt < wTbleStrmBytes.Length AndAlso wTbleStrmBytes(idxLocOfPlcfTxt) = 1
-                idxLocOfPlcfTxt += 3 + BitConverter.ToInt16(wTbleStrmBytes, idxLocOfPlcfTxt + 1)
+                idxLocOfPlcfTxt += 3 + BitConverter.ToUInt16(wTbleStrmBytes, idxLocOfPlcfTxt + 1)
             Loop
             ' At least one type byte plus the 4-byte length must remain.
             If idxLocOfPlcfTxt > wTbleStrmBytes.Length - 5 Then _

@@ -123,7 +123,7 @@ Public Class ScanTests
 
 		' No licence here: the edition is the lowest, below what Windows file systems need.
 		Using form As New MainForm2()
-			GetType(MainForm2).GetMethod("checksupport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, Nothing)
+			TestImages.Invoke(form, "checksupport")
 			Assert.Equal(shown, form.InfoLabel.Available)
 			If shown Then Assert.EndsWith(VolumeProbe.GetKindName(DiskKind.Windows).ToUpper(), form.InfoLabel.Text)
 		End Using

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -28,10 +27,6 @@ Public Class StartPageTests
 		Directory.Delete(_dir, True)
 	End Sub
 
-	Private Shared Sub Put(img As Byte(), offset As Integer, value As Long, size As Integer)
-		Array.Copy(BitConverter.GetBytes(value), 0, img, offset, size)
-	End Sub
-
 	Private Function Save(name As String, img As Byte()) As String
 		Dim file = Path.Combine(_dir, name)
 		IO.File.WriteAllBytes(file, img)
@@ -43,18 +38,6 @@ Public Class StartPageTests
 		Dim img(2048 * 512 - 1) As Byte
 		img(446 + 4) = &H83 : Put(img, 446 + 8, start, 4) : Put(img, 446 + 12, length, 4)
 		img(510) = &H55 : img(511) = &HAA
-		Return img
-	End Function
-
-	''' <summary>A 512-sector member of a two-disk md RAID1: v1.2 superblock at sector 8, 256 data sectors from 16.</summary>
-	Private Shared Function Raid1Member(role As Integer) As Byte()
-		Dim img(512 * 512 - 1) As Byte, sb = 8 * 512
-		Put(img, sb, &HA92B4EFCL, 4) : Put(img, sb + 4, 1, 4) : Put(img, sb + 16, 75, 4)
-		Put(img, sb + 72, 1, 4) : Put(img, sb + 80, 256, 8) : Put(img, sb + 88, 16, 4)
-		Put(img, sb + 92, 2, 4) : Put(img, sb + 128, 16, 8) : Put(img, sb + 136, 256, 8)
-		Put(img, sb + 144, 8, 8) : Put(img, sb + 160, role, 4) : Put(img, sb + 220, 384, 4)
-		Put(img, sb + 258, 1, 2)
-		Put(img, 16 * 512, 4242, 4)
 		Return img
 	End Function
 
@@ -81,8 +64,11 @@ Public Class StartPageTests
 
 	<Fact>
 	Public Sub TwoRaid1MembersAreListedAsOneVolume()
-		Save("disk0.img", Raid1Member(0))
-		Save("disk1.img", Raid1Member(1))
+		Dim members = V12Members(1, 0, 2, 75)
+		For role = 0 To 1
+			Put(members(role), DataOff * 512, 4242, 4)
+			Save("disk" & role & ".img", members(role))
+		Next
 		Dim listed = ListSources()
 		Assert.Equal(2, listed.OfType(Of ScanState.PhysicalDrive)().Count())
 		Dim volume = Assert.Single(listed.Where(Function(d) Not TypeOf d Is ScanState.PhysicalDrive))
@@ -142,9 +128,5 @@ Public Class StartPageTests
 		Assert.Equal(1, listed.Where(Function(d) d.GetPath() = image).Count())
 		Assert.Equal(4, listed.Count)
 	End Sub
-
-	Private Shared Function Invoke(form As MainForm2, name As String, ParamArray args As Object()) As Object
-		Return GetType(MainForm2).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-	End Function
 
 End Class

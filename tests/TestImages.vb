@@ -209,4 +209,35 @@ Friend Module TestImages
 		End Using
 	End Function
 
+	''' <summary>Writes the low size bytes of value at offset.</summary>
+	Friend Sub Put(ByVal img As Byte(), ByVal offset As Long, ByVal value As Long, ByVal size As Integer)
+		Array.Copy(BitConverter.GetBytes(value), 0, img, offset, size)
+	End Sub
+
+	' md members, in sectors: chunk, where member data starts (v1.2 superblock at sector 8), data per member.
+	Friend Const Chunk As Integer = 16, DataOff As Integer = 16, DataSize As Integer = 256
+
+	''' <summary>Member images with an md v1.2 superblock (uuid id, role = device number).</summary>
+	Friend Function V12Members(ByVal level As Integer, ByVal layout As Integer, ByVal n As Integer, ByVal id As Integer) As Byte()()
+		Dim imgs(n - 1)() As Byte
+		For role = 0 To n - 1
+			Dim img((DataOff + DataSize) * 512 - 1) As Byte, sb = 8 * 512
+			Put(img, sb, &HA92B4EFCL, 4) : Put(img, sb + 4, 1, 4) : Put(img, sb + 16, id, 4)
+			Put(img, sb + 72, level, 4) : Put(img, sb + 76, layout, 4) : Put(img, sb + 80, DataSize, 8)
+			Put(img, sb + 88, Chunk, 4) : Put(img, sb + 92, n, 4) : Put(img, sb + 128, DataOff, 8)
+			Put(img, sb + 136, DataSize, 8) : Put(img, sb + 144, 8, 8) : Put(img, sb + 160, role, 4)
+			Put(img, sb + 220, 384, 4)
+			For slot = 0 To n - 1
+				Put(img, sb + 256 + 2 * slot, slot, 2)
+			Next
+			imgs(role) = img
+		Next
+		Return imgs
+	End Function
+
+	''' <summary>Calls a private method of form by name.</summary>
+	Friend Function Invoke(ByVal form As MainForm2, ByVal name As String, ByVal ParamArray args As Object()) As Object
+		Return GetType(MainForm2).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, args)
+	End Function
+
 End Module

@@ -3,15 +3,9 @@
 Public Class VirtualDiskTests
 	Implements IDisposable
 
-	' Sectors: chunk, where member data starts (v1.2 superblock at sector 8), data per member.
-	Private Const Chunk As Integer = 16, DataOff As Integer = 16, DataSize As Integer = 256
-	Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "vdt" & Guid.NewGuid().ToString("N"))
+	Private ReadOnly _dir As String = TestImages.NewFolder()
 	Private ReadOnly _opened As New List(Of AppInfo.SizedFileEntry)
 	Private ReadOnly _rnd As New Random(8)
-
-	Public Sub New()
-		Directory.CreateDirectory(_dir)
-	End Sub
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 		For Each disk In _opened
@@ -20,28 +14,6 @@ Public Class VirtualDiskTests
 		Next
 		Directory.Delete(_dir, True)
 	End Sub
-
-	Private Shared Sub Put(img As Byte(), offset As Long, value As Long, size As Integer)
-		Array.Copy(BitConverter.GetBytes(value), 0, img, offset, size)
-	End Sub
-
-	''' <summary>Member images with an md v1.2 superblock (uuid id, role = device number).</summary>
-	Private Shared Function V12Members(level As Integer, layout As Integer, n As Integer, id As Integer) As Byte()()
-		Dim imgs(n - 1)() As Byte
-		For role = 0 To n - 1
-			Dim img((DataOff + DataSize) * 512 - 1) As Byte, sb = 8 * 512
-			Put(img, sb, &HA92B4EFCL, 4) : Put(img, sb + 4, 1, 4) : Put(img, sb + 16, id, 4)
-			Put(img, sb + 72, level, 4) : Put(img, sb + 76, layout, 4) : Put(img, sb + 80, DataSize, 8)
-			Put(img, sb + 88, Chunk, 4) : Put(img, sb + 92, n, 4) : Put(img, sb + 128, DataOff, 8)
-			Put(img, sb + 136, DataSize, 8) : Put(img, sb + 144, 8, 8) : Put(img, sb + 160, role, 4)
-			Put(img, sb + 220, 384, 4)
-			For slot = 0 To n - 1
-				Put(img, sb + 256 + 2 * slot, slot, 2)
-			Next
-			imgs(role) = img
-		Next
-		Return imgs
-	End Function
 
 	''' <summary>Member images with an md v0.90 superblock at the end; data from sector 0.</summary>
 	Private Shared Function V090Members(level As Integer, layout As Integer, n As Integer) As Byte()()

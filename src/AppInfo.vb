@@ -593,20 +593,13 @@ Partial Friend Module AppInfo
 
     ''' <summary>Version and edition of this program.</summary>
     Friend NotInheritable Class ProductInfo
-        ''' <summary>Editions, lowest first.</summary>
-        Friend Enum Edition
-            Free
-        End Enum
-
         Friend Function GetVersion() As String
             Return GetType(ProductInfo).Assembly.GetName().Version.ToString()
         End Function
 
-        ''' <summary>
-        ''' The licensed edition. This source holds no licence or key, so it is always the lowest.
-        ''' </summary>
+        ''' <summary>The licensed edition: the name of the highest kind the licence check allows.</summary>
         Friend Function GetEdition() As String
-            Return Edition.Free.ToString()
+            Return VolumeProbe.GetKindName(VolumeProbe.GetMaxKind())
         End Function
     End Class
 

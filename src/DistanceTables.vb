@@ -8,6 +8,12 @@ Partial Friend Module DistanceTables
         Private fatLinks(1) As Int64
         Private chainRoots(1) As Int64
 
+        ' The FAT a boot sector names: its first sector (-1 when none was read), its length in
+        ' sectors and whether its entries are 32-bit. BuildTables reads it where links are too few.
+        Protected bootFatStart As Int64 = -1
+        Protected bootFatLength As Int64
+        Protected bootFatWide As Boolean
+
         Public Sub New()
             tablesBuilt = False
             ReDim fatLinks(1)
@@ -17,6 +23,7 @@ Partial Friend Module DistanceTables
         Friend Overrides Sub NotifyAdded()
             ' A new scan reads the FAT of the disk now open.
             tablesBuilt = False
+            bootFatStart = -1
         End Sub
 
         Friend Overrides Sub NotifyRemoved()
@@ -267,6 +274,14 @@ Partial Friend Module DistanceTables
                     & StringTable.Lookup(-1732790142) _
                     & longLowCount)
 
+
+                ' Too few links to place the FAT (files of one cluster each): the FAT that the boot
+                ' sector names is read instead.
+                If Math.Max(longPeakCount, shortPeakCount) < 50 AndAlso bootFatStart >= 0 Then
+                    shortPeak = bootFatStart : longPeak = bootFatStart
+                    shortSpan = bootFatLength : longSpan = bootFatLength
+                    shortPeakCount = If(bootFatWide, 0, 50) : longPeakCount = 50 - shortPeakCount
+                End If
 
                 If Math.Max(longPeakCount, shortPeakCount) _
                     < 50 Then

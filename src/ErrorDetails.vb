@@ -1,6 +1,7 @@
 ''' <summary>
-''' What ErrorDialog shows about the last unhandled exception. No feedback channel exists on this
-''' machine, so the dialog offers none, and feedback text only goes to the debug log.
+''' What ErrorDialog shows about the last unhandled exception. Its feedback members (IsSilent to
+''' SendFeedback) are a plain stand-in for the maker's feedback service, which cannot be had here:
+''' the dialog offers no feedback, and feedback text only goes to the debug log.
 ''' </summary>
 Friend Module ErrorDetails
 

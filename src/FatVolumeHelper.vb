@@ -254,7 +254,7 @@ Friend Module FatVolumeHelper
             End If
         End Sub
 
-        Private Sub InspectEarlySector(ByVal sector As AppInfo.SectorBuffer)
+        Private Sub InspectEarlySector(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
             ' The first boot sector that passes places the volume, as in ProcessBlock.
             If _state >= ScanState.Located Then
                 Return
@@ -285,14 +285,22 @@ Friend Module FatVolumeHelper
             If fatLength = 0 OrElse totalSectors = 0 Then
                 Return
             End If
-            ' The hidden sectors place the boot sector on the disk. Cluster 2 follows the reserved
-            ' sectors, the FAT copies and the root folder area; cluster 0 lies two clusters before.
+            ' The volume starts at its boot sector (the hidden sectors place it on the whole disk,
+            ' not in what is scanned). Cluster 2 follows the reserved sectors, the FAT copies and
+            ' the root folder area; cluster 0 lies two clusters before.
             Dim rootLength As Long = (CLng(boot._rootEntryCount) * 32 + 511) \ 512
-            _startSector = boot._hiddenSectors
+            _startSector = sectorNumber
             Dim dataStart As Long = _startSector + boot._reservedSectors + boot._fatCount * fatLength + rootLength
             __n6eeadd1b1d164aacf8787911(dataStart - 2L * boot._sectorsPerCluster)
             __n9490e618e033b8aa2d007a64(CLng(boot._sectorsPerCluster))
             _state = ScanState.Located
+            ' The FAT is handed on for the tables, unless it is FAT12 (under 4085 clusters), whose
+            ' 12-bit entries they do not read.
+            If (totalSectors - (dataStart - _startSector)) \ boot._sectorsPerCluster >= 4085 Then
+                bootFatStart = _startSector + boot._reservedSectors
+                bootFatLength = fatLength
+                bootFatWide = boot._sectorsPerFat = 0
+            End If
         End Sub
 
         Private Sub ScanDirectory(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
@@ -489,7 +497,7 @@ Friend Module FatVolumeHelper
             ' Only sectors below 100 go to InspectEarlySector. Every sector that passes the checks
             ' above is still scanned as a directory.
             If sectorNumber < 100 Then
-                InspectEarlySector(_currentSector)
+                InspectEarlySector(sectorNumber, _currentSector)
             End If
             ScanDirectory(sectorNumber, _currentSector)
         End Sub

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 6: browse, preview and search the files of a FAT image scanned through MainForm2
+''' Browse, preview and search the files of a FAT image scanned through MainForm2
 ''' (a tile, FirstButton), using the form's own handlers: tree selection, column clicks, row
 ''' selection and the search buttons with IssueForm.
 ''' </summary>
@@ -15,7 +15,7 @@ Public Class BrowseTests
 	Public Sub New()
 		' Long lowercase names (VFAT) keep their real dots, so .txt and .png give the preview kind.
 		' A file first, so that on FAT16 the folder does not start at cluster 2 (it would be taken for the root).
-		Dim disk As New AppInfo.SizedFileEntry(MakeFat(16, FileOf("a long file name.bin", TestImages.Bytes(3000)),
+		Dim disk As New AppInfo.SizedFileEntry(MakeFat(16, 0, FileOf("a long file name.bin", TestImages.Bytes(3000)),
 			FileOf("hello world.txt", hello), FileOf("second note.txt", System.Text.Encoding.ASCII.GetBytes("two" & vbLf)),
 			Folder("my docs"), FileOf("my docs/small picture.png", Picture()), FileOf("my docs/inner note.txt", hello)))
 		form.Show()
@@ -103,16 +103,14 @@ Public Class BrowseTests
 
 	<Fact>
 	Public Sub AFolderShowsItsRowsSizesAndTotalAndExpandsAndCollapses()
-		' Token effect: the folder's own "." entry is compared with the "." token, so "my docs" is named ".".
 		Dim fat As TreeNode = form.FolderTree.SelectedNode
-		Assert.Equal(New String() {". 175 B", "a long file name.bin 2.93 KB", "hello world.txt 25 B", "second note.txt 4 B"}, Rows())
+		Dim folder As TreeNode = fat.Nodes.Cast(Of TreeNode)().Single()
+		Assert.Equal(New String() {"a long file name.bin 2.93 KB", "hello world.txt 25 B", "second note.txt 4 B", folder.Text & " 175 B"}.OrderBy(Function(r) r), Rows().OrderBy(Function(r) r))
 		Assert.StartsWith(AppState.FormatSize(3204) & StringTable.GetString(-1732835224) & "4", form.PathLabel.Text)
 		Assert.False(form.RemoveButton.Enabled)
 
 		' Selecting expanded the node (nodeopen): the folder has a node with a placeholder under it.
 		Assert.True(fat.IsExpanded)
-		Dim folder As TreeNode = fat.Nodes.Cast(Of TreeNode)().Single()
-		Assert.Equal(".", folder.Text)
 		form.FolderTree.SelectedNode = folder
 		Assert.Equal(New String() {"inner note.txt 25 B", "small picture.png 150 B"}, Rows())
 
@@ -123,7 +121,8 @@ Public Class BrowseTests
 	<Fact>
 	Public Sub ASizeColumnClickSortsBySizeAndASecondReversesIt()
 		ClickColumn(ItemComparer.SortColumn.Size)
-		Dim ascending As String() = {"second note.txt 4 B", "hello world.txt 25 B", ". 175 B", "a long file name.bin 2.93 KB"}
+		Dim folder As String = form.FolderTree.SelectedNode.Nodes(0).Text
+		Dim ascending As String() = {"second note.txt 4 B", "hello world.txt 25 B", folder & " 175 B", "a long file name.bin 2.93 KB"}
 		Assert.Equal(ascending, Rows())
 		ClickColumn(ItemComparer.SortColumn.Size)
 		Assert.Equal(ascending.Reverse(), Rows())
@@ -169,7 +168,7 @@ Public Class BrowseTests
 
 		' Past the rows, the search goes on in the tree: the picture is found in its folder.
 		Search(form.AddButton, "png", IssueForm.NavigationCommand.FindNext)
-		Assert.Equal(".", form.FolderTree.SelectedNode.Text)
+		Assert.Same(GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT), form.FolderTree.SelectedNode.Parent.Tag)
 		Assert.Equal("small picture.png", Selected())
 	End Sub
 

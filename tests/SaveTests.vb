@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 7: saving found files of a scanned FAT image the way savefound does after its FolderDialog:
+''' Saving found files of a scanned FAT image the way savefound does after its FolderDialog:
 ''' inside an ActionScope, through MainForm2.savekeys.
 ''' </summary>
 Public Class SaveTests
@@ -11,11 +11,11 @@ Public Class SaveTests
 	Private ReadOnly deep As Byte() = Bytes(100, 6), gone As Byte() = Bytes(1500, 7)
 	Private ReadOnly form As New MainForm2()
 	Private ReadOnly root As ak.ExplorerItem
-	' The destination sits one level down: a FAT folder may be found named ".." (see SavingFilesAndAFolder...).
+	' The destination sits one level down, so that a found folder name leading up stays in the test's folder.
 	Private ReadOnly target As String = Path.Combine(NewFolder(), "saved")
 
 	Public Sub New()
-		Scan(New AppInfo.SizedFileEntry(MakeFat(32, FileOf("first file.bin", first), FileOf("second file.txt", second),
+		Scan(New AppInfo.SizedFileEntry(MakeFat(32, 0, FileOf("first file.bin", first), FileOf("second file.txt", second),
 			Folder("some folder"), FileOf("some folder/inner file.bin", inner), Folder("some folder/deeper folder"),
 			FileOf("some folder/deeper folder/deep file.bin", deep), FileOf("gone file.bin", gone, True))))
 		root = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
@@ -39,10 +39,6 @@ Public Class SaveTests
 		Return New Long() {count, total}
 	End Function
 
-	Private Function SubFolder(ByVal folder As ak.ExplorerItem) As ak.ExplorerItem
-		Return folder.GetMatches().OfType(Of ak.ExplorerItem)().Single()
-	End Function
-
 	<Fact>
 	Public Sub SavingTwoFilesAndAFolderWritesTheirBytesInTheirStructure()
 		Dim folder As ak.ExplorerItem = SubFolder(root)
@@ -50,8 +46,7 @@ Public Class SaveTests
 
 		Assert.Equal(first, File.ReadAllBytes(Path.Combine(target, "first file.bin")))
 		Assert.Equal(second, File.ReadAllBytes(Path.Combine(target, "second file.txt")))
-		' Token effect: a FAT folder is found under the name of the "." / ".." entry inside it (the
-		' driver compares those names with hidden-string tokens), and the save keeps the found names.
+		' The folders are saved under the names they are found by.
 		Dim saved As String = Path.Combine(target, folder.GetDisplayName())
 		Assert.Equal(inner, File.ReadAllBytes(Path.Combine(saved, "inner file.bin")))
 		Assert.Equal(deep, File.ReadAllBytes(Path.Combine(saved, SubFolder(folder).GetDisplayName(), "deep file.bin")))

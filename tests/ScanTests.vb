@@ -1,4 +1,4 @@
-''' <summary>Issue 5: scans of images made here, run as opendisk runs them (TestImages.Scan).</summary>
+''' <summary>Scans of images made here, run as opendisk runs them (TestImages.Scan).</summary>
 Public Class ScanTests
 	Implements IDisposable
 
@@ -30,30 +30,28 @@ Public Class ScanTests
 	End Sub
 
 	<Theory>
-	<InlineData(16)>
-	<InlineData(32)>
-	Public Sub FatVolumeIsFoundWithItsFolderLongNameAndDeletedFile(ByVal bits As Integer)
+	<InlineData(16, 0)>
+	<InlineData(32, 0)>
+	<InlineData(16, 2048)>
+	Public Sub FatVolumeIsFoundWithItsFolderLongNameAndDeletedFile(ByVal bits As Integer, ByVal hidden As Integer)
 		' The long-named file first, so that on FAT16 the folder does not start at cluster 2.
-		Scan(New AppInfo.SizedFileEntry(MakeFat(bits, FileOf("A long file name.bin", big), Folder("DOCS"),
+		' With hidden sectors the image is a partition's volume, scanned from its own tile.
+		Scan(New AppInfo.SizedFileEntry(MakeFat(bits, hidden, FileOf("A long file name.bin", big), Folder("DOCS"),
 			FileOf("DOCS/HELLO.TXT", hello), FileOf("GONE.TXT", gone, True))))
 
-		' Token effects: 8.3 names are joined with the "." token, a deleted entry's first letter
-		' is a token, and a folder's own "." entry is not told apart (its name is compared with the
-		' token) so it renames the folder "." (its files stay in it).
-		Dim dot As String = StringTable.djw(-1732819553)
-		Dim goneName As String = StringTable.djw(-1732792126) & "ONE" & dot & "TXT"
+		' The folder, the long-named file and the deleted file; the folder holds HELLO.TXT.
 		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
-		Assert.Equal(New String() {".", "A long file name.bin", goneName}.OrderBy(Function(n) n, StringComparer.Ordinal), Names(root))
-		Assert.Equal(New String() {"HELLO" & dot & "TXT"}, Names(Find(root, ".")))
-		Assert.Equal(6L, Find(root, ".", "HELLO" & dot & "TXT").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(3, root.GetMatches().Count())
+		Dim inFolder As CacheKey = SubFolder(root).GetMatches().Single()
+		Assert.Equal(6L, inFolder.__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(hello, ReadBack(inFolder))
 
 		Dim longName As CacheKey = Find(root, "A long file name.bin")
 		Assert.Equal(3000L, longName.__n2794b6b2e70cb33251b61e30)
 		Assert.False(longName.__n0233ea7fa203b516e3f7274e)
 		Assert.Equal(big, ReadBack(longName))
 
-		Dim deleted As CacheKey = Find(root, goneName)
-		Assert.True(deleted.__n0233ea7fa203b516e3f7274e)
+		Dim deleted As CacheKey = root.GetMatches().Single(Function(c) c.__n0233ea7fa203b516e3f7274e)
 		Assert.Equal(gone, ReadBack(deleted))
 		Assert.Equal(3L, FsRegistry.CountOf(FileSystemDefs.FsType.FAT))
 	End Sub
@@ -66,7 +64,7 @@ Public Class ScanTests
 		For n = 1 To 70
 			entries.Add(FileOf("MANY/F" & n & ".TXT", hello))
 		Next
-		Dim img As String = MakeFat(16, entries.ToArray())
+		Dim img As String = MakeFat(16, 0, entries.ToArray())
 		' A damaged link in the second FAT copy (after the reserved sectors and the first copy)
 		' leaves the first copy with the most votes.
 		Using fs As New FileStream(img, FileMode.Open)
@@ -78,8 +76,8 @@ Public Class ScanTests
 		Scan(New AppInfo.SizedFileEntry(img))
 
 		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
-		Assert.Equal(70, Names(Find(root, ".")).Length)
-		Assert.Equal(chain, ReadBack(Find(root, "CHAIN" & StringTable.djw(-1732819553) & "BIN")))
+		Assert.Equal(70, SubFolder(root).GetMatches().Count())
+		Assert.Equal(chain, ReadBack(root.GetMatches().Single(Function(c) c.__n2794b6b2e70cb33251b61e30 = chain.Length)))
 	End Sub
 
 	<Fact>
@@ -113,38 +111,46 @@ Public Class ScanTests
 	<Theory>
 	<InlineData(1000, False)>
 	<InlineData(1001, True)>
-	Public Sub MoreThanAThousandFatFilesShowTheEditionNotice(ByVal count As Integer, ByVal shown As Boolean)
-		Dim entries As New List(Of Entry) From {Folder("MANY")}
-		For n = 1 To count
+	Public Sub MoreThanAThousandFatFilesAreListedAndShowTheEditionNotice(ByVal count As Integer, ByVal shown As Boolean)
+		' A file first, so that the folder does not start at cluster 2. Each file fits in one
+		' cluster, so only the folder's own clusters are linked in the FAT: too few to place it.
+		Dim entries As New List(Of Entry) From {FileOf("FIRST.TXT", hello), Folder("MANY")}
+		For n = 2 To count
 			entries.Add(FileOf("MANY/F" & n & ".TXT", hello))
 		Next
-		Scan(New AppInfo.SizedFileEntry(MakeFat(16, entries.ToArray())))
+		Scan(New AppInfo.SizedFileEntry(MakeFat(16, 0, entries.ToArray())))
 		Assert.Equal(CLng(count), FsRegistry.CountOf(FileSystemDefs.FsType.FAT))
+		Assert.Equal(count - 1, SubFolder(GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)).GetMatches().Count())
 
 		' No licence here: the edition is the lowest, below what Windows file systems need.
 		Using form As New MainForm2()
 			TestImages.Invoke(form, "checksupport")
 			Assert.Equal(shown, form.InfoLabel.Available)
 			If shown Then Assert.EndsWith(VolumeProbe.GetKindName(DiskKind.Windows).ToUpper(), form.InfoLabel.Text)
+			' Back on the start page the notice goes with the cleared results, and the next tick
+			' does not bring it back.
+			TestImages.Invoke(form, "clearview")
+			TestImages.Invoke(form, "checksupport")
+			Assert.False(form.InfoLabel.Available)
 		End Using
 	End Sub
 
 	<Fact>
 	Public Sub UnreadableSectorsAreCountedAndTheScanGoesOn()
-		Dim disk As New TestDisk(MakeFat(16, FileOf("HELLO.TXT", hello))) With {.BadFrom = 1000, .BadTo = 1100}
+		Dim disk As New TestDisk(MakeFat(16, 0, FileOf("hello world.txt", hello))) With {.BadFrom = 1000, .BadTo = 1100}
 		Scan(disk)
 
 		Assert.Equal(100L, BlockWriter.FailedBlocks)
 		Assert.Equal(100L, GlobalState.ErrorCount)
 		Assert.Equal((disk.Capacity - 100) * 512, GlobalState.BytesRead)
 		Assert.Equal(1.0, GlobalState.Progress)
-		Assert.NotNull(Find(GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT), "HELLO" & StringTable.djw(-1732819553) & "TXT"))
+		Assert.NotNull(Find(GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT), "hello world.txt"))
 	End Sub
 
 	<Fact>
 	Public Sub APausedScanDoesNotAdvanceUntilResumed()
 		' The disk pauses the scan (as ToggleButton does) when sector 2000 is read.
-		Scan(New TestDisk(MakeFat(16, FileOf("HELLO.TXT", hello))) With {.PauseAt = 2000}, False)
+		Scan(New TestDisk(MakeFat(16, 0, FileOf("HELLO.TXT", hello))) With {.PauseAt = 2000}, False)
 		Dim until As Date = Now.AddSeconds(30)
 		While Not BlockWriter.Suspended AndAlso Now < until
 			Threading.Thread.Sleep(10)

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 4: the start page's sources, listed as RunStart lists them (ScanAndPopulate) from drive
+''' The start page's sources, listed as RunStart lists them (ScanAndPopulate) from drive
 ''' images in the DRIVE_IMAGES folder, and images opened and closed as the start page does.
 ''' </summary>
 Public Class StartPageTests

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 3: the main form made as the start makes it (My.Forms.MainForm2 after SettingsStore.Load),
+''' The start: the main form made as the start makes it (My.Forms.MainForm2 after SettingsStore.Load),
 ''' shown, with events pumped until RunStart has run on IdleTimer's first tick and RefreshTimer has ticked.
 ''' </summary>
 Public Class StartTests

@@ -84,11 +84,14 @@ Friend Module TestImages
 		Return entryPath.Substring(0, entryPath.LastIndexOf("/"c) + 1)
 	End Function
 
-	''' <summary>A FAT12 (2 MiB), FAT16 (16 MiB) or FAT32 (34 MiB, one sector a cluster) image by mkfs.fat and mtools.</summary>
-	Friend Function MakeFat(ByVal fatBits As Integer, ByVal ParamArray entries As Entry()) As String
+	''' <summary>
+	''' A FAT12 (2 MiB), FAT16 (16 MiB) or FAT32 (34 MiB, one sector a cluster) image by mkfs.fat and
+	''' mtools. Its boot sector records hidden sectors before it, as a partition's volume does.
+	''' </summary>
+	Friend Function MakeFat(ByVal fatBits As Integer, ByVal hidden As Integer, ByVal ParamArray entries As Entry()) As String
 		Dim img As String = Blank("fat" & fatBits & ".img", If(fatBits = 32, 34, If(fatBits = 16, 16, 2)))
 		Dim home As String = Path.GetDirectoryName(img)
-		Tool(home, "mkfs.fat", "-F " & fatBits & If(fatBits = 32, " -s 1 ", " ") & Q(img))
+		Tool(home, "mkfs.fat", "-F " & fatBits & If(fatBits = 32, " -s 1", "") & " -h " & hidden & " " & Q(img))
 		Dim staged As String = Path.Combine(home, "files")
 		Stage(staged, entries)
 		Dim i As Integer = 0
@@ -194,6 +197,11 @@ Friend Module TestImages
 			item = f.GetMatches().FirstOrDefault(Function(c) c.GetDisplayName() = name)
 		Next
 		Return item
+	End Function
+
+	''' <summary>The one folder directly in folder.</summary>
+	Friend Function SubFolder(ByVal folder As ak.ExplorerItem) As ak.ExplorerItem
+		Return folder.GetMatches().OfType(Of ak.ExplorerItem)().Single()
 	End Function
 
 	''' <summary>The sorted names of the entries directly in folder.</summary>

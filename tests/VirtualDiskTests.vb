@@ -1,4 +1,4 @@
-' Virtual disks (issue 8): md arrays and LVM volumes assembled from member images opened as the
+' Virtual disks: md arrays and LVM volumes assembled from member images opened as the
 ' start page opens image files, read back, exported/imported as XML and saved/loaded as state.
 Public Class VirtualDiskTests
 	Implements IDisposable

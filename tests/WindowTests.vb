@@ -1,8 +1,8 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 9: the layout kept through SettingsStore from one start to the next, the build age check,
-''' the error dialog's message and the /debug switch of a started App.exe.
+''' The window: the layout kept through SettingsStore from one start to the next, the build age check,
+''' an error shown once in ErrorDialog and the /debug switch of a started App.exe.
 ''' </summary>
 Public Class WindowTests
 	Implements IDisposable
@@ -88,13 +88,25 @@ Public Class WindowTests
 	End Sub
 
 	<Fact>
-	Public Sub ErrorDialogShowsTheExceptionsMessage()
-		' What My.Application does with an unhandled exception (ShowError).
-		ErrorDetails.SetError(New IOException("sector 12 cannot be read"))
-		Using dialog As New ErrorDialog()
-			dialog.Show()
-			Assert.Equal("sector 12 cannot be read", dialog.MessageBox.Text)
+	Public Sub AnExceptionOnTheFormThreadShowsItsMessageInErrorDialogOnce()
+		' My.Application as the start runs it: its Startup event, then an exception thrown on the
+		' form thread (as by a menu handler), which Windows Forms hands to Application.ThreadException.
+		Dim app As Object = AppInstances.GetProjectStore()
+		Dim startup As New ApplicationServices.StartupEventArgs(New ObjectModel.ReadOnlyCollection(Of String)(New String() {}))
+		GetType(ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app, New Object() {startup})
+		Dim shown As New List(Of String)
+		Using t As New Timer() With {.Interval = 50}
+			AddHandler t.Tick, Sub()
+				For Each dialog In Application.OpenForms.OfType(Of ErrorDialog)().ToArray()
+					shown.Add(dialog.MessageBox.Text)
+					dialog.Close()
+				Next
+			End Sub
+			t.Start()
+			Application.OnThreadException(New IOException("sector 12 cannot be read"))
+			StartTests.Pump(200)
 		End Using
+		Assert.Equal(New String() {"sector 12 cannot be read"}, shown)
 	End Sub
 
 	<Fact>

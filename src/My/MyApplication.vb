@@ -33,7 +33,6 @@ Namespace My
 		''' </summary>
 		Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As Global.Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
 			Global.DebugLog.EnableFromCommandLine()
-			AddHandler Global.System.Windows.Forms.Application.ThreadException, AddressOf OnThreadException
 			Global.BuildAgeCheck.GetBuildOffset()
 			If Global.BuildAgeCheck.BuildStale Then
 				Me.HideSplashScreen()
@@ -44,14 +43,10 @@ Namespace My
 			Global.SettingsStore.Load()
 		End Sub
 
+		''' <summary>Under Mono the framework also routes the form thread's exceptions (Application.ThreadException) here.</summary>
 		Private Sub MyApplication_UnhandledException(ByVal sender As Object, ByVal e As Global.Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
 			ShowError(e.Exception)
 			e.ExitApplication = False
-		End Sub
-
-		''' <summary>Mono's framework routes only what escapes the message loop to UnhandledException.</summary>
-		Private Sub OnThreadException(ByVal sender As Object, ByVal e As Global.System.Threading.ThreadExceptionEventArgs)
-			ShowError(e.Exception)
 		End Sub
 
 		''' <summary>One ErrorDialog at a time: an error raised while it shows only goes to the debug log.</summary>

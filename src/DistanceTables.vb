@@ -276,7 +276,8 @@ Partial Friend Module DistanceTables
 
 
                 ' Too few links to place the FAT (files of one cluster each): the FAT that the boot
-                ' sector names is read instead.
+                ' sector names is read instead. The counts given to it pass the check below and pick
+                ' 16- or 32-bit entries.
                 If Math.Max(longPeakCount, shortPeakCount) < 50 AndAlso bootFatStart >= 0 Then
                     shortPeak = bootFatStart : longPeak = bootFatStart
                     shortSpan = bootFatLength : longSpan = bootFatLength

@@ -104,7 +104,6 @@ Public Class WindowTests
 			End Sub
 			t.Start()
 			Application.OnThreadException(New IOException("sector 12 cannot be read"))
-			StartTests.Pump(200)
 		End Using
 		Assert.Equal(New String() {"sector 12 cannot be read"}, shown)
 	End Sub

@@ -808,20 +808,24 @@ Partial Module CacheModule
       Dim miMirrorIndex As Integer
       MyBase.SaveState()
       LongIO.Write(_origin)
-      ' The member count is written before the members, so a reader knows how many follow.
+      LongIO.Write(_step)
+      ' The member count is written before the members, so a reader knows how many follow. Each
+      ' member is a presence flag, then its type and state, so an absent (Nothing) one is a flag.
       LongIO.Write(_members.Length)
       For miMirrorIndex = 0 To _members.Length - 1
-        _members(miMirrorIndex).SaveState()
+        LongIO.WriteBoolean(_members(miMirrorIndex) IsNot Nothing)
+        If (_members(miMirrorIndex) IsNot Nothing) Then AppInfo.WriteDisk(_members(miMirrorIndex))
       Next
     End Sub
     Friend Overrides Sub LoadState()
       Dim mMaxIndex, miMirrorIndex As Integer
       MyBase.LoadState()
       _origin = LongIO.Read()
+      _step = LongIO.Read()
       mMaxIndex = CInt(LongIO.Read())
       ReDim _members(mMaxIndex - 1)
       For miMirrorIndex = 0 To mMaxIndex - 1
-        _members(miMirrorIndex).LoadState()
+        If (LongIO.ReadBoolean()) Then _members(miMirrorIndex) = AppInfo.ReadDisk()
       Next
     End Sub
   End Class

@@ -459,6 +459,10 @@ Partial Module CacheModule
                             buffer(CInt(bufferOffset + i)) = buffer(CInt(bufferOffset + i)) Xor Me._parityBuffer(i)
                         Next
                     Next
+                ElseIf bWork = False Then
+                    ' No data slot read and there is no parity to rebuild from.
+                    AppInfo.FillUnreadable(buffer, CInt(bufferOffset), CInt(wsmBytesInThisRound))
+                    anyError = False
                 End If
                 length -= wsmBytesInThisRound
                 If length > 0 Then
@@ -472,7 +476,7 @@ Partial Module CacheModule
                     bufferOffset += wsmBytesInThisRound
                 End If
             End While
-            ' True unless a parity rebuild failed.
+            ' True unless a round could be neither read nor rebuilt.
             Return anyError
         End Function
 

@@ -49,10 +49,13 @@ Partial Friend Module FileSearch
                 ElseIf pattern = StringTable.djw(-1732819406) Then
                     Return True
                 ElseIf pattern(0) = StringTable.djw(-1732819406) Then
+                    ' Every place where the character after the star occurs is tried in turn.
                     Dim position As Integer = name.IndexOf(pattern(1))
-                    If position < 0 Then Return False
-                    pattern = pattern.Remove(0, 1)
-                    name = name.Remove(0, position)
+                    Do While position >= 0
+                        If WildcardMatch(name.Remove(0, position), pattern.Remove(0, 1)) Then Return True
+                        position = name.IndexOf(pattern(1), position + 1)
+                    Loop
+                    Return False
 
                 Else
                     If pattern(0) <> name(0) Then Return False

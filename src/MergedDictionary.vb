@@ -96,9 +96,8 @@ Partial Friend NotInheritable Class MergedDictionary(Of T0, T1)
             currentEnumerator = dictionaries(index).GetEnumerator() ' Получаем энумератор следующей последовательности.
 
             ' Делаем в новой последовательности первый доступный
-            ' элемент текущим и возвращаем True. Он всегда есть...
-            currentEnumerator.MoveNext()
-            Return True
+            ' элемент текущим; пустая последовательность пропускается.
+            Return MoveNext()
         End Function
 
         ''' <summary>

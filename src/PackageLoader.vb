@@ -283,8 +283,9 @@ NextSector:
         Dim tokens As List(Of String) = Tokenize(text)
 
         DebugLog.WriteList(tokens, StringTable.GetString(-1732836534))
-        ' The first token is taken as the group name. Everything before the first opening token
-        ' and from the last closing token on is dropped.
+        ' The first token is taken as the group name; an empty text yields no volumes. Everything
+        ' before the first opening token and from the last closing token on is dropped.
+        If (tokens.Count = 0) Then Return
         groupName = tokens.Item(0)
         index = tokens.FindIndex(Function(s) s = StringTable.GetString(-1732833787))
         If (index < 0) Then Return

@@ -352,9 +352,11 @@ ByVal destLength As Integer) As Integer
                     Array.Copy(source, src_n, dest, dst_n, copymask)
                     src_n += copymask
                     dst_n += copymask
+                    ' These literals end the block; the result is the decoded length.
+                    Return dst_n
                 Else
 
-                    CopyBlocks(dest, source, dst_i, src_n, dst_n)
+                    CopyBlocks(dest, source, src_n + copymask, src_n, dst_n)
                     src_n += copymask
                     dst_n = dst_i
 
@@ -364,12 +366,12 @@ ByVal destLength As Integer) As Integer
                 ' order.
                 v1 = BitConverter.ToUInt16(source, src_n)
                 src_n += 2
-                ofs = 0
-                Dim ae As Integer = CInt(CUInt(v1) - 1)
-                Dim src(ae) As Byte
-                Array.Copy(dest, dst_n - v1, src, 0, v1)
+                ' The match is read from the output itself, v1 bytes back, so a match longer than v1
+                ' repeats the bytes it has just written. It must not start before the output.
+                ofs = dst_n - CInt(v1)
+                Dim src() As Byte = dest
 
-                If did_copy AndAlso ofs < dst_n Then _
+                If did_copy AndAlso ofs < 0 Then _
     Throw New Exception()
                 copymask = copy And 15
                 If copymask = 15 Then
@@ -391,10 +393,10 @@ Throw New Exception()
                 If v1 < 8 Then
 
                     lp = lempel_offset(v1)
-                    dest(0) = src(0)
-                    dest(1) = src(1)
-                    dest(2) = src(2)
-                    dest(3) = src(3)
+                    dest(dst_n) = src(ofs)
+                    dest(dst_n + 1) = src(ofs + 1)
+                    dest(dst_n + 2) = src(ofs + 2)
+                    dest(dst_n + 3) = src(ofs + 3)
                     ofs += lempel(v1)
                     Array.Copy(src, ofs, dest, dst_n + 4, 4)
                     ofs -= lp
@@ -410,7 +412,7 @@ Throw New Exception()
                         Throw New Exception()
 
                     If dst_n < lpos Then
-                        CopyBlocks(dest, src, lpos, ofs, dst_n)
+                        CopyBlocks(dest, src, ofs + lpos - dst_n, ofs, dst_n)
                         ofs += lpos - dst_n
                         dst_n = lpos
                     End If
@@ -422,7 +424,7 @@ Throw New Exception()
                 Else
                     Array.Copy(src, ofs, dest, dst_n, 8)
                     If copymask > 16 Then
-                        CopyBlocks(dest, src, dst_i, ofs + 8, dst_n + 8)
+                        CopyBlocks(dest, src, ofs + dst_i - dst_n, ofs + 8, dst_n + 8)
                     End If
 
                 End If

@@ -50,6 +50,11 @@ Partial Public Module Persistence
             result.IsFlagged = (parts(1) = "1")
             result.Weight = CLng(parts(2))
 
+            ' "*" is the marker Serialize writes for an item list that is Nothing.
+            If parts(3) = "*" Then
+                result.Items = Nothing
+                Return result
+            End If
             Dim howMany As Integer = CInt(parts(3))
 
             Dim values() As String = Split(parts(4), "`")

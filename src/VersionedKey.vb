@@ -39,7 +39,8 @@ Friend NotInheritable Class VersionedKey
 	End Function
 
 	Public Shared Operator =(ByVal leftHand_ As VersionedKey, ByVal rightHand_ As VersionedKey) As Boolean
-		Return leftHand_.IsSameValue(rightHand_)
+		If leftHand_ Is Nothing Then Return rightHand_ Is Nothing
+		Return leftHand_.Equals(rightHand_)
 	End Operator
 
 	Public Shared Operator <>(ByVal leftHand_ As VersionedKey, ByVal rightHand_ As VersionedKey) As Boolean

@@ -177,7 +177,10 @@ Public Class VirtualDiskTests
 		Return StringTable.GetString(id)
 	End Function
 
-	''' <summary>An LVM2 physical volume: label in sector 1, metadata area at 4 KiB, data at 32 KiB.</summary>
+	''' <summary>
+	''' An LVM2 physical volume: label in sector 1, metadata area at 4 KiB, data at 32 KiB. The
+	''' metadata area's second location entry is empty (offset 512, length 0).
+	''' </summary>
 	Private Shared Function Pv(uuid As String, metadata As String) As Byte()
 		Dim img((64 + DataSize) * 512 - 1) As Byte, l = 512
 		Text.Encoding.ASCII.GetBytes("LABELONE").CopyTo(img, l)
@@ -187,7 +190,7 @@ Public Class VirtualDiskTests
 		Dim m = 4096, bytes = Text.Encoding.ASCII.GetBytes(metadata)
 		Text.Encoding.ASCII.GetBytes(" LVM2 x[5A%r0N*>").CopyTo(img, m + 4)
 		Put(img, m + 20, 1, 4) : Put(img, m + 24, 4096, 8) : Put(img, m + 32, 28672, 8)
-		Put(img, m + 40, 512, 8) : Put(img, m + 48, bytes.Length, 8)
+		Put(img, m + 40, 512, 8) : Put(img, m + 48, bytes.Length, 8) : Put(img, m + 64, 512, 8)
 		bytes.CopyTo(img, m + 512)
 		Return img
 	End Function
@@ -247,6 +250,40 @@ Public Class VirtualDiskTests
 			Assert.Equal(data, ReadAll(loaded))
 			Assert.Equal(stream.Length, stream.Position)
 		End Using
+	End Sub
+
+	' The members go with their types and the step with them; an absent member stays Nothing.
+	<Fact>
+	Public Sub RingGroupWithAnAbsentMemberSurvivesStateSaveAndLoad()
+		Dim ring As New CacheModule.RingGroup With {._origin = 8, ._step = 4}
+		Dim disks = Open("ring", {TestImages.Bytes(32 * 512, 1), TestImages.Bytes(32 * 512, 2), TestImages.Bytes(32 * 512, 3)})
+		ring._members = {disks(0), Nothing, disks(1), disks(2)}
+		Using stream As New MemoryStream()
+			CacheModule.LongIO.BeginWrite(stream)
+			AppInfo.WriteDisk(ring)
+			stream.Position = 0
+			CacheModule.LongIO.BeginRead(stream)
+			Dim loaded = DirectCast(AppInfo.ReadDisk(), CacheModule.RingGroup)
+			Assert.Null(loaded._members(1))
+			For s = 8 To 39
+				Dim want As AppInfo.SectorBuffer = Nothing, got As AppInfo.SectorBuffer = Nothing
+				Assert.True(ring.TryReadBlock(s, want))
+				Assert.True(loaded.TryReadBlock(s, got))
+				Assert.Equal(want.Data, got.Data)
+			Next
+		End Using
+	End Sub
+
+	' A chunk with no parity to rebuild from, whose data member is missing, reads as unreadable.
+	<Fact>
+	Public Sub AStripeWithoutParityIsUnreadableWhenItsDataIsMissing()
+		Dim stripe As New CacheModule.ParityGroup.Stripe
+		stripe.DataSlots.Add(0)
+		Dim group As New CacheModule.ParityGroup(Chunk, 1, New List(Of CacheModule.ParityGroup.Stripe) From {stripe})
+		group.AddChild(AppInfo.MissingDisk)
+		Dim buffer = TestImages.Bytes(Chunk * 512)
+		Assert.False(group.Transfer(0, 0, buffer.Length, buffer, 0))
+		Assert.Equal(New Byte(Chunk * 512 - 1) {}, buffer)
 	End Sub
 
 End Class

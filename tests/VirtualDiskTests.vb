@@ -233,23 +233,29 @@ Public Class VirtualDiskTests
 		Assert.Equal(data, ReadAll(volumes(0)))
 	End Sub
 
+	''' <summary>Saves disk's state as WriteDisk does and loads it back; the load reads all that was saved.</summary>
+	Private Shared Function SavedAndLoaded(disk As AppInfo.Disk) As AppInfo.Disk
+		Using stream As New MemoryStream()
+			CacheModule.LongIO.BeginWrite(stream)
+			AppInfo.WriteDisk(disk)
+			stream.Position = 0
+			CacheModule.LongIO.BeginRead(stream)
+			Dim loaded = AppInfo.ReadDisk()
+			Assert.Equal(stream.Length, stream.Position)
+			Return loaded
+		End Using
+	End Function
+
 	<Fact>
 	Public Sub NestedLayoutSurvivesStateSaveAndLoad()
 		Dim data(DataSize * 2 * 512 - 1) As Byte
 		_rnd.NextBytes(data)
 		Dim volume = LvmVolumes(data)(0)
-		Using stream As New MemoryStream()
-			CacheModule.LongIO.BeginWrite(stream)
-			AppInfo.WriteDisk(volume)
-			stream.Position = 0
-			CacheModule.LongIO.BeginRead(stream)
-			Dim loaded = AppInfo.ReadDisk()
-			Assert.IsType(volume.GetType(), loaded)
-			Assert.Equal(volume.GetPath(), loaded.GetPath())
-			Assert.Equal(volume.ToConfigText(), loaded.ToConfigText())
-			Assert.Equal(data, ReadAll(loaded))
-			Assert.Equal(stream.Length, stream.Position)
-		End Using
+		Dim loaded = SavedAndLoaded(volume)
+		Assert.IsType(volume.GetType(), loaded)
+		Assert.Equal(volume.GetPath(), loaded.GetPath())
+		Assert.Equal(volume.ToConfigText(), loaded.ToConfigText())
+		Assert.Equal(data, ReadAll(loaded))
 	End Sub
 
 	' The members go with their types and the step with them; an absent member stays Nothing.
@@ -258,20 +264,14 @@ Public Class VirtualDiskTests
 		Dim ring As New CacheModule.RingGroup With {._origin = 8, ._step = 4}
 		Dim disks = Open("ring", {TestImages.Bytes(32 * 512, 1), TestImages.Bytes(32 * 512, 2), TestImages.Bytes(32 * 512, 3)})
 		ring._members = {disks(0), Nothing, disks(1), disks(2)}
-		Using stream As New MemoryStream()
-			CacheModule.LongIO.BeginWrite(stream)
-			AppInfo.WriteDisk(ring)
-			stream.Position = 0
-			CacheModule.LongIO.BeginRead(stream)
-			Dim loaded = DirectCast(AppInfo.ReadDisk(), CacheModule.RingGroup)
-			Assert.Null(loaded._members(1))
-			For s = 8 To 39
-				Dim want As AppInfo.SectorBuffer = Nothing, got As AppInfo.SectorBuffer = Nothing
-				Assert.True(ring.TryReadBlock(s, want))
-				Assert.True(loaded.TryReadBlock(s, got))
-				Assert.Equal(want.Data, got.Data)
-			Next
-		End Using
+		Dim loaded = DirectCast(SavedAndLoaded(ring), CacheModule.RingGroup)
+		Assert.Null(loaded._members(1))
+		For s = 8 To 39
+			Dim want As AppInfo.SectorBuffer = Nothing, got As AppInfo.SectorBuffer = Nothing
+			Assert.True(ring.TryReadBlock(s, want))
+			Assert.True(loaded.TryReadBlock(s, got))
+			Assert.Equal(want.Data, got.Data)
+		Next
 	End Sub
 
 	' A chunk with no parity to rebuild from, whose data member is missing, reads as unreadable.

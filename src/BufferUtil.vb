@@ -80,7 +80,7 @@ Friend Module BufferUtil
       Dim probability As Double = histogram(index) / CDbl(total)
 
       ' Empty buckets are skipped because Log(0) would turn the sum into NaN.
-      If probability = 0 Then Continue For
+      If histogram(index) = 0 Then Continue For
       entropy -= probability * Math.Log(probability, 2)
 
     Next
@@ -104,7 +104,7 @@ Friend Module BufferUtil
 
       Dim pbx As Double = counts(i) / CDbl(mx)
 
-      If pbx = 0 Then Continue For
+      If counts(i) = 0 Then Continue For
       pb -= pbx * Math.Log(pbx, 2)
     Next
 
@@ -130,7 +130,7 @@ Friend Module BufferUtil
 
       Dim pbx As Double = histogram(bucket) / CDbl(totalCount)
 
-      If pbx = 0 Then Continue For
+      If histogram(bucket) = 0 Then Continue For
       pb -= pbx * Math.Log(pbx, 2)
 
     Next

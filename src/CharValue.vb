@@ -29,11 +29,10 @@ Friend NotInheritable Class CharValue
     End Function
 
     ''' <summary>
-    ''' fhx is copied before the type switch, so an unknown code throws ArgumentOutOfRangeException
-    ''' with fhy already applied and the character unchanged.
+    ''' fhx is copied after the type switch, so an unknown code throws ArgumentOutOfRangeException
+    ''' with fhy not yet applied and the character unchanged.
     ''' </summary>
     Public Overrides Function AssignFrom(ByVal value As FieldValue) As FieldValue
-        Me.fhy(value.fhx())
         Select Case value.GetTypeCode()
             Case 12
                 ' Convert.ToChar throws when the value has no Char equivalent instead of
@@ -72,6 +71,7 @@ Friend NotInheritable Class CharValue
             Case Else
                 Throw New ArgumentOutOfRangeException
         End Select
+        Me.fhy(value.fhx())
         Return Me
     End Function
 

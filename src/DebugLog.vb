@@ -309,14 +309,14 @@ Friend Module DebugLog
             )
 
         ' The list lines are bracketed by opening and closing marker lines in the trace.
-        WriteFormatted("---O---", title, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        WriteFormatted("---O--- {0}", title, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Dim x As Integer
         For x = 0 To items.Count - 1
             WriteLine(items(x))
         Next
 
-        WriteFormatted("---C---", title, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        WriteFormatted("---C--- {0}", title, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
     End Sub
 

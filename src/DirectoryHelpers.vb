@@ -68,8 +68,9 @@ Module DirectoryHelpers
                         If lastError = AlreadyExistsError Then
                             Dim fileAttributes As UInteger = NativeFileMethods.GetFileAttributes("\\?\" & candidate)
                             ' An existing entry with the directory attribute counts as success; an
-                            ' existing file keeps the error, so the next numbered name is tried.
-                            If (fileAttributes And &H10UI) <> 0UI Then lastError = 0
+                            ' existing file, or a failed query (all bits set), keeps the error, so the
+                            ' next numbered name is tried.
+                            If fileAttributes <> &HFFFFFFFFUI AndAlso (fileAttributes And &H10UI) <> 0UI Then lastError = 0
                             DebugLog.WriteFormatted("fileAttributes={0} lastError={1}", fileAttributes, lastError, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         End If
                     End If

@@ -37,9 +37,8 @@ Friend NotInheritable Class EnumWrapper
 	End Function
 
 	Public Overrides Function AssignFrom(ByVal other As FieldValue) As FieldValue
-		' The state id is copied before the value, so it has already changed if a conversion below
+		' The state id is copied after the value, so both stay as they were if a conversion below
 		' throws.
-		SetStateId(other.GetStateId())
 		Dim otherId As Integer = other.GetKind()
 		Select Case otherId
 			Case 9
@@ -85,6 +84,7 @@ Friend NotInheritable Class EnumWrapper
 			Case Else
 				Throw New ArgumentOutOfRangeException()
 		End Select
+		SetStateId(other.GetStateId())
 		Return Me
 	End Function
 

@@ -39,9 +39,8 @@ Friend NotInheritable Class ScratchState
 
   Public Shared Sub ClearAll(ByVal a As Array)
 
-    ' Length is the first dimension only, so a multi-dimensional array has just that many elements
-    ' cleared from the start of its storage.
-    ClearRange(a, 0, a.GetLength(0))
+    ' Length counts every element of every dimension, so the whole array is cleared.
+    ClearRange(a, 0, a.Length)
 
   End Sub
 

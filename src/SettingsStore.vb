@@ -79,13 +79,13 @@ Partial Friend Module SettingsStore
     Private Sub SaveStore(ByVal scope As SettingsScope, ByVal path As String)
         Try
             Dim formatter As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-            Dim file As New IO.FileStream(path, IO.FileMode.Create)
             Dim buffer As New IO.MemoryStream
             formatter.Serialize(buffer, _stores(scope))
             Dim data(CInt(buffer.Length - 1)) As Byte
             buffer.Seek(0, IO.SeekOrigin.Begin)
             buffer.Read(data, 0, CInt(buffer.Length))
             Scramble(data)
+            Dim file As New IO.FileStream(path, IO.FileMode.Create)
             file.Write(data, 0, data.Length)
             file.Close()
             buffer.Close()

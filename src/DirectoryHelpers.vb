@@ -70,7 +70,7 @@ Module DirectoryHelpers
                             ' An existing entry with the directory attribute counts as success; an
                             ' existing file, or a failed query (all bits set), keeps the error, so the
                             ' next numbered name is tried.
-                            If fileAttributes <> &HFFFFFFFFUI AndAlso (fileAttributes And &H10UI) <> 0UI Then lastError = 0
+                            If fileAttributes <> UInteger.MaxValue AndAlso (fileAttributes And &H10UI) <> 0UI Then lastError = 0
                             DebugLog.WriteFormatted("fileAttributes={0} lastError={1}", fileAttributes, lastError, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         End If
                     End If

@@ -50,20 +50,19 @@ Module TiffParser
     End Function
 
     '-- Aggregates the given long value into the given list.
-    Private Sub AddValues(ByVal values As List(Of Long), ByVal offset As Long, ByVal count As Long)
-        ' A 4-byte field holds its value inline, so the offset field is the value itself. Larger
-        ' fields are read only if they lie past the header and within 1,400,000 bytes, then split
-        ' into 32-bit values.
-        If (count = 4) Then
-            values.Add(offset)
-        ElseIf (offset >= 8) AndAlso (count <= 1400000) Then
-            Dim buff() As Byte = New Byte(CInt(count - 1)) {}
-            If source.ewy(offset, count, buff, 0) Then
-                For index As Integer = 0 To CInt(count \ 4 - 1)
-                    values.Add(GetUInt32(buff, (index * 4)))
-                Next
-            End If
+    Private Sub AddValues(ByVal values As List(Of Long), ByVal offset As Long, ByVal count As Long, ByVal unitSize As Integer)
+        ' A field of up to 4 bytes holds its values inline, in the offset field itself: one LONG,
+        ' or one or two SHORTs. Larger fields are read only if they lie past the header and within
+        ' 1,400,000 bytes. The bytes are split into values of unitSize: 2 for SHORT, else 4.
+        Dim buff() As Byte = BitConverter.GetBytes(If(bigEndian, AppState.etg(CUInt(offset)), CUInt(offset)))
+        If (count > 4) Then
+            If (offset < 8) OrElse (count > 1400000) Then Return
+            buff = New Byte(CInt(count - 1)) {}
+            If Not source.ewy(offset, count, buff, 0) Then Return
         End If
+        For index As Integer = 0 To CInt(count \ unitSize - 1)
+            If unitSize = 2 Then values.Add(GetUInt16(buff, (index * 2))) Else values.Add(GetUInt32(buff, (index * 4)))
+        Next
     End Sub
 
     Private Function ParseEntry(ByVal entryOffset As Long, ByVal depth As Integer, ByVal offsets As List(Of Long), ByVal lengths As List(Of Long)) As AppState.ParseResult
@@ -156,11 +155,11 @@ Module TiffParser
             ' These are StripOffsets (273), StripByteCounts (279), JPEGInterchangeFormat (513) and
             ' its length (514); the JPEG pair is always a single inline value.
             Case 273
-                AddValues(offsets, valueOffset, dataSz)
+                AddValues(offsets, valueOffset, dataSz, If(fieldType = 3, 2, 4))
             Case 513
                 offsets.Add(valueOffset)
             Case 279
-                AddValues(lengths, valueOffset, dataSz)
+                AddValues(lengths, valueOffset, dataSz, If(fieldType = 3, 2, 4))
             Case 514
                 lengths.Add(valueOffset)
         End Select

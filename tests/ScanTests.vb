@@ -109,6 +109,33 @@ Public Class ScanTests
 	End Sub
 
 	<Theory>
+	<InlineData(1)>
+	<InlineData(3)>
+	Public Sub TiffFoundBySignatureEndsAtItsLastStripWhenTheStripFieldsAreShorts(ByVal strips As Integer)
+		' A little-endian TIFF at sector 4 of a blank disk: its directory holds only the strip
+		' offsets and byte counts, as SHORTs, inline for one strip and after the directory for three.
+		Dim tiff(511) As Byte, inline As Boolean = strips = 1
+		Put(tiff, 0, &H2A4949, 4) : Put(tiff, 4, 8, 4) : Put(tiff, 8, 2, 2)
+		For field = 0 To 1
+			Dim entry As Integer = 10 + 12 * field
+			Put(tiff, entry, If(field = 0, 273, 279), 2) : Put(tiff, entry + 2, 3, 2) : Put(tiff, entry + 4, strips, 4)
+			Dim values As Integer = If(inline, entry + 8, 40 + 8 * field)
+			If Not inline Then Put(tiff, entry + 8, values, 4)
+			For n = 0 To strips - 1
+				Put(tiff, values + 2 * n, If(field = 0, 100 + 100 * n, 100), 2)
+			Next
+		Next
+		Dim img As String = Path.Combine(NewFolder(), "raw.img")
+		Dim disk(128 * 512 - 1) As Byte
+		Array.Copy(tiff, 0, disk, 4 * 512, tiff.Length)
+		File.WriteAllBytes(img, disk)
+		Scan(New AppInfo.SizedFileEntry(img))
+
+		Dim found As CacheKey = SubFolder(GlobalState.TypeHandlers(FileSystemDefs.FsType.RAW)).GetMatches().Single()
+		Assert.Equal(100L + 100 * strips, found.__n2794b6b2e70cb33251b61e30)
+	End Sub
+
+	<Theory>
 	<InlineData(1000, False)>
 	<InlineData(1001, True)>
 	Public Sub MoreThanAThousandFatFilesAreListedAndShowTheEditionNotice(ByVal count As Integer, ByVal shown As Boolean)

@@ -55,14 +55,8 @@ Partial Friend Module AppInfo
     Friend NotInheritable Class SectorBuffer
         Friend Data As Byte() = New Byte(511) {}
 
-        Friend ReadOnly Property dsj As Byte()
-            Get
-                Return Data
-            End Get
-        End Property
-
         ''' <summary>Overlays count bytes from offset on a structure.</summary>
-        Friend Sub dsl(Of T)(ByVal offset As Integer, ByVal count As Integer, ByRef target As T)
+        Friend Sub ReadStruct(Of T)(ByVal offset As Integer, ByVal count As Integer, ByRef target As T)
             AppState.ReadStruct(Data, CUInt(offset), CUInt(count), target)
         End Sub
     End Class
@@ -84,22 +78,12 @@ Partial Friend Module AppInfo
         End Get
     End Property
 
-    Friend ReadOnly Property dri As SectorBuffer
-        Get
-            Return EmptyBuffer
-        End Get
-    End Property
-
     ''' <summary>A new zeroed sector.</summary>
     Friend Function NewSectorBuffer() As SectorBuffer
         Return New SectorBuffer()
     End Function
 
     Friend Function NewSector() As SectorBuffer
-        Return NewSectorBuffer()
-    End Function
-
-    Friend Function drx() As SectorBuffer
         Return NewSectorBuffer()
     End Function
 
@@ -121,7 +105,7 @@ Partial Friend Module AppInfo
         Private _path As String = String.Empty
         Private _deviceKind As NodeKind3 = NodeKind3.PhysicalDisk
         ''' <summary>Sector where a member's data starts (pool members).</summary>
-        Friend dzn As Long = 0
+        Friend DataStartSector As Long = 0
 
         ''' <summary>Reads one sector; False when it cannot be read.</summary>
         Friend Overridable Function TryReadBlock(ByVal sector As Long, ByRef block As SectorBuffer) As Boolean
@@ -130,10 +114,6 @@ Partial Friend Module AppInfo
         End Function
 
         Friend Function TryReadSector(ByVal sector As Long, ByRef block As SectorBuffer) As Boolean
-            Return TryReadBlock(sector, block)
-        End Function
-
-        Friend Function __na091c25ade3f10bae52a5dac(ByVal sector As Long, ByRef block As SectorBuffer) As Boolean
             Return TryReadBlock(sector, block)
         End Function
 
@@ -154,10 +134,6 @@ Partial Friend Module AppInfo
             Return result
         End Function
 
-        Friend Function dzw(ByVal sector As Long, ByVal offset As Long, ByVal count As Integer, ByVal hint As SectorBuffer) As Byte()
-            Return ReadBytes(sector, offset, count, hint)
-        End Function
-
         ''' <summary>Size in sectors.</summary>
         Friend Overridable ReadOnly Property Capacity As Long
             Get
@@ -166,12 +142,6 @@ Partial Friend Module AppInfo
         End Property
 
         Friend ReadOnly Property SectorCount As Long
-            Get
-                Return Capacity
-            End Get
-        End Property
-
-        Friend ReadOnly Property __n6c9a12fffae6674a0a7c8b0c As Long
             Get
                 Return Capacity
             End Get
@@ -222,19 +192,6 @@ Partial Friend Module AppInfo
             End Set
         End Property
 
-        Friend Property dzg As String
-            Get
-                Return Caption
-            End Get
-            Set(ByVal value As String)
-                Caption = value
-            End Set
-        End Property
-
-        Friend Function dzx() As String
-            Return Caption
-        End Function
-
         Friend Sub SetCaption(ByVal value As String)
             Caption = value
         End Sub
@@ -265,12 +222,6 @@ Partial Friend Module AppInfo
             End Get
         End Property
 
-        Friend ReadOnly Property __na759767d3ba1adfa7afb48cb As String
-            Get
-                Return Summary
-            End Get
-        End Property
-
         ''' <summary>Status as a number (see NodeKind).</summary>
         Friend Function StatusValue() As Integer
             Return CInt(Kind)
@@ -280,19 +231,9 @@ Partial Friend Module AppInfo
             Return StatusValue()
         End Function
 
-        Friend Function __neabd9b06f637a5fd96a3d70f() As Integer
-            Return StatusValue()
-        End Function
-
         Friend Overridable ReadOnly Property Kind As NodeKind
             Get
                 Return NodeKind.OK
-            End Get
-        End Property
-
-        Friend ReadOnly Property __n650e19854cbad4739433adb2 As NodeKind
-            Get
-                Return Kind
             End Get
         End Property
 
@@ -327,20 +268,12 @@ Partial Friend Module AppInfo
             lv.Items.Add(item)
         End Sub
 
-        Friend Sub dzt(ByVal lv As ListView, ByVal name As String, ByVal value As String, ByVal level As Integer)
-            AddRow(lv, name, value, level)
-        End Sub
-
         ''' <summary>A note kept for a sector; none are kept by default.</summary>
         Friend Overridable Function GetNote(ByVal sector As Long) As String
             Return String.Empty
         End Function
 
         Friend Function NoteAt(ByVal sector As Long) As String
-            Return GetNote(sector)
-        End Function
-
-        Friend Function dzu(ByVal sector As Long) As String
             Return GetNote(sector)
         End Function
 
@@ -403,14 +336,14 @@ Partial Friend Module AppInfo
             LongIO.WriteString(_caption)
             LongIO.WriteString(_path)
             LongIO.WriteLong(CLng(_deviceKind))
-            LongIO.WriteLong(dzn)
+            LongIO.WriteLong(DataStartSector)
         End Sub
 
         Friend Overridable Sub LoadState()
             _caption = LongIO.ReadString()
             _path = LongIO.ReadString()
             _deviceKind = CType(LongIO.ReadLong(), NodeKind3)
-            dzn = LongIO.ReadLong()
+            DataStartSector = LongIO.ReadLong()
         End Sub
 
         Friend Overridable Function Describe() As String

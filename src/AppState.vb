@@ -27,35 +27,13 @@ Friend Module AppState
     End Enum
 
     Friend Enum ParseResult
-        noE = 0
-        toI = 1
+        NoError = 0
+        Invalid = 1
     End Enum
 
-    ''' <summary>A hash set; the short names are the same members.</summary>
+    ''' <summary>A hash set.</summary>
     Friend Class ByteSet(Of T)
         Inherits HashSet(Of T)
-
-        Friend Function evq(ByVal item As T) As Boolean
-            Return Add(item)
-        End Function
-
-        Friend Function evp(ByVal item As T) As Boolean
-            Return Contains(item)
-        End Function
-
-        Friend ReadOnly Property evr As Integer
-            Get
-                Return Count
-            End Get
-        End Property
-
-        Friend Sub evs()
-            Clear()
-        End Sub
-
-        Friend Sub evu(ByVal target As T(), ByVal index As Integer)
-            CopyTo(target, index)
-        End Sub
     End Class
 
     Friend Class BitSet
@@ -100,10 +78,6 @@ Friend Module AppState
         Return FormatSize(bytes)
     End Function
 
-    Friend Function etl(ByVal bytes As Long) As String
-        Return FormatSize(bytes)
-    End Function
-
     Friend Function WaitCursor() As Cursor
         Return Cursors.WaitCursor
     End Function
@@ -112,12 +86,8 @@ Friend Module AppState
         Application.DoEvents()
     End Sub
 
-    Friend Sub esw()
-        PumpEvents()
-    End Sub
-
     ''' <summary>Text fit for display: control characters are left out.</summary>
-    Friend Function esq(ByVal text As String) As String
+    Friend Function RemoveControlChars(ByVal text As String) As String
         If text Is Nothing Then Return String.Empty
         Dim sb As New System.Text.StringBuilder(text.Length)
         For Each c As Char In text
@@ -147,14 +117,6 @@ Friend Module AppState
         Return BitConverter.ToInt64(BitConverter.GetBytes(SwapUInt64(BitConverter.ToUInt64(BitConverter.GetBytes(value), 0))), 0)
     End Function
 
-    Friend Function etg(ByVal value As UInt32) As UInt32
-        Return SwapUInt32(value)
-    End Function
-
-    Friend Function eth(ByVal value As UInt16) As UInt16
-        Return SwapUInt16(value)
-    End Function
-
     ''' <summary>
     ''' Overlays size bytes of data from offset on target (a structure, or a class with a fixed
     ''' layout). Bytes past the end of data read as zero.
@@ -180,21 +142,17 @@ Friend Module AppState
         ReadStruct(data, offset, size, target)
     End Sub
 
-    Friend Sub esd(Of T)(ByVal data As Byte(), ByVal offset As UInteger, ByVal size As UInteger, ByRef target As T)
-        ReadStruct(data, offset, size, target)
-    End Sub
-
-    Friend Function esk(ByVal bytes As Byte(), ByVal start As Integer, ByVal count As Integer, ByVal encoding As System.Text.Encoding) As String
+    Friend Function DecodeText(ByVal bytes As Byte(), ByVal start As Integer, ByVal count As Integer, ByVal encoding As System.Text.Encoding) As String
         Return encoding.GetString(bytes, start, count)
     End Function
 
     ''' <summary>chars UTF-16LE characters from offset.</summary>
-    Friend Function esi(ByVal bytes As Byte(), ByVal offset As Integer, ByVal chars As Integer) As String
+    Friend Function DecodeUtf16(ByVal bytes As Byte(), ByVal offset As Integer, ByVal chars As Integer) As String
         Return System.Text.Encoding.Unicode.GetString(bytes, offset, chars * 2)
     End Function
 
     ''' <summary>A FAT date and time; an unset or impossible stamp gives Nothing.</summary>
-    Friend Function etu(ByVal fatDate As UInt16, ByVal fatTime As UInt16) As Date
+    Friend Function FromFatDateTime(ByVal fatDate As UInt16, ByVal fatTime As UInt16) As Date
         If fatDate = 0 Then Return Nothing
         Try
             Return New Date(1980 + (fatDate >> 9), (fatDate >> 5) And 15, fatDate And 31,
@@ -205,12 +163,12 @@ Friend Module AppState
     End Function
 
     ''' <summary>Unix seconds as a UTC date.</summary>
-    Friend Function esl(ByVal seconds As Long) As Date
+    Friend Function FromUnixTime(ByVal seconds As Long) As Date
         Return New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).AddSeconds(seconds)
     End Function
 
     ''' <summary>A UTC date as local time.</summary>
-    Friend Function esm(ByVal utc As Date) As Date
+    Friend Function UtcToLocal(ByVal utc As Date) As Date
         Return utc.ToLocalTime()
     End Function
 
@@ -230,14 +188,14 @@ Friend Enum FileFlags As UShort
 End Enum
 
 ''' <summary>What a search matches: files, folders or both.</summary>
-Friend Enum lv
+Friend Enum SearchKind
     FilesFoldersLinks
     OnlyFiles
     OnlyFolders
 End Enum
 
 ''' <summary>Which deleted state a search matches.</summary>
-Friend Enum lw
+Friend Enum DeletedFilter
     OnlyAuthorisedEntries
     OnlyCurrentViolations
     OnlyFoundViolations
@@ -250,7 +208,7 @@ End Enum
 
 Friend Module Encodings
     ''' <summary>The OEM code page of FAT short names.</summary>
-    Friend ReadOnly elv As System.Text.Encoding = OemEncoding()
+    Friend ReadOnly Oem As System.Text.Encoding = OemEncoding()
 
     Private Function OemEncoding() As System.Text.Encoding
         Try

@@ -53,9 +53,6 @@ Partial Friend Module CacheModule
             slab = value >> 16
         End Sub
 
-        Friend Shared Sub fvk(ByVal value As Integer, ByRef member As Integer, ByRef slab As Long)
-            Split(value, member, slab)
-        End Sub
     End Class
 
     ''' <summary>
@@ -449,10 +446,6 @@ Partial Friend Module CacheModule
             Write(value)
         End Sub
 
-        Friend Shared Sub fyv(ByVal value As Long)
-            Write(value)
-        End Sub
-
         Friend Shared Function Read() As Long
             Return _reader.ReadInt64()
         End Function
@@ -461,45 +454,25 @@ Partial Friend Module CacheModule
             Return Read()
         End Function
 
-        Friend Shared Function fyw() As Long
-            Return Read()
-        End Function
-
         Friend Shared Sub WriteString(ByVal value As String)
             _writer.Write(If(value, String.Empty))
             _writer.Flush()
-        End Sub
-
-        Friend Shared Sub fzb(ByVal value As String)
-            WriteString(value)
         End Sub
 
         Friend Shared Function ReadString() As String
             Return _reader.ReadString()
         End Function
 
-        Friend Shared Function fzc() As String
-            Return ReadString()
-        End Function
-
         Friend Shared Sub WriteBoolean(ByVal value As Boolean)
             Write(If(value, 1L, 0L))
-        End Sub
-
-        Friend Shared Sub fzf(ByVal value As Boolean)
-            WriteBoolean(value)
         End Sub
 
         Friend Shared Function ReadBoolean() As Boolean
             Return Read() <> 0
         End Function
 
-        Friend Shared Function fzg() As Boolean
-            Return ReadBoolean()
-        End Function
-
         ''' <summary>Writes a sector-label map: count, then each key and text.</summary>
-        Friend Shared Sub fzu(ByVal labels As MergedDictionary(Of Long, String))
+        Friend Shared Sub WriteLabels(ByVal labels As MergedDictionary(Of Long, String))
             Dim entries As New List(Of KeyValuePair(Of Long, String))(labels)
             Write(entries.Count)
             For Each entry As KeyValuePair(Of Long, String) In entries
@@ -508,7 +481,7 @@ Partial Friend Module CacheModule
             Next
         End Sub
 
-        Friend Shared Function fzs() As MergedDictionary(Of Long, String)
+        Friend Shared Function ReadLabels() As MergedDictionary(Of Long, String)
             Dim result As New MergedDictionary(Of Long, String)
             For i As Long = 1 To Read()
                 Dim key As Long = Read()
@@ -528,10 +501,6 @@ Partial Friend Module CacheModule
         End Sub
 
         Friend Shared Sub AddMessage(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
-            ShowStatus(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8)
-        End Sub
-
-        Friend Shared Sub ghg(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
             ShowStatus(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8)
         End Sub
 

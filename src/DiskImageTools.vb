@@ -36,14 +36,14 @@ Friend Module DiskImageTools
         End Try
     End Sub
 
-    Friend Function IsValidHeader(ByVal smdi As ImageHeader, ByRef offDein As Integer) As Boolean
-        If smdi.Revision < 48 OrElse smdi.Revision > 510 Then
+    Friend Function IsValidHeader(ByVal header As ImageHeader, ByRef recordSectors As Integer) As Boolean
+        If header.Revision < 48 OrElse header.Revision > 510 Then
             Return False
         End If
         ' BlockCount minus one is the sector count and must match TotalBytes. BlockCount 3 gives 2
         ' sectors, so TotalBytes must be 1024.
-        offDein = CType(smdi.BlockCount - 1, Integer)
-        If offDein > 128 OrElse offDein <= 0 OrElse offDein * 512L <> smdi.TotalBytes OrElse smdi.TableStart >= smdi.UsedBytes OrElse smdi.UsedBytes > smdi.TotalBytes OrElse smdi.UsedBytes < 16 OrElse smdi.TotalBytes = 0 OrElse smdi.UsedBytes = 0 Then
+        recordSectors = CType(header.BlockCount - 1, Integer)
+        If recordSectors > 128 OrElse recordSectors <= 0 OrElse recordSectors * 512L <> header.TotalBytes OrElse header.TableStart >= header.UsedBytes OrElse header.UsedBytes > header.TotalBytes OrElse header.UsedBytes < 16 OrElse header.TotalBytes = 0 OrElse header.UsedBytes = 0 Then
             Return False
         End If
         Return True
@@ -107,24 +107,24 @@ Friend Module DiskImageTools
         End Try
     End Sub
 
-    Friend Sub ReadFileInfo(ByVal buffer As Byte(), ByVal nidi As DirectoryEntry, ByVal name As StringBuilder, ByVal smdi As ImageHeader, ByVal offNref As Integer, ByRef nsClass As SegmentKind, ByRef wsName As String, ByRef cFolderRC As Long)
-        Dim num As UShort = nidi.NameLength
+    Friend Sub ReadFileInfo(ByVal buffer As Byte(), ByVal nameEntry As DirectoryEntry, ByVal name As StringBuilder, ByVal header As ImageHeader, ByVal entryOffset As Integer, ByRef nameKind As SegmentKind, ByRef fileName As String, ByRef parentReference As Long)
+        Dim num As UShort = nameEntry.NameLength
         If num = 0 Then
             Exit Sub
         End If
         name.Remove(0, name.Length)
         For i As UShort = 0 To num - 1
-            ' The UTF-16 name follows the 66-byte fixed part of the entry at offNref. Reading
+            ' The UTF-16 name follows the 66-byte fixed part of the entry at entryOffset. Reading
             ' stops before UsedBytes.
-            Dim num2 As UInteger = CType(offNref + 66 + i * 2, UInteger)
-            If num2 >= CLng(smdi.UsedBytes) - 1L Then
+            Dim num2 As UInteger = CType(entryOffset + 66 + i * 2, UInteger)
+            If num2 >= CLng(header.UsedBytes) - 1L Then
                 Exit For
             End If
             name.Append(ChrW(BitConverter.ToUInt16(buffer, CInt(num2))))
         Next
         ' A Method outside 0 to 3 leaves num3 at SegmentKind's default value.
         Dim num3 As SegmentKind
-        Select Case nidi.Method
+        Select Case nameEntry.Method
             Case 0
                 num3 = SegmentKind.FILE_NAME_POSIX
             Case 1
@@ -134,33 +134,33 @@ Friend Module DiskImageTools
             Case 3
                 num3 = SegmentKind.FILE_NAME_DOS_AND_NTFS
         End Select
-        ' A name replaces the current one only if its class is at least as high as nsClass, so an
+        ' A name replaces the current one only if its class is at least as high as nameKind, so an
         ' equal class takes the later entry.
-        If num3 < nsClass Then
+        If num3 < nameKind Then
             Exit Sub
         End If
-        wsName = name.ToString()
-        nsClass = num3
-        cFolderRC = CLng(nidi.GetStartOffset())
+        fileName = name.ToString()
+        nameKind = num3
+        parentReference = CLng(nameEntry.GetStartOffset())
     End Sub
 
-    Friend Function LocateFileEntry(ByVal head As Byte(), ByVal stub As AppInfo.Disk, ByVal offNidi As Long) As ExtractInfo
+    Friend Function LocateFileEntry(ByVal head As Byte(), ByVal stub As AppInfo.Disk, ByVal recordSector As Long) As ExtractInfo
         Dim num As Integer
         Dim num2, num5 As UInteger
-        Dim fwa As ExtractInfo = New ExtractInfo()
-        Dim smdi As ImageHeader = New ImageHeader()
-        Dim nusi As EntryRecord = New EntryRecord()
-        AppState.esd(head, 0UI, CType(Marshal.SizeOf(smdi), UInteger), smdi)
-        If Not IsValidHeader(smdi, num) Then
+        Dim result As ExtractInfo = New ExtractInfo()
+        Dim header As ImageHeader = New ImageHeader()
+        Dim record As EntryRecord = New EntryRecord()
+        AppState.ReadStruct(head, 0UI, CType(Marshal.SizeOf(header), UInteger), header)
+        If Not IsValidHeader(header, num) Then
             Return Nothing
         End If
-        Dim sectors As Byte() = stub.dzw(offNidi, 0, num * 512, Nothing)
+        Dim sectors As Byte() = stub.ReadBytes(recordSector, 0, num * 512, Nothing)
         FixSectorTrailers(sectors)
-        num2 = smdi.TableStart
+        num2 = header.TableStart
         While True
             ' Attributes are walked from TableStart. Each begins with a 4-byte type and a 4-byte
             ' length, and UInteger.MaxValue ends the list.
-            If num2 >= CLng(smdi.UsedBytes) - 8L Then
+            If num2 >= CLng(header.UsedBytes) - 8L Then
                 Exit While
             End If
             Dim value As Long
@@ -174,7 +174,7 @@ Friend Module DiskImageTools
                 Exit While
             End If
             Try
-                If num2 + num5 >= smdi.UsedBytes Then
+                If num2 + num5 >= header.UsedBytes Then
                     Exit While
                 End If
             Catch ex As Exception
@@ -196,18 +196,18 @@ Friend Module DiskImageTools
                 If sectors(CInt(num2 + 8L)) = 0 Then
                     Return Nothing
                 End If
-                If num5 < Marshal.SizeOf(nusi) Then
+                If num5 < Marshal.SizeOf(record) Then
                     Exit While
                 End If
-                AppState.esd(sectors, num2, CType(Marshal.SizeOf(nusi), UInteger), nusi)
-                If nusi.Offset >= num5 Then
+                AppState.ReadStruct(sectors, num2, CType(Marshal.SizeOf(record), UInteger), record)
+                If record.Offset >= num5 Then
                     Continue While
                 End If
-                If nusi.RawSize <= 0 And smdi.GetPackedCount() = 0L Then
+                If record.RawSize <= 0 And header.GetPackedCount() = 0L Then
                     Continue While
                 End If
-                Dim num7 As Integer = CInt(num2 + nusi.Offset)
-                Dim num8 As Integer = CInt(num5 - nusi.Offset)
+                Dim num7 As Integer = CInt(num2 + record.Offset)
+                Dim num8 As Integer = CInt(num5 - record.Offset)
                 runData = New Byte(num8 - 1) {}
                 Array.Copy(sectors, num7, runData, 0, runData.Length)
                 Dim runs As List(Of Run) = New List(Of Run)()
@@ -227,17 +227,17 @@ Friend Module DiskImageTools
                 End If
                 Try
                     ' For example, PackedSize 1,048,576 with 256 counted units gives 8.
-                    fwa.DecodedBlocks = CLng(nusi.PackedSize) \ value \ 512L
+                    result.DecodedBlocks = CLng(record.PackedSize) \ value \ 512L
                 Catch ex As OverflowException
                     Return Nothing
                 End Try
-                If fwa.DecodedBlocks = 0L Then
+                If result.DecodedBlocks = 0L Then
                     Return Nothing
                 End If
-                fwa.DataLength = value
-                fwa.FirstOffset = runs(0).RunningTotal
-                fwa.RawSize = CLng(nusi.RawSize)
-                Return fwa
+                result.DataLength = value
+                result.FirstOffset = runs(0).RunningTotal
+                result.RawSize = CLng(record.RawSize)
+                Return result
             Finally
                 num2 += num5
             End Try
@@ -257,14 +257,14 @@ Friend Module DiskImageTools
             num2 += 1L
         End If
         Dim sectors2 As Byte() = New Byte(CType(num2 * 512L - 1L, Integer)) {}
-        Dim dbId3 As AppInfo.SectorBuffer = AppInfo.dri
+        Dim block As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
         Dim num3 As Long = 0L
         While num3 <= num2 - 1L
-            If Not GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(start + num3, dbId3) Then
+            If Not GlobalState.ActiveHost.TryReadBlock(start + num3, block) Then
                 ' A failed read returns the result still filled with zeros.
                 Return result
             End If
-            Array.Copy(dbId3.dsj, 0L, sectors2, num3 * 512L, 512L)
+            Array.Copy(block.Data, 0L, sectors2, num3 * 512L, 512L)
             num3 += 1L
         End While
         ' Trailers are restored across the whole read before slicing, because the trailer array is

@@ -62,7 +62,7 @@ Module DiskLayout
         Private Sub ReadRawSector(ByVal data1() As Byte, ByVal data2() As Byte, ByVal position As Long)
             If data1.Length < 7 OrElse 7 + data1(6) > data1.Length Then Return
             Dim parentId As Long = AppState.SwapUInt32(BitConverter.ToUInt32(data1, 2))
-            Dim name As String = AppState.esk(data1, 7, data1(6), MacRoman)
+            Dim name As String = AppState.DecodeText(data1, 7, data1(6), MacRoman)
             ' The volume's root folder (id 2, parent 1) is this driver's root (id 0).
             If parentId = 2 Then parentId = 0
             Select Case data2(0)
@@ -81,7 +81,7 @@ Module DiskLayout
                     Dim key As CacheKey = Nothing
                     If Not fileKeys.TryGetValue(fileId, key) Then
                         key = New CacheKey(FileSystemDefs.FsType.Hfs)
-                        key.cvg = New di.SectorRequest()
+                        key.cvg = New SectorRuns.SectorRequest()
                         fileKeys.Add(fileId, key)
                         FsRegistry.edu(FileSystemDefs.FsType.Hfs)
                     End If

@@ -128,7 +128,7 @@ Friend MustInherit Class DiskBase
         Dim size As Integer = geometry.BlockLength
         Dim tableSize As Integer = Marshal.SizeOf(table)
         For i As Integer = 0 To data.Length \ size - 1
-            AppState.esd(data, CUInt(i * size), CUInt(tableSize), table)
+            AppState.ReadStruct(data, CUInt(i * size), CUInt(tableSize), table)
             If Not table.IsLabelValid Then Continue For
             Dim inode As Long = group * geometry.MinBlocks + i
             Dim descriptor As New SectorDescriptor(geometry)
@@ -226,7 +226,7 @@ End Class
 ''' (ChunkBlocks sectors a fragment, TotalBlocks a block).
 ''' </summary>
 Friend Class SectorDescriptor
-    Inherits di.SectorRequest
+    Inherits SectorRuns.SectorRequest
     Friend Geometry As IVolumeGeometry
 
     Public Sub New(ByVal geometry As IVolumeGeometry)
@@ -299,13 +299,13 @@ Friend NotInheritable Class WriteBuffer
     Inherits FileSystemDefs.ChangeNotifier
 End Class
 
-Friend Module rt
+Friend Module ReportDriver
     Friend NotInheritable Class ReportBuilder
         Inherits FileSystemDefs.ChangeNotifier
     End Class
 End Module
 
-Friend Module kv
+Friend Module OptionsDriver
     ''' <summary>PreviewCancelled stops a preview read (ChangeNotifier.Read).</summary>
     Friend NotInheritable Class OptionsStore
         Inherits FileSystemDefs.ChangeNotifier
@@ -313,7 +313,7 @@ Friend Module kv
     End Class
 End Module
 
-Friend Module rg
+Friend Module LogDriver
     Friend NotInheritable Class LogWriter
         Inherits FileSystemDefs.ChangeNotifier
     End Class

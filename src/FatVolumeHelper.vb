@@ -12,10 +12,10 @@ Friend Module FatVolumeHelper
         Next
         ' Attribute bytes of a folder entry: the directory bit 0x10 with any of read-only,
         ' hidden, system and archive, never the volume-label bit 0x08.
-        _fileAttributes.evs()
+        _fileAttributes.Clear()
         For value = 0 To 63
             If (value And &H10) <> 0 AndAlso (value And &H8) = 0 Then
-                _fileAttributes.evq(CByte(value))
+                _fileAttributes.Add(CByte(value))
             End If
         Next
     End Sub
@@ -70,7 +70,7 @@ Friend Module FatVolumeHelper
     End Function
 
     Private Function DecodeName(ByRef bytes As Byte(), ByVal start As Integer, ByVal count As Integer) As String
-        Return AppState.esk(bytes, start, count, Encodings.elv)
+        Return AppState.DecodeText(bytes, start, count, Encodings.Oem)
     End Function
 
     <System.Reflection.DefaultMember("Entry")> _
@@ -110,15 +110,15 @@ Friend Module FatVolumeHelper
         Public Sub LoadFrom(ByVal sector As AppInfo.SectorBuffer)
             For n = LBound(_entries) To UBound(_entries)
                 ' The raw copy is made first, so both views always describe the same 32 bytes.
-                Array.Copy(sector.dsj, n * 32, _shortNameEntries(n)._rawBytes, 0, 32)
-                sector.dsl(n * 32, 32, _entries(n))
+                Array.Copy(sector.Data, n * 32, _shortNameEntries(n)._rawBytes, 0, 32)
+                sector.ReadStruct(n * 32, 32, _entries(n))
             Next
         End Sub
 
         Public Sub LoadFrom(ByVal data As Byte())
             For n = LBound(_entries) To UBound(_entries)
                 Array.Copy(data, n * 32, _shortNameEntries(n)._rawBytes, 0, 32)
-                AppState.esd(data, CUInt(n * 32), 32UI, _entries(n))
+                AppState.ReadStruct(data, CUInt(n * 32), 32UI, _entries(n))
             Next
         End Sub
 
@@ -208,7 +208,7 @@ Friend Module FatVolumeHelper
         Private _secondaryCache As SectorCache = New SectorCache(StringTable.djw(-1732788953), 50, 3)
         Private _directory As DirectorySector = New DirectorySector()
         Private _firstEntry As DirectoryEntry = New DirectoryEntry()
-        Private _currentSector As AppInfo.SectorBuffer = AppInfo.dri
+        Private _currentSector As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
         Private _seenBytes(255) As Boolean
 
         Public Sub New()
@@ -226,7 +226,7 @@ Friend Module FatVolumeHelper
 
         Friend Overrides Sub NotifyRemoved()
             ' The last sector of the scan is no longer needed.
-            _currentSector = AppInfo.dri
+            _currentSector = AppInfo.EmptyBuffer
             MyBase.NotifyRemoved()
         End Sub
 
@@ -234,7 +234,7 @@ Friend Module FatVolumeHelper
             Dim fatLength, clusterEstimate As Long
             Dim start As Long = Math.Min(first, second)
             fatLength = fatSize
-            Dim lastSector As Long = GlobalState.ActiveHost.__n6c9a12fffae6674a0a7c8b0c() - 1
+            Dim lastSector As Long = GlobalState.ActiveHost.Capacity() - 1
             Dim span As Long = 128 * fatLength
             ' The estimate assumes two FAT copies of fatLength sectors and 128 entries per FAT
             ' sector, with clusters numbered from 2. For fatLength 10, start 32 and lastSector
@@ -260,7 +260,7 @@ Friend Module FatVolumeHelper
                 Return
             End If
             Dim boot As New BootSector()
-            sector.dsl(0, 512, boot)
+            sector.ReadStruct(0, 512, boot)
             If boot._signature <> &HAA55 OrElse boot._bytesPerSector <> 512 Then
                 Return
             End If
@@ -308,7 +308,7 @@ Friend Module FatVolumeHelper
             Dim item As ak.ExplorerItem
             Dim longName As String = String.Empty
             ' A sector whose first byte is 0 holds no entries and is skipped.
-            If sector.dsj(0) = 0 Then
+            If sector.Data(0) = 0 Then
                 Return
             End If
             Dim parentCluster As Long
@@ -320,11 +320,11 @@ Friend Module FatVolumeHelper
             For i = 0 To DirectorySector.GetCapacity() - 1
                 ' A set bit 0x40 or 0x80 in any of the 16 attribute bytes rejects the whole sector
                 ' before any entry is parsed.
-                If (sector.dsj(i * DirectoryEntry.GetEntrySize() + 11) And 192) <> 0 Then
+                If (sector.Data(i * DirectoryEntry.GetEntrySize() + 11) And 192) <> 0 Then
                     Return
                 End If
             Next
-            sector.dsl(0, 32, _firstEntry)
+            sector.ReadStruct(0, 32, _firstEntry)
             If Not _firstEntry.IsValid() Then
                 Return
             End If
@@ -332,7 +332,7 @@ Friend Module FatVolumeHelper
             If Not _directory.IsWellFormed() Then
                 Return
             End If
-            FileDiagnostics.djg(FileEnums.FileType.AnyObject, sectorNumber)
+            FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, sectorNumber)
             BuildTables()
             parentCluster = FindRoot(alr(sectorNumber))
             grandParentCluster = FindParent(alr(sectorNumber))
@@ -348,8 +348,8 @@ Friend Module FatVolumeHelper
             ' entry lacks the name compared for entry 0 below.
             If parentCluster = 2 Then
                 Dim rootSector As Long = __n9ac7ebbc82b36e0ce3ca4bb3(2)
-                Dim rootBuffer As AppInfo.SectorBuffer = AppInfo.dri
-                If GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(rootSector, rootBuffer) Then
+                Dim rootBuffer As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
+                If GlobalState.ActiveHost.TryReadBlock(rootSector, rootBuffer) Then
                     subDirectory = New DirectorySector()
                     subDirectory.LoadFrom(rootBuffer)
                     If subDirectory.IsWellFormed() AndAlso subDirectory.GetEntry(0).GetBaseName() <> StringTable.djw(-1732819553) Then
@@ -392,10 +392,10 @@ Friend Module FatVolumeHelper
                                 item.__n6c63138deef52c04b41ff251(entry.IsDeleted())
                                 item.__nd3cd318ea496829e2944e0bf(entry.GetFullName())
                                 item.cvh = New lq.ClusterRange()
-                                item.cvh.dlt = AppState.etu(entry.CreateDate, entry.CreateTime)
+                                item.cvh.dlt = AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime)
                                 item.cvh.dlu = entryOffset
                                 item.cvi = New lq.ClusterRange()
-                                item.cvi.dlt = AppState.etu(entry.WriteDate, entry.WriteTime)
+                                item.cvi.dlt = AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime)
                                 item.cvi.dlu = entryOffset
                                 If longName <> String.Empty Then
                                     item.__nd3cd318ea496829e2944e0bf(longName)
@@ -437,8 +437,8 @@ Friend Module FatVolumeHelper
             key.__ncb5bf7384f6c3c5a15188d0d(parent)
             key.__n42e9704823703ced61c2f33b(entry.FileSize)
             key.__n6c63138deef52c04b41ff251(entry.IsDeleted())
-            key.cvh = New lq.ClusterRange(AppState.etu(entry.CreateDate, entry.CreateTime), entryOffset)
-            key.cvi = New lq.ClusterRange(AppState.etu(entry.WriteDate, entry.WriteTime), entryOffset)
+            key.cvh = New lq.ClusterRange(AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime), entryOffset)
+            key.cvi = New lq.ClusterRange(AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime), entryOffset)
         End Sub
 
         ''' <summary>
@@ -469,22 +469,22 @@ Friend Module FatVolumeHelper
 
         Friend Overrides Sub OnSectorRead(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
             _currentSector = sector
-            ' A sector equal to AppInfo.dri, which is also the initial _currentSector, is ignored.
-            If _currentSector.Equals(AppInfo.dri) Then
+            ' A sector equal to AppInfo.EmptyBuffer, which is also the initial _currentSector, is ignored.
+            If _currentSector.Equals(AppInfo.EmptyBuffer) Then
                 Return
             End If
             ' Sectors not starting with 0 or 0xE5 need at least 4 distinct byte values. Fill
             ' patterns such as all 0xFF are dropped here. Sectors starting with 0 or 0xE5 skip
             ' this test.
-            If _currentSector.dsj(0) <> 0 And _currentSector.dsj(0) <> 229 Then
+            If _currentSector.Data(0) <> 0 And _currentSector.Data(0) <> 229 Then
                 ' _seenBytes has one flag per byte value 0-255, so it must be cleared for every
                 ' sector. Counting stops at 4.
                 Array.Clear(_seenBytes, 0, _seenBytes.Length)
                 Dim distinctCount As Integer = 0
-                For i = LBound(_currentSector.dsj) To UBound(_currentSector.dsj)
-                    If Not _seenBytes(_currentSector.dsj(i)) Then
+                For i = LBound(_currentSector.Data) To UBound(_currentSector.Data)
+                    If Not _seenBytes(_currentSector.Data(i)) Then
                         distinctCount += 1
-                        _seenBytes(_currentSector.dsj(i)) = True
+                        _seenBytes(_currentSector.Data(i)) = True
                     End If
                     If distinctCount >= 4 Then
                         Exit For
@@ -506,8 +506,8 @@ Friend Module FatVolumeHelper
             Return False
         End Function
 
-        Friend Overrides Function OpenStream(ByVal request As di.SectorRequest, ByVal offset As Long) As PreviewWriter.IRandomAccessSource
-            Return CollectSteps(CType(request, FileDiagnostics.StreamSource).djm, offset, offset)
+        Friend Overrides Function OpenStream(ByVal request As SectorRuns.SectorRequest, ByVal offset As Long) As PreviewWriter.IRandomAccessSource
+            Return CollectSteps(CType(request, FileDiagnostics.StreamSource).FirstCluster, offset, offset)
         End Function
     End Class
 
@@ -517,7 +517,7 @@ Friend Module FatVolumeHelper
         Friend Function GetName() As String
             ' Reads three runs at byte offsets 1, 14 and 28 with counts 5, 6 and 2, 13 in all, and
             ' cuts the text at the first NUL. A NUL in the first position is kept.
-            Dim sWhatName = AppState.esi(_rawBytes, 1, 5) & AppState.esi(_rawBytes, 14, 6) & AppState.esi(_rawBytes, 28, 2)
+            Dim sWhatName = AppState.DecodeUtf16(_rawBytes, 1, 5) & AppState.DecodeUtf16(_rawBytes, 14, 6) & AppState.DecodeUtf16(_rawBytes, 28, 2)
             Dim sWhatName0 = sWhatName.IndexOf(Chr(0))
             If sWhatName0 > 0 Then _
                 sWhatName = sWhatName.Remove(sWhatName0, sWhatName.Length - sWhatName0)
@@ -621,7 +621,7 @@ Friend Module FatVolumeHelper
         End Function
 
         Friend Function IsFileEntry() As Boolean
-            If Not FatVolumeHelper._fileAttributes.evp(Attributes) Then _
+            If Not FatVolumeHelper._fileAttributes.Contains(Attributes) Then _
                 Return False
 
             ' A zero first cluster passes only for the name compared against entry 1 in

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Objects found by type: what the drivers report (djg) and the files ItemFinder finds by their
+''' Objects found by type: what the drivers report (ReportObject) and the files ItemFinder finds by their
 ''' signature at the start of a sector. Each type has a folder (id -type) that
 ''' GlobalState.QueueRecoverableItems puts under the RAW root at the end of the scan.
 ''' </summary>
@@ -7,28 +7,24 @@ Friend Module FileDiagnostics
 
     ''' <summary>The data of a FAT file: its first cluster.</summary>
     Friend Class StreamSource
-        Inherits di.SectorRequest
-        Friend djm As Long
+        Inherits SectorRuns.SectorRequest
+        Friend FirstCluster As Long
 
         Public Sub New(ByVal cluster As Long)
-            djm = cluster
+            FirstCluster = cluster
         End Sub
     End Class
 
     ''' <summary>Forgets the types found in the last scan.</summary>
-    Friend Sub djh()
-        For Each record As FileEnums.TypeRecord In FileEnums.coh
-            record.crk = False
+    Friend Sub ClearFoundTypes()
+        For Each record As FileEnums.TypeRecord In FileEnums.TypeRecords
+            record.WasFound = False
         Next
     End Sub
 
     ''' <summary>A driver reports an object of this type at this sector.</summary>
-    Friend Sub djg(ByVal type As FileEnums.FileType, ByVal sector As Long)
-        If GlobalState.Finder IsNot Nothing Then GlobalState.Finder.AddObject(type, sector, 512)
-    End Sub
-
     Friend Sub ReportObject(ByVal type As FileEnums.FileType, ByVal sector As Long)
-        djg(type, sector)
+        If GlobalState.Finder IsNot Nothing Then GlobalState.Finder.AddObject(type, sector, 512)
     End Sub
 
     ''' <summary>The RAW driver: files found by signature; their keys carry FsType.LargeFile.</summary>
@@ -48,12 +44,12 @@ Friend Module FileDiagnostics
 
         Friend Sub AddObject(ByVal type As FileEnums.FileType, ByVal sector As Long, ByVal size As Long)
             Dim key As New CacheKey(FileSystemDefs.FsType.LargeFile)
-            key.cvg = New di.SectorRequest(sector)
+            key.cvg = New SectorRuns.SectorRequest(sector)
             key.__nd3cd318ea496829e2944e0bf(sector.ToString() & "." & type.ToString().ToLower())
             key.__n42e9704823703ced61c2f33b(size)
             key.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(-CInt(type)))
-            For Each record As FileEnums.TypeRecord In FileEnums.coh
-                If record.crm = type Then record.crk = True
+            For Each record As FileEnums.TypeRecord In FileEnums.TypeRecords
+                If record.ObjectType = type Then record.WasFound = True
             Next
             If type <> FileEnums.FileType.AnyObject Then FsRegistry.edu(FileSystemDefs.FsType.RAW)
         End Sub
@@ -86,7 +82,7 @@ Friend Module FileDiagnostics
                     If size < 26 OrElse size > reach OrElse BitConverter.ToUInt32(data, 10) >= size Then size = -1
                 Case FileEnums.FileType.Tif
                     Dim dataEnd As Long
-                    If TiffParser.ParseFile(source, -1, dataEnd) = AppState.ParseResult.noE Then size = dataEnd
+                    If TiffParser.ParseFile(source, -1, dataEnd) = AppState.ParseResult.NoError Then size = dataEnd
             End Select
             If size > 0 Then AddObject(type, sectorNumber, size)
         End Sub
@@ -149,19 +145,19 @@ Friend Module FileEnums
         Tif
     End Enum
 
-    ''' <summary>crm the type, cre the name of its folder, crk whether the scan found one.</summary>
+    ''' <summary>ObjectType the type, FolderName the name of its folder, WasFound whether the scan found one.</summary>
     Friend Class TypeRecord
-        Friend crk As Boolean
-        Friend crm As FileType
-        Friend cre As String
+        Friend WasFound As Boolean
+        Friend ObjectType As FileType
+        Friend FolderName As String
 
         Public Sub New(ByVal type As FileType)
-            crm = type
-            cre = type.ToString()
+            ObjectType = type
+            FolderName = type.ToString()
         End Sub
     End Class
 
-    Friend coh As New List(Of TypeRecord) From {
+    Friend TypeRecords As New List(Of TypeRecord) From {
         New TypeRecord(FileType.AnyObject), New TypeRecord(FileType.Png), New TypeRecord(FileType.Jpg),
         New TypeRecord(FileType.Bmp), New TypeRecord(FileType.Tif)}
 End Module

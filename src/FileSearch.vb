@@ -9,12 +9,12 @@ Partial Friend Module FileSearch
             Return _pattern
         End Function
         Private _dirty As Boolean = True
-        Private _kind As lv
+        Private _kind As SearchKind
         Private _rootFolder As ak.ExplorerItem = Nothing
         Private _minSize As Long = -1
         Private _maxSize As Long = -1
-        Private _violationFilter As lw
-        Public Sub New(ByVal pattern As String, ByVal kind As lv, ByVal rootFolder As ak.ExplorerItem, ByVal violationFilter As lw, ByVal minSize As Long, ByVal maxSize As Long)
+        Private _violationFilter As DeletedFilter
+        Public Sub New(ByVal pattern As String, ByVal kind As SearchKind, ByVal rootFolder As ak.ExplorerItem, ByVal violationFilter As DeletedFilter, ByVal minSize As Long, ByVal maxSize As Long)
             MyBase.New()
             _pattern = pattern
             _hasWildcards = _pattern.IndexOf(StringTable.djw(-1732819406)) >= 0 Or _pattern.IndexOf(StringTable.djw(-1732797613)) >= 0
@@ -92,17 +92,17 @@ Partial Friend Module FileSearch
             If _minSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 < _minSize Then Return False
             If _maxSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 > _maxSize Then Return False
             Select Case _kind
-                Case lv.FilesFoldersLinks
-                Case lv.OnlyFiles
+                Case SearchKind.FilesFoldersLinks
+                Case SearchKind.OnlyFiles
                     If TypeOf item Is ak.ExplorerItem Then Return False
-                Case lv.OnlyFolders
+                Case SearchKind.OnlyFolders
                     If Not TypeOf item Is ak.ExplorerItem Then Return False
             End Select
             Select Case _violationFilter
-                Case lw.OnlyAuthorisedEntries
-                Case lw.OnlyCurrentViolations
+                Case DeletedFilter.OnlyAuthorisedEntries
+                Case DeletedFilter.OnlyCurrentViolations
                     If Not item.__n0233ea7fa203b516e3f7274e Then Return False
-                Case lw.OnlyFoundViolations
+                Case DeletedFilter.OnlyFoundViolations
                     If item.__n0233ea7fa203b516e3f7274e Then Return False
             End Select
             If _rootFolder IsNot Nothing Then
@@ -169,7 +169,7 @@ Partial Friend Module FileSearch
         Private Sub CollectMatches(ByVal folder As ak.ExplorerItem)
             If folder.__n2794b6b2e70cb33251b61e30 = 0 Then Return
             If ActionScope.bjo Then Return
-            AppState.esw()
+            AppState.PumpEvents()
             For Each child In folder.__n0e1a3829edc0e6d694799b0c
                 If TypeOf child Is ak.ExplorerItem Then CollectMatches(child)
                 If _matches.dlw < 12000 AndAlso Matches(child) Then AddMatch(child)
@@ -215,7 +215,7 @@ Partial Friend Module FileSearch
             End Get
         End Property
         Friend Function GetDisplayName() As String
-            Return AppState.esq(StringTable.djw(-1732797527) & _pattern)
+            Return AppState.RemoveControlChars(StringTable.djw(-1732797527) & _pattern)
         End Function
         Public ReadOnly Property IsFolder() As Boolean Implements ITreeBinder.IsFolder
             Get

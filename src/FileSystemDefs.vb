@@ -165,12 +165,12 @@ Friend Module FileSystemDefs
 #End Region
 
 #Region "Data of a found file"
-        Friend Overridable Function OpenStream(ByVal request As di.SectorRequest, ByVal length As Long) As PreviewWriter.IRandomAccessSource
+        Friend Overridable Function OpenStream(ByVal request As SectorRuns.SectorRequest, ByVal length As Long) As PreviewWriter.IRandomAccessSource
             Return CreateState(request, length)
         End Function
 
         ''' <summary>By default the request's own runs of sectors, cut at length bytes.</summary>
-        Friend Overridable Function CreateState(ByVal request As di.SectorRequest, ByVal length As Long) As PreviewWriter.IRandomAccessSource
+        Friend Overridable Function CreateState(ByVal request As SectorRuns.SectorRequest, ByVal length As Long) As PreviewWriter.IRandomAccessSource
             Dim result As New PreviewWriter.IRandomAccessSource
             If request Is Nothing Then Return result
             Dim offset As Long = 0

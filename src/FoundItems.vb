@@ -9,7 +9,7 @@ Friend Class CacheKey
     Protected _size As Long = 0
     Private _deleted As Boolean = False
     Private _parent As ak.ExplorerItem = Nothing
-    Friend cvg As di.SectorRequest = Nothing
+    Friend cvg As SectorRuns.SectorRequest = Nothing
     Friend cvh As lq.ClusterRange = Nothing
     Friend cvi As lq.ClusterRange = Nothing
 
@@ -268,7 +268,7 @@ Friend Module lq
 End Module
 
 ''' <summary>Where the data of a found file lies: runs of sectors {first sector, count}.</summary>
-Friend Module di
+Friend Module SectorRuns
     Friend Class SectorRequest
         Friend Runs As New List(Of Long())
 

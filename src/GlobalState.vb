@@ -21,9 +21,9 @@ Friend Module GlobalState
 	Friend Writer As WriteBuffer = Nothing
 	Friend Indexer As IndexBuilder = Nothing
 	Friend Sessions As SessionManager = Nothing
-	Friend Logger As rg.LogWriter = Nothing
-	Friend Reporter As rt.ReportBuilder = Nothing
-	Friend Options As kv.OptionsStore = Nothing
+	Friend Logger As LogDriver.LogWriter = Nothing
+	Friend Reporter As ReportDriver.ReportBuilder = Nothing
+	Friend Options As OptionsDriver.OptionsStore = Nothing
 	Friend Finder As FileDiagnostics.ItemFinder = Nothing
 	Friend Ticks As Long = 0
 	Private QueueLock As New Object
@@ -50,7 +50,7 @@ Friend Module GlobalState
 		If Drivers(FsType.LargeFile) IsNot Nothing Then
 			Drivers(FsType.LargeFile).Reset()
 		End If
-		FileDiagnostics.djh()
+		FileDiagnostics.ClearFoundTypes()
 	End Sub
 
 	''' <summary>
@@ -59,14 +59,14 @@ Friend Module GlobalState
 	''' </summary>
 	Friend Sub QueueRecoverableItems()
 		Dim seen As New AppState.ByteSet(Of Integer)
-		For Each result In FileEnums.coh
-			' seen is keyed on CInt(crm), so only the first result for each value is processed and
+		For Each result In FileEnums.TypeRecords
+			' seen is keyed on CInt(ObjectType), so only the first result for each value is processed and
 			' later duplicates are skipped.
-			If result.crk AndAlso Not seen.evp(CInt(result.crm)) Then
-				Dim item = Finder.__n975fefb16f0941d219ea461e(-CInt(result.crm))
-				item.__nd3cd318ea496829e2944e0bf(result.cre)
+			If result.WasFound AndAlso Not seen.Contains(CInt(result.ObjectType)) Then
+				Dim item = Finder.__n975fefb16f0941d219ea461e(-CInt(result.ObjectType))
+				item.__nd3cd318ea496829e2944e0bf(result.FolderName)
 				item.__ncb5bf7384f6c3c5a15188d0d(TypeHandlers(FsType.RAW))
-				seen.evq(CInt(result.crm))
+				seen.Add(CInt(result.ObjectType))
 			End If
 		Next
 	End Sub
@@ -80,9 +80,9 @@ Friend Module GlobalState
 		Drivers(FsType.Fossil) = New FileCatalog
 		Drivers(FsType.UfsBE) = New BigEndianFileSystem
 		Drivers(FsType.CD) = New WriteBuffer
-		Drivers(FsType.XFS) = New rt.ReportBuilder
-		Drivers(FsType.Squash) = New kv.OptionsStore
-		Drivers(FsType.Ext4) = New rg.LogWriter
+		Drivers(FsType.XFS) = New ReportDriver.ReportBuilder
+		Drivers(FsType.Squash) = New OptionsDriver.OptionsStore
+		Drivers(FsType.Ext4) = New LogDriver.LogWriter
 		Drivers(FsType.LargeFile) = New FileDiagnostics.ItemFinder
 	End Sub
 
@@ -104,11 +104,11 @@ Friend Module GlobalState
 		Indexer = DirectCast(Drivers(FsType.FAT), IndexBuilder)
 
 		Sessions = DirectCast(Drivers(FsType.RFS), SessionManager)
-		Reporter = DirectCast(Drivers(FsType.XFS), rt.ReportBuilder)
+		Reporter = DirectCast(Drivers(FsType.XFS), ReportDriver.ReportBuilder)
 
-		Options = DirectCast(Drivers(FsType.Squash), kv.OptionsStore)
+		Options = DirectCast(Drivers(FsType.Squash), OptionsDriver.OptionsStore)
 
-		Logger = DirectCast(Drivers(FsType.Ext4), rg.LogWriter)
+		Logger = DirectCast(Drivers(FsType.Ext4), LogDriver.LogWriter)
 
 		Finder = DirectCast(Drivers(FsType.LargeFile), FileDiagnostics.ItemFinder)
 	End Sub
@@ -117,7 +117,7 @@ Friend Module GlobalState
 		' Nothing is dropped here, so DequeueAll never returns Nothing entries from Enqueue.
 		If item Is Nothing Then Return
 		SyncLock QueueLock
-			PendingItems.evq(item)
+			PendingItems.Add(item)
 		End SyncLock
 	End Sub
 
@@ -125,12 +125,12 @@ Friend Module GlobalState
 		' Sizing, copying and clearing happen under one lock. An item enqueued by another thread
 		' cannot slip in between the copy and the clear and be lost.
 		SyncLock QueueLock
-			' When evr is 0 the upper bound is -1, which gives an empty array and skips the copy.
-			Dim items As ak.ExplorerItem() = New ak.ExplorerItem(PendingItems.evr - 1) {}
-			If PendingItems.evr > 0 Then
-				PendingItems.evu(items, 0)
+			' When Count is 0 the upper bound is -1, which gives an empty array and skips the copy.
+			Dim items As ak.ExplorerItem() = New ak.ExplorerItem(PendingItems.Count - 1) {}
+			If PendingItems.Count > 0 Then
+				PendingItems.CopyTo(items, 0)
 			End If
-			PendingItems.evs()
+			PendingItems.Clear()
 			Return items
 		End SyncLock
 	End Function

@@ -19,23 +19,23 @@ Friend NotInheritable Class IntervalSet
   Friend Sub Save()
 
     ' Marker written first; Load asserts it before reading the count.
-    LongIO.fyv(9626517791733640L)
-    LongIO.fyv(list.Count)
+    LongIO.Write(9626517791733640L)
+    LongIO.Write(list.Count)
     For i As Integer = 0 To list.Count - 1
-      LongIO.fyv(list(i))
+      LongIO.Write(list(i))
     Next i
 
   End Sub
 
   Friend Shared Function Load() As IntervalSet
 
-    Trace.Assert(LongIO.fyw() = 9626517791733640L)
-    Dim n As Integer = CInt(LongIO.fyw())
+    Trace.Assert(LongIO.Read() = 9626517791733640L)
+    Dim n As Integer = CInt(LongIO.Read())
     Dim il As New IntervalSet
     il.CachedValue = -1
     il.list.Capacity = n
     For i As Integer = 0 To n - 1
-      il.list.Add(LongIO.fyw())
+      il.list.Add(LongIO.Read())
     Next i
     Return il
 

@@ -51,12 +51,12 @@ Friend Class IssueForm
 		AutoSizeMode = AutoSizeMode.GrowAndShrink
 
 		KindBox.DropDownStyle = ComboBoxStyle.DropDownList
-		For Each kind As lv In [Enum].GetValues(GetType(lv))
+		For Each kind As SearchKind In [Enum].GetValues(GetType(SearchKind))
 			KindBox.Items.Add(kind)
 		Next
 		KindBox.SelectedIndex = 0
 		StateBox.DropDownStyle = ComboBoxStyle.DropDownList
-		For Each state As lw In [Enum].GetValues(GetType(lw))
+		For Each state As DeletedFilter In [Enum].GetValues(GetType(DeletedFilter))
 			StateBox.Items.Add(state)
 		Next
 		StateBox.SelectedIndex = 0
@@ -123,7 +123,7 @@ Friend Class IssueForm
 		Dim root As ak.ExplorerItem = Nothing
 		If FolderBox.Checked Then root = _folder
 		_command = command
-		_filter = New FileSearch.SearchFilter(PatternBox.Text, CType(KindBox.SelectedItem, lv), root, CType(StateBox.SelectedItem, lw), ReadSize(MinSizeBox), ReadSize(MaxSizeBox))
+		_filter = New FileSearch.SearchFilter(PatternBox.Text, CType(KindBox.SelectedItem, SearchKind), root, CType(StateBox.SelectedItem, DeletedFilter), ReadSize(MinSizeBox), ReadSize(MaxSizeBox))
 		DialogResult = DialogResult.OK
 		Close()
 	End Sub

@@ -5,10 +5,10 @@ Partial Friend Module CacheModule
     Partial Friend NotInheritable Class LayoutStore
         Inherits CacheNode
 
-        Friend Overrides Function TryReadBlock(pos As Int64, ByRef mj As AppInfo.SectorBuffer) As Boolean
-            ' mj is set before any early return, so callers get this value whenever False is
+        Friend Overrides Function TryReadBlock(pos As Int64, ByRef block As AppInfo.SectorBuffer) As Boolean
+            ' block is set before any early return, so callers get this value whenever False is
             ' returned.
-            mj = AppInfo.dri
+            block = AppInfo.EmptyBuffer
 
             If pos < 0 Then
                 Return False
@@ -41,13 +41,13 @@ Partial Friend Module CacheModule
 
                     Dim _disk_drv_idx As Integer
                     Dim _disk_lba As Int64
-                    BlockLocator.fvk(_member_idx, _disk_drv_idx, _disk_lba)
+                    BlockLocator.Split(_member_idx, _disk_drv_idx, _disk_lba)
 
                     ' 524288 is 1024 segments of 512 sectors, which is one zone's share on one
                     ' member. Because the stripe is below 1024 and the sector below 512, 512 *
                     ' stripe + sector always stays inside that share.
-                    Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).dzn + 512 * _stripe_idx + _sec_idx_of_segment
-                    Return Children(_disk_drv_idx).TryReadBlock(_disk_pos, mj)
+                    Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).DataStartSector + 512 * _stripe_idx + _sec_idx_of_segment
+                    Return Children(_disk_drv_idx).TryReadBlock(_disk_pos, block)
 
                 Case AppInfo.NodeKind2.RAID1_x
                     ' Mirrored copies come in pairs, so an odd member count would break the seg *
@@ -80,10 +80,10 @@ Partial Friend Module CacheModule
                         If _member_drv_idx >= 0 Then
                             Dim _disk_drive_idx As Integer
                             Dim _disk_lba As Int64
-                            BlockLocator.fvk(_member_drv_idx, _disk_drive_idx, _disk_lba)
+                            BlockLocator.Split(_member_drv_idx, _disk_drive_idx, _disk_lba)
 
-                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drive_idx).dzn + 512 * _stripe_idx + _sec_idx_of_segment
-                            If Children(_disk_drive_idx).TryReadBlock(_disk_pos, mj) Then
+                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drive_idx).DataStartSector + 512 * _stripe_idx + _sec_idx_of_segment
+                            If Children(_disk_drive_idx).TryReadBlock(_disk_pos, block) Then
                                 Return True
                             End If
 
@@ -128,10 +128,10 @@ Partial Friend Module CacheModule
 
                             Dim _disk_drv_idx As Integer
                             Dim _disk_lba As Int64
-                            BlockLocator.fvk(_member_drv_idx, _disk_drv_idx, _disk_lba)
+                            BlockLocator.Split(_member_drv_idx, _disk_drv_idx, _disk_lba)
 
-                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).dzn + 512 * _stripe_idx + _sec_idx_of_segment
-                            If Children(_disk_drv_idx).TryReadBlock(_disk_pos, mj) Then
+                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).DataStartSector + 512 * _stripe_idx + _sec_idx_of_segment
+                            If Children(_disk_drv_idx).TryReadBlock(_disk_pos, block) Then
                                 Return True
                             End If
 
@@ -174,10 +174,10 @@ Partial Friend Module CacheModule
 
                         Dim _disk_drv_idx As Integer
                         Dim _disk_lba As Int64
-                        BlockLocator.fvk(_member_idx, _disk_drv_idx, _disk_lba)
+                        BlockLocator.Split(_member_idx, _disk_drv_idx, _disk_lba)
 
-                        Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).dzn + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
-                        If Children(_disk_drv_idx).TryReadBlock(_disk_pos, mj) Then
+                        Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).DataStartSector + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
+                        If Children(_disk_drv_idx).TryReadBlock(_disk_pos, block) Then
                             Return True
                         End If
                     End If
@@ -186,7 +186,7 @@ Partial Friend Module CacheModule
                     ' row, parity included. The accumulator must start as all zeros. Any other
                     ' member that is unmapped or unreadable ends the read with False, so only one
                     ' lost member per row can be rebuilt.
-                    Dim _parity_group As AppInfo.SectorBuffer = AppInfo.drx()
+                    Dim _parity_group As AppInfo.SectorBuffer = AppInfo.NewSectorBuffer()
                     Dim _disk_group As AppInfo.SectorBuffer = Nothing
                     Dim _parity_idx As Integer
                     For _parity_idx = 0 To _chunkCount - 1
@@ -201,9 +201,9 @@ Partial Friend Module CacheModule
 
                             Dim _disk_idx As Integer
                             Dim _disk_lba As Int64
-                            BlockLocator.fvk(_member_idx, _disk_idx, _disk_lba)
+                            BlockLocator.Split(_member_idx, _disk_idx, _disk_lba)
 
-                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_idx).dzn + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
+                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_idx).DataStartSector + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
                             If Not Children(_disk_idx).TryReadBlock(_disk_pos, _disk_group) Then
                                 Return False
                             End If
@@ -212,13 +212,13 @@ Partial Friend Module CacheModule
 
                             ' Only the first 512 bytes, one sector, are combined.
                             For _idx = 0 To 511
-                                _parity_group.dsj(_idx) = _disk_group.dsj(_idx) Xor _parity_group.dsj(_idx)
+                                _parity_group.Data(_idx) = _disk_group.Data(_idx) Xor _parity_group.Data(_idx)
                             Next
 
                         End If
                     Next
 
-                    mj = _parity_group
+                    block = _parity_group
                     Return True
 
                 Case AppInfo.NodeKind2.RAID6_x
@@ -250,15 +250,15 @@ Partial Friend Module CacheModule
 
                         Dim _disk_drv_idx As Integer
                         Dim _disk_lba As Int64
-                        BlockLocator.fvk(_member_idx, _disk_drv_idx, _disk_lba)
+                        BlockLocator.Split(_member_idx, _disk_drv_idx, _disk_lba)
 
-                        Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).dzn + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
-                        If Children(_disk_drv_idx).TryReadBlock(_disk_pos, mj) Then
+                        Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_disk_drv_idx).DataStartSector + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
+                        If Children(_disk_drv_idx).TryReadBlock(_disk_pos, block) Then
                             Return True
                         End If
                     End If
 
-                    Dim _parity_group As AppInfo.SectorBuffer = AppInfo.drx()
+                    Dim _parity_group As AppInfo.SectorBuffer = AppInfo.NewSectorBuffer()
                     Dim _disk_group As AppInfo.SectorBuffer = Nothing
                     Dim _parity_idx As Integer
                     For _parity_idx = 0 To _chunkCount - 1
@@ -276,22 +276,22 @@ Partial Friend Module CacheModule
 
                             Dim _drive_drv_idx As Integer
                             Dim _disk_lba As Int64
-                            BlockLocator.fvk(_member_idx, _drive_drv_idx, _disk_lba)
+                            BlockLocator.Split(_member_idx, _drive_drv_idx, _disk_lba)
 
-                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_drive_drv_idx).dzn + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
+                            Dim _disk_pos As Int64 = _disk_lba * 524288 + Children(_drive_drv_idx).DataStartSector + 512 * _stripe_idx_of_zone + _sec_idx_of_segment
                             If Not Children(_drive_drv_idx).TryReadBlock(_disk_pos, _disk_group) Then
                                 Return False
                             End If
 
                             Dim _idx As Integer
                             For _idx = 0 To 511
-                                _parity_group.dsj(_idx) = _disk_group.dsj(_idx) Xor _parity_group.dsj(_idx)
+                                _parity_group.Data(_idx) = _disk_group.Data(_idx) Xor _parity_group.Data(_idx)
                             Next
 
                         End If
                     Next
 
-                    mj = _parity_group
+                    block = _parity_group
                     Return True
 
                 Case Else
@@ -306,12 +306,12 @@ Partial Friend Module CacheModule
         ''' output bytes 0 to 127 are input bytes 384 to 511. Buffers shorter than 384 bytes make
         ''' Array.Copy throw.
         ''' </summary>
-        Private Function RotateBytes(mj As AppInfo.SectorBuffer) As Byte()
-            Dim _buff(mj.dsj.Length - 1) As Byte
+        Private Function RotateBytes(block As AppInfo.SectorBuffer) As Byte()
+            Dim _buff(block.Data.Length - 1) As Byte
             Dim sep As Integer = 384
 
-            Array.Copy(mj.dsj, sep, _buff, 0, mj.dsj.Length - sep)
-            Array.Copy(mj.dsj, 0, _buff, mj.dsj.Length - sep, sep)
+            Array.Copy(block.Data, sep, _buff, 0, block.Data.Length - sep)
+            Array.Copy(block.Data, 0, _buff, block.Data.Length - sep, sep)
 
             Return _buff
         End Function
@@ -360,40 +360,40 @@ Partial Friend Module CacheModule
             Return _cachedText
         End Function
 
-        Friend Overrides Sub WriteXml(xw As System.Xml.XmlWriter)
+        Friend Overrides Sub WriteXml(writer As System.Xml.XmlWriter)
 
             Dim _drive As Integer
             Dim _segment As Integer
 
-            xw.WriteStartElement(StringTable.djw(-1732884258))
+            writer.WriteStartElement(StringTable.djw(-1732884258))
 
-            xw.WriteStartAttribute(StringTable.djw(-1732884278))
-            xw.WriteValue(_chunkCount)
-            xw.WriteEndAttribute()
+            writer.WriteStartAttribute(StringTable.djw(-1732884278))
+            writer.WriteValue(_chunkCount)
+            writer.WriteEndAttribute()
 
-            xw.WriteStartAttribute(StringTable.djw(-1732837209))
+            writer.WriteStartAttribute(StringTable.djw(-1732837209))
 
             Select Case _layout
                 Case AppInfo.NodeKind2.RAID0_x
-                    xw.WriteValue(StringTable.djw(-1732884164))
+                    writer.WriteValue(StringTable.djw(-1732884164))
                 Case AppInfo.NodeKind2.RAID1_x
-                    xw.WriteValue(StringTable.djw(-1732836403))
+                    writer.WriteValue(StringTable.djw(-1732836403))
                 Case AppInfo.NodeKind2.Raid3_e
-                    xw.WriteValue(StringTable.djw(-1732884175))
+                    writer.WriteValue(StringTable.djw(-1732884175))
 
                 Case AppInfo.NodeKind2.RAID5_x
-                    xw.WriteValue(StringTable.djw(-1732886053))
+                    writer.WriteValue(StringTable.djw(-1732886053))
 
                 Case AppInfo.NodeKind2.RAID6_x
-                    xw.WriteValue(StringTable.djw(-1732884188))
+                    writer.WriteValue(StringTable.djw(-1732884188))
 
                 Case Else
                     Diagnostics.Trace.Assert(False)
             End Select
 
-            xw.WriteEndAttribute()
+            writer.WriteEndAttribute()
 
-            MyBase.WriteXml(xw)
+            MyBase.WriteXml(writer)
 
             Dim _map As String
 
@@ -415,25 +415,25 @@ Partial Friend Module CacheModule
                     End If
                 Next
 
-                xw.WriteStartElement(StringTable.djw(-1732884213))
+                writer.WriteStartElement(StringTable.djw(-1732884213))
 
-                xw.WriteStartAttribute(StringTable.djw(-1732884223))
-                xw.WriteValue(_key.ToString(StringTable.djw(-1732810773)))
-                xw.WriteEndAttribute()
+                writer.WriteStartAttribute(StringTable.djw(-1732884223))
+                writer.WriteValue(_key.ToString(StringTable.djw(-1732810773)))
+                writer.WriteEndAttribute()
 
-                xw.WriteStartAttribute(StringTable.djw(-1732884107))
-                xw.WriteValue(ChunkCounts.Item(_key.ToString))
-                xw.WriteEndAttribute()
+                writer.WriteStartAttribute(StringTable.djw(-1732884107))
+                writer.WriteValue(ChunkCounts.Item(_key.ToString))
+                writer.WriteEndAttribute()
 
-                xw.WriteStartAttribute(StringTable.djw(-1732884122))
-                xw.WriteValue(_map)
-                xw.WriteEndAttribute()
+                writer.WriteStartAttribute(StringTable.djw(-1732884122))
+                writer.WriteValue(_map)
+                writer.WriteEndAttribute()
 
-                xw.WriteEndElement()
+                writer.WriteEndElement()
             Next
 
             ' Write the element is end
-            xw.WriteEndElement()
+            writer.WriteEndElement()
         End Sub
 
         Private Function IsMissingPart(member_count As Integer) As Boolean
@@ -502,7 +502,7 @@ Partial Friend Module CacheModule
                             If _member_idx < 0 Then
                                 _number_of_error_disk += 1
                             Else
-                                BlockLocator.fvk(_drive_list_of_zone.Item(_drv_idx_of_member), _diskdrive_card, _disklba)
+                                BlockLocator.Split(_drive_list_of_zone.Item(_drv_idx_of_member), _diskdrive_card, _disklba)
 
                                 If IsMissingPart(_diskdrive_card) Then
                                     _number_of_error_disk += 1
@@ -550,7 +550,7 @@ Partial Friend Module CacheModule
                                     _ret_status = ChunkState.CurrentWarning
                                 Else
 
-                                    BlockLocator.fvk(_member_idx, _diskdrive_card, _disklba)
+                                    BlockLocator.Split(_member_idx, _diskdrive_card, _disklba)
 
                                     If IsMissingPart(_diskdrive_card) Then
                                         _ret_status = ChunkState.CurrentWarning
@@ -582,18 +582,18 @@ Partial Friend Module CacheModule
             ' Only the top level shows the full detail rows. Nested calls add just the label row
             ' before passing on the next index.
             If index = 0 Then
-                dzt(LV, StringTable.djw(-1732884036), Label(), index)
-                dzt(LV, StringTable.djw(-1732810944), __na759767d3ba1adfa7afb48cb(), index)
-                dzt(LV, StringTable.djw(-1732884056), CStr(__n6c9a12fffae6674a0a7c8b0c()), index)
-                dzt(LV, StringTable.djw(-1732884089), CStr(CountAvailable()), index)
-                dzt(LV, StringTable.djw(-1732884852), CStr(__neabd9b06f637a5fd96a3d70f()), index)
-                dzt(LV, StringTable.djw(-1732883995), GetLevelName(), index)
-                dzt(LV, StringTable.djw(-1732884014), CStr(GetChunkCount()), index)
-                dzt(LV, StringTable.djw(-1732787909), String.Empty, index)
+                AddRow(LV, StringTable.djw(-1732884036), Label(), index)
+                AddRow(LV, StringTable.djw(-1732810944), Summary(), index)
+                AddRow(LV, StringTable.djw(-1732884056), CStr(Capacity()), index)
+                AddRow(LV, StringTable.djw(-1732884089), CStr(CountAvailable()), index)
+                AddRow(LV, StringTable.djw(-1732884852), CStr(StatusValue()), index)
+                AddRow(LV, StringTable.djw(-1732883995), GetLevelName(), index)
+                AddRow(LV, StringTable.djw(-1732884014), CStr(GetChunkCount()), index)
+                AddRow(LV, StringTable.djw(-1732787909), String.Empty, index)
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                dzt(LV, StringTable.djw(-1732884144), Label(), index)
+                AddRow(LV, StringTable.djw(-1732884144), Label(), index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -624,10 +624,10 @@ Partial Friend Module CacheModule
             MyBase.New()
 
             Name = StringTable.djw(-1732884908)
-            dzg = vol
-            If dzg = String.Empty Then
+            Caption = vol
+            If Caption = String.Empty Then
 
-                dzg = StringTable.djw(-1732884922)
+                Caption = StringTable.djw(-1732884922)
 
             End If
         End Sub
@@ -635,9 +635,9 @@ Partial Friend Module CacheModule
         Friend Overrides Sub SaveState()
             MyBase.SaveState()
 
-            LongIO.fzu(Labels)
+            LongIO.WriteLabels(Labels)
 
-            LongIO.fyv(NamedParts.Count)
+            LongIO.Write(NamedParts.Count)
             Dim _item As KeyValuePair(Of String, AppInfo.Disk)
             Dim _parent As Integer
             Dim _child As Integer
@@ -645,7 +645,7 @@ Partial Friend Module CacheModule
             ' when the disk is not a member. LoadState must read these fields in exactly this
             ' order.
             For Each _item In NamedParts
-                LongIO.fzb(_item.Key)
+                LongIO.WriteString(_item.Key)
 
                 _parent = -1
                 For _child = 0 To Children.Count - 1
@@ -653,42 +653,42 @@ Partial Friend Module CacheModule
                         _parent = _child
                     End If
                 Next
-                LongIO.fyv(_parent)
+                LongIO.Write(_parent)
             Next
 
-            LongIO.fyv(PartNames.Count)
+            LongIO.Write(PartNames.Count)
             For _parent = 0 To PartNames.Count - 1
-                LongIO.fzb(PartNames(_parent))
+                LongIO.WriteString(PartNames(_parent))
             Next
 
-            LongIO.fzf(IsFinal)
+            LongIO.WriteBoolean(IsFinal)
         End Sub
 
         Friend Overrides Sub LoadState()
             MyBase.LoadState()
 
-            Labels = LongIO.fzs()
+            Labels = LongIO.ReadLabels()
 
-            Dim _count As Integer = LongIO.fyw()
+            Dim _count As Integer = LongIO.Read()
             Dim _loop As Integer
             ' Dictionary.Add throws on a name that is already present, so this expects NamedParts
             ' and PartNames to be empty before loading.
             For _loop = 0 To _count - 1
-                Dim _vol As String = LongIO.fzc()
-                Dim _idx As Integer = LongIO.fyw
+                Dim _vol As String = LongIO.ReadString()
+                Dim _idx As Integer = LongIO.Read
 
                 NamedParts.Add(_vol, Children(_idx))
             Next
 
-            _count = LongIO.fyw
+            _count = LongIO.Read
             For _loop = 0 To _count - 1
-                PartNames.Add(LongIO.fzc)
+                PartNames.Add(LongIO.ReadString)
             Next
-            IsFinal = LongIO.fzg()
+            IsFinal = LongIO.ReadBoolean()
         End Sub
 
-        Friend Overrides Function TryReadBlock(pos As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
-            mj = AppInfo.dri
+        Friend Overrides Function TryReadBlock(pos As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
+            block = AppInfo.EmptyBuffer
             If pos < 0 Then
                 Return False
             End If
@@ -698,18 +698,18 @@ Partial Friend Module CacheModule
             ' is passed. With sizes 100 and 200, position 150 reads sector 50 of the second
             ' member. Members of size 0 are skipped, and positions past the total return False.
             For _idx = 0 To Children.Count - 1
-                If pos < Children(_idx).__n6c9a12fffae6674a0a7c8b0c Then
-                    Return Children(_idx).TryReadBlock(pos, mj)
+                If pos < Children(_idx).Capacity Then
+                    Return Children(_idx).TryReadBlock(pos, block)
                 End If
 
-                pos -= Children(_idx).__n6c9a12fffae6674a0a7c8b0c
+                pos -= Children(_idx).Capacity
             Next
 
             Return False
         End Function
 
-        Friend Overloads Function TryReadBlock(vol As String, sector As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
-            mj = AppInfo.dri
+        Friend Overloads Function TryReadBlock(vol As String, sector As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
+            block = AppInfo.EmptyBuffer
             If sector < 0 Then
                 Return False
             End If
@@ -719,7 +719,7 @@ Partial Friend Module CacheModule
                 Return False
             End If
 
-            Return _group.TryReadBlock(sector, mj)
+            Return _group.TryReadBlock(sector, block)
         End Function
 
         ' Query the Virtual Volume Index by position
@@ -730,7 +730,7 @@ Partial Friend Module CacheModule
                     Return False
                 End If
 
-                If pos < Children(_loop).__n6c9a12fffae6674a0a7c8b0c Then
+                If pos < Children(_loop).Capacity Then
                     ' PartNames must have one entry per member in the same order as Children, or
                     ' this lookup throws.
                     vol = PartNames(_loop)
@@ -739,7 +739,7 @@ Partial Friend Module CacheModule
                     Return True
                 End If
 
-                pos -= Children(_loop).__n6c9a12fffae6674a0a7c8b0c
+                pos -= Children(_loop).Capacity
             Next
 
             Return False
@@ -747,7 +747,7 @@ Partial Friend Module CacheModule
 
         ' Return the raid group name
         Friend Overrides Function TypeName() As String
-            Return If(dzx() <> String.Empty, dzx() & StringTable.djw(-1732811493), String.Empty) & StringTable.djw(-1732813309) & Children.Count & StringTable.djw(-1732884811)
+            Return If(Caption() <> String.Empty, Caption() & StringTable.djw(-1732811493), String.Empty) & StringTable.djw(-1732813309) & Children.Count & StringTable.djw(-1732884811)
         End Function
 
         ''' <summary>
@@ -766,15 +766,15 @@ Partial Friend Module CacheModule
         Friend Overrides Sub FillListView(LV As ListView, Optional ByVal index As Integer = 0)
             If index = 0 Then
 
-                dzt(LV, StringTable.djw(-1732884922), Label(), index)
-                dzt(LV, StringTable.djw(-1732810944), __na759767d3ba1adfa7afb48cb(), index)
-                dzt(LV, StringTable.djw(-1732884828), CStr(__n6c9a12fffae6674a0a7c8b0c()), index)
-                dzt(LV, StringTable.djw(-1732884852), CStr(__neabd9b06f637a5fd96a3d70f()), index)
-                dzt(LV, StringTable.djw(-1732884745), String.Empty, index)
+                AddRow(LV, StringTable.djw(-1732884922), Label(), index)
+                AddRow(LV, StringTable.djw(-1732810944), Summary(), index)
+                AddRow(LV, StringTable.djw(-1732884828), CStr(Capacity()), index)
+                AddRow(LV, StringTable.djw(-1732884852), CStr(StatusValue()), index)
+                AddRow(LV, StringTable.djw(-1732884745), String.Empty, index)
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                dzt(LV, StringTable.djw(-1732884922), Label(), index)
+                AddRow(LV, StringTable.djw(-1732884922), Label(), index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -788,11 +788,11 @@ Partial Friend Module CacheModule
                 Dim _index As Integer
 
                 For _index = 0 To Children.Count - 1
-                    If Children(_index).__n650e19854cbad4739433adb2 = AppInfo.NodeKind.Error Then
+                    If Children(_index).Kind = AppInfo.NodeKind.Error Then
                         _count_of_fail += 1
                     End If
 
-                    If Children(_index).__n650e19854cbad4739433adb2 = AppInfo.NodeKind.Warning Then
+                    If Children(_index).Kind = AppInfo.NodeKind.Warning Then
                         _occur_of_warning = True
                     End If
                 Next
@@ -860,18 +860,18 @@ Partial Friend Module CacheModule
             MyBase.SaveState()
 
             ' LoadState reads these three values back in the same order.
-            LongIO.fyv(_blockSize)
-            LongIO.fyv(_mode)
-            LongIO.fyv(_byteCount)
+            LongIO.Write(_blockSize)
+            LongIO.Write(_mode)
+            LongIO.Write(_byteCount)
 
         End Sub
 
         Friend Overrides Sub LoadState()
             MyBase.LoadState()
 
-            _blockSize = LongIO.fyw()
-            _mode = LongIO.fyw()
-            _byteCount = LongIO.fyw()
+            _blockSize = LongIO.Read()
+            _mode = LongIO.Read()
+            _byteCount = LongIO.Read()
         End Sub
 
         Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
@@ -909,12 +909,12 @@ Partial Friend Module CacheModule
 
                 Dim _count_stripe As Integer = Nothing
                 For _count_stripe = 0 To Children.Count - 1
-                    _capacity = Math.Max(_capacity, Children(_count_stripe).__n6c9a12fffae6674a0a7c8b0c)
+                    _capacity = Math.Max(_capacity, Children(_count_stripe).Capacity)
                 Next
 
                 For _count_stripe = 0 To Children.Count - 1
-                    If Children(_count_stripe).__n6c9a12fffae6674a0a7c8b0c > 0 Then
-                        _capacity = Math.Min(_capacity, Children(_count_stripe).__n6c9a12fffae6674a0a7c8b0c)
+                    If Children(_count_stripe).Capacity > 0 Then
+                        _capacity = Math.Min(_capacity, Children(_count_stripe).Capacity)
 
                     End If
                 Next
@@ -962,7 +962,7 @@ Partial Friend Module CacheModule
                 Return False
             End If
 
-            If pos >= __n6c9a12fffae6674a0a7c8b0c Then
+            If pos >= Capacity Then
                 Return False
             End If
 
@@ -1023,10 +1023,10 @@ Partial Friend Module CacheModule
 
         End Function
 
-        Friend Overrides Function DescribeAt(pos As Long, mj As AppInfo.SectorBuffer) As String
-            ' A non-empty description from dzu takes precedence over the mapped copies.
-            If dzu(pos) <> String.Empty Then
-                Return dzu(pos)
+        Friend Overrides Function DescribeAt(pos As Long, block As AppInfo.SectorBuffer) As String
+            ' A non-empty description from GetNote takes precedence over the mapped copies.
+            If GetNote(pos) <> String.Empty Then
+                Return GetNote(pos)
             End If
 
             Dim _directions_through_HD1 As Long = 0
@@ -1042,14 +1042,14 @@ Partial Friend Module CacheModule
 
             Dim _display As String
 
-            _display = Children(_directions_through_HD1).DescribeOffset(_start_sector_in_HD1, mj)
-            _display += StringTable.djw(-1732817141) & Children(_direction_through_HD2).DescribeOffset(_start_sector_in_HD2, mj)
+            _display = Children(_directions_through_HD1).DescribeOffset(_start_sector_in_HD1, block)
+            _display += StringTable.djw(-1732817141) & Children(_direction_through_HD2).DescribeOffset(_start_sector_in_HD2, block)
             Return _display.Trim
 
         End Function
 
-        Friend Overrides Function TryReadBlock(pos As Long, ByRef mj As AppInfo.SectorBuffer) As Boolean
-            mj = AppInfo.dri
+        Friend Overrides Function TryReadBlock(pos As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
+            block = AppInfo.EmptyBuffer
 
             Dim _direction_through_HD1 As Long = 0
             Dim _start_sector_in_HD1 As Long = 0
@@ -1061,11 +1061,11 @@ Partial Friend Module CacheModule
             End If
 
             ' The first copy is tried first, and the second is read only if the first fails.
-            If Children(_direction_through_HD1).TryReadBlock(_start_sector_in_HD1, mj) Then
+            If Children(_direction_through_HD1).TryReadBlock(_start_sector_in_HD1, block) Then
                 Return True
             End If
 
-            If Children(_direction_through_HD2).TryReadBlock(_start_sector_in_HD2, mj) Then
+            If Children(_direction_through_HD2).TryReadBlock(_start_sector_in_HD2, block) Then
                 Return True
             End If
 

@@ -186,7 +186,7 @@ Friend NotInheritable Class PacketProcessor
         aln(0L)
     End Sub
 
-    Friend Overrides Function CreateState(ByVal request As di.SectorRequest, ByVal position As Int64) As PreviewWriter.IRandomAccessSource
+    Friend Overrides Function CreateState(ByVal request As SectorRuns.SectorRequest, ByVal position As Int64) As PreviewWriter.IRandomAccessSource
         Return New PreviewWriter.IRandomAccessSource()
     End Function
 
@@ -804,7 +804,7 @@ Throw New Exception()
             Dim flag As AppInfo.SectorBuffer = Nothing
             ' AllocSize counts 512-byte units, so 8 reads 4096 bytes at GetTimestamp's position.
             ' CInt throws OverflowException once AllocSize reaches 4194304.
-            Return GlobalState.ActiveHost.dzw(GetTimestamp(), 0, CInt(GetPosition() * 512), flag)
+            Return GlobalState.ActiveHost.ReadBytes(GetTimestamp(), 0, CInt(GetPosition() * 512), flag)
         End Function
     End Class
 End Class

@@ -124,7 +124,7 @@ Friend Module BlockWriter
         Return -1
     End Function
 
-    ''' <summary>Reads one sector and hands it to every driver; an unreadable one goes as AppInfo.dri.</summary>
+    ''' <summary>Reads one sector and hands it to every driver; an unreadable one goes as AppInfo.EmptyBuffer.</summary>
     Private Sub ReadOne(ByVal disk As AppInfo.Disk, ByVal sector As Long)
         Dim buffer As AppInfo.SectorBuffer = AppInfo.NewSectorBuffer()
         If disk.TryReadBlock(sector, buffer) Then
@@ -132,7 +132,7 @@ Friend Module BlockWriter
         Else
             FailedBlocks += 1
             GlobalState.ErrorCount += 1
-            buffer = AppInfo.dri
+            buffer = AppInfo.EmptyBuffer
         End If
         ForEachDriver(Sub(driver) driver.OnSectorRead(sector, buffer))
     End Sub

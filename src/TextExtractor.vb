@@ -23,7 +23,7 @@ Partial Friend Module TextExtractor
             ' Fills the header from offset 0 of the named stream. Marshal.SizeOf covers through
             ' the last field, 422 + 4 = 426 bytes. The same stream is read again below for the
             ' text bytes.
-            AppState.esd(oleStorage.ejw(StringTable.djw(-1732796158)), 0UI, _
+            AppState.ReadStruct(oleStorage.ejw(StringTable.djw(-1732796158)), 0UI, _
                 CType(System.Runtime.InteropServices.Marshal.SizeOf(wordTextHere), UInt32), wordTextHere)
             If Not wordTextHere.Validate(errMsg) Then _
                 Return Identity(StringTable.djw(-1732796050) & errMsg)

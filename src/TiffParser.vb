@@ -12,7 +12,7 @@ Module TiffParser
 
     Private Function GetUInt16(ByVal data() As Byte, ByVal offset As Integer) As UInt16
         If bigEndian Then
-            Return AppState.eth(BitConverter.ToUInt16(data, offset))
+            Return AppState.SwapUInt16(BitConverter.ToUInt16(data, offset))
         Else
             Return BitConverter.ToUInt16(data, offset)
         End If
@@ -20,7 +20,7 @@ Module TiffParser
 
     Private Function GetUInt32(ByVal data() As Byte, ByVal offset As Integer) As UInt32
         If bigEndian Then
-            Return AppState.etg(BitConverter.ToUInt32(data, offset))
+            Return AppState.SwapUInt32(BitConverter.ToUInt32(data, offset))
         Else
             Return BitConverter.ToUInt32(data, offset)
         End If
@@ -54,7 +54,7 @@ Module TiffParser
         ' A field of up to 4 bytes holds its values inline, in the offset field itself: one LONG,
         ' or one or two SHORTs. Larger fields are read only if they lie past the header and within
         ' 1,400,000 bytes. The bytes are split into values of unitSize: 2 for SHORT, else 4.
-        Dim buff() As Byte = BitConverter.GetBytes(If(bigEndian, AppState.etg(CUInt(offset)), CUInt(offset)))
+        Dim buff() As Byte = BitConverter.GetBytes(If(bigEndian, AppState.SwapUInt32(CUInt(offset)), CUInt(offset)))
         If (count > 4) Then
             If (offset < 8) OrElse (count > 1400000) Then Return
             buff = New Byte(CInt(count - 1)) {}
@@ -70,7 +70,7 @@ Module TiffParser
         ' An IFD entry is 12 bytes: tag (2), type (2), count (4), value or offset (4).
         Dim entry() As Byte = New Byte(11) {}
         If Not source.ewy(entryOffset, entry.Length, entry, 0) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         Dim tag As Long = GetUInt16(entry, 0)
         valueCount = GetUInt32(entry, 4)
@@ -91,20 +91,20 @@ Module TiffParser
                 Case 4, 9, 11
                     dataSz = 8
                 Case Else
-                    Return AppState.ParseResult.toI
+                    Return AppState.ParseResult.Invalid
             End Select
         Else
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         Try
             ' The largest product, 8 * (2^32 - 1), fits in a Long; anything larger than the file
             ' is rejected next.
             dataSz = dataSz * valueCount
         Catch ex As OverflowException
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End Try
         If (dataSz > fileSize) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
 
         Select Case tag
@@ -133,20 +133,20 @@ Module TiffParser
                     If (valueCount = 1) Then
                         ss = ParseDirectory(valueOffset, (depth + 1), validateStrips, singleDirectory)
 
-                        If (ss <> AppState.ParseResult.noE) Then Return ss
+                        If (ss <> AppState.ParseResult.NoError) Then Return ss
 
                     Else
                         ' The dataSz bytes are read as valueCount 32-bit directory offsets.
                         Dim offsetData As Byte() = New Byte(CInt(dataSz - 1)) {}
                         If Not source.ewy(valueOffset, offsetData.Length, offsetData, 0) Then
-                            Return AppState.ParseResult.toI
+                            Return AppState.ParseResult.Invalid
                         End If
                         For index As Integer = 0 To CInt(valueCount - 1)
                             Dim subOffset As UInt32 = GetUInt32(offsetData, (index * 4))
 
                             Dim ss2 As AppState.ParseResult = ParseDirectory(subOffset, (depth + 1), validateStrips, singleDirectory)
 
-                            If (ss2 <> AppState.ParseResult.noE) Then
+                            If (ss2 <> AppState.ParseResult.NoError) Then
                                 Return ss2
                             End If
                         Next
@@ -167,14 +167,14 @@ Module TiffParser
         ' the file; its end extends dataEndOffset.
         If (dataSz > 4) Then
             If (valueOffset > fileSize) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             If (valueOffset < 8) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             dataEndOffset = Math.Max(dataEndOffset, (valueOffset + dataSz))
         End If
-        Return AppState.ParseResult.noE
+        Return AppState.ParseResult.NoError
     End Function
 
     Private Function ParseDirectory(ByVal offset As Long, ByVal depth As Integer, ByVal validateStrips As Boolean, ByVal singleDirectory As Boolean) As AppState.ParseResult
@@ -185,22 +185,22 @@ Module TiffParser
             remaining -= 1
             ' The depth limit bounds recursion through nested sub-directories.
             If (depth > 16) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             Dim offsets As List(Of Long) = New List(Of Long)
             Dim lengths As List(Of Long) = New List(Of Long)
             Dim buffer As Byte() = New Byte(1) {}
 
             If Not source.ewy(offset, buffer.Length, buffer, 0) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             Dim entryCount As Integer = GetUInt16(buffer, 0)
             If (entryCount = 0) OrElse (entryCount > 10000) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             ' A directory takes 2 + 12 * n + 4 bytes; e.g. 10 entries at offset 100 end at 226.
             If (offset + 2 + 12L * entryCount + 4) > fileSize Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             dataEndOffset = Math.Max(dataEndOffset, (offset + 2 + 12L * entryCount + 4))
             For index As Integer = 0 To (entryCount - 1)
@@ -211,17 +211,17 @@ Module TiffParser
                     ss = ParseEntry(offset + 2 + 12L * index, depth, offsets, lengths)
 
                 Catch ex As OverflowException
-                    Return AppState.ParseResult.toI
+                    Return AppState.ParseResult.Invalid
                 End Try
 
-                If (ss <> AppState.ParseResult.noE) Then Return ss
+                If (ss <> AppState.ParseResult.NoError) Then Return ss
             Next
             Dim buffer2 As Byte() = New Byte(3) {}
             If Not source.ewy(offset + 2 + 12L * entryCount, buffer2.Length, buffer2, 0) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             If bigEndian Then
-                nextOffset = AppState.etg(BitConverter.ToUInt32(buffer2, 0))
+                nextOffset = AppState.SwapUInt32(BitConverter.ToUInt32(buffer2, 0))
             Else
                 nextOffset = BitConverter.ToUInt32(buffer2, 0)
             End If
@@ -231,10 +231,10 @@ Module TiffParser
                 If (pairCount > 0) Then
                     For num As Integer = 0 To (pairCount - 1)
                         Dim stripEnd As Long
-                        If offsets(num) < 8 Then Return AppState.ParseResult.toI
+                        If offsets(num) < 8 Then Return AppState.ParseResult.Invalid
                         stripEnd = (lengths(num) + offsets(num))
                         If stripEnd > fileSize Then
-                            Return AppState.ParseResult.toI
+                            Return AppState.ParseResult.Invalid
                         End If
                         dataEndOffset = Math.Max(dataEndOffset, stripEnd)
                     Next
@@ -242,10 +242,10 @@ Module TiffParser
             End If
             ' A next offset of 0 ends the chain; any other value inside the header is invalid.
             If (nextOffset < 8) AndAlso (nextOffset <> 0) Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
             If (nextOffset + 4) > fileSize Then
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
             End If
 
             offset = nextOffset
@@ -253,7 +253,7 @@ Module TiffParser
                 Exit Do
             End If
         Loop
-        Return AppState.ParseResult.noE
+        Return AppState.ParseResult.NoError
     End Function
 
     Friend Function ParseFile(ByVal stream As PreviewWriter.IRandomAccessSource, ByVal originalFileSize As Long, ByRef dataEnd As Long) As AppState.ParseResult
@@ -270,15 +270,15 @@ Module TiffParser
         dataEndOffset = 0
 
         If (fileSize < 16) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         Dim buffer As Byte() = New Byte(7) {}
         If Not source.ewy(0, buffer.Length, buffer, 0) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         ' The byte order mark is two equal bytes: &H49 for little-endian, &H4D for big-endian.
         If (buffer(0) <> buffer(1)) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         Select Case buffer(0)
             Case &H49
@@ -286,31 +286,31 @@ Module TiffParser
             Case &H4D
                 bigEndian = True
             Case Else
-                Return AppState.ParseResult.toI
+                Return AppState.ParseResult.Invalid
         End Select
         Dim magic As UInt16 = GetUInt16(buffer, 2)
         If (magic <> 42) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         Dim firstOffset As UInt32 = BitConverter.ToUInt32(buffer, 4)
         If bigEndian Then
-            firstOffset = AppState.etg(firstOffset)
+            firstOffset = AppState.SwapUInt32(firstOffset)
         End If
         ' The first directory must start on an even offset past the 8-byte header, with room for
         ' one entry (2 + 12 + 4 = 18 bytes).
         If ((CLng(firstOffset) Mod 2)) <> 0 Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         If ((CLng(firstOffset)) < 8) Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
         If (CLng(firstOffset) + 18) > fileSize Then
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         End If
 
         Dim ss As AppState.ParseResult = ParseDirectory(firstOffset, 0, True, False)
 
-        If (ss <> AppState.ParseResult.noE) Then Return ss
+        If (ss <> AppState.ParseResult.NoError) Then Return ss
 
         dataEnd = dataEndOffset
         ' With a known size, the computed end must equal the file size, possibly after padding to
@@ -318,21 +318,21 @@ Module TiffParser
         If (originalFileSize > 0) Then
             ' the file may be padded up to a multiple of 2, 4 or 8 bytes.
             If IsAlignedEnd(dataEndOffset, fileSize, 1) Then
-                Return AppState.ParseResult.noE
+                Return AppState.ParseResult.NoError
             End If
             If IsAlignedEnd(dataEndOffset, fileSize, 2) Then
-                Return AppState.ParseResult.noE
+                Return AppState.ParseResult.NoError
             End If
             If IsAlignedEnd(dataEndOffset, fileSize, 4) Then
-                Return AppState.ParseResult.noE
+                Return AppState.ParseResult.NoError
             End If
             If IsAlignedEnd(dataEndOffset, fileSize, 8) Then
-                Return AppState.ParseResult.noE
+                Return AppState.ParseResult.NoError
             End If
             dataEnd = -1
-            Return AppState.ParseResult.toI
+            Return AppState.ParseResult.Invalid
         Else
-            Return AppState.ParseResult.noE
+            Return AppState.ParseResult.NoError
         End If
     End Function
 

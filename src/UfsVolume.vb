@@ -64,10 +64,10 @@ Friend MustInherit Class UfsVolume
         ' Cheap pre-filter on raw bytes before any byte swapping. These fields are big-endian, so
         ' byte 55 is the low byte of the value at 52. The multiple-of-512 rule below needs that
         ' low byte to be zero anyway.
-        If buffer.dsj(52) <> 0 And buffer.dsj(55) <> 0 Then
+        If buffer.Data(52) <> 0 And buffer.Data(55) <> 0 Then
             Return
         End If
-        If buffer.dsj(48) <> 0 And buffer.dsj(51) <> 0 Then
+        If buffer.Data(48) <> 0 And buffer.Data(51) <> 0 Then
             Return
         End If
 #End Region
@@ -76,7 +76,7 @@ Friend MustInherit Class UfsVolume
         ' These byte positions are the same ones VolumeGeometry maps: 44 group count, 48 block
         ' bytes, 52 chunk bytes, 56 chunk count, 184 min blocks. The checks here repeat its rules
         ' on the sector already in memory.
-        Dim sectorsPerTrack As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.dsj, 52))
+        Dim sectorsPerTrack As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.Data, 52))
         If sectorsPerTrack = 0UL Then
             Return
         End If
@@ -84,7 +84,7 @@ Friend MustInherit Class UfsVolume
             Return
         End If
 
-        Dim sectorsPerCylinder As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.dsj, 48))
+        Dim sectorsPerCylinder As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.Data, 48))
         If sectorsPerCylinder = 0UL Then
             Return
         End If
@@ -92,7 +92,7 @@ Friend MustInherit Class UfsVolume
             Return
         End If
 
-        Dim cylindersPerPartition As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.dsj, 56))
+        Dim cylindersPerPartition As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.Data, 56))
         If sectorsPerTrack > (1024 * 1024) Then
             Return
         End If
@@ -111,19 +111,19 @@ Friend MustInherit Class UfsVolume
             Return
         End Try
 
-        Dim groupsPerPartition As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.dsj, 44))
+        Dim groupsPerPartition As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.Data, 44))
         If groupsPerPartition < 2 Then
             Return
         End If
 
-        Dim numberOfPartitions As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.dsj, 184))
+        Dim numberOfPartitions As UInteger = SwapUInt32(BitConverter.ToUInt32(buffer.Data, 184))
         If numberOfPartitions < 2 Then
             Return
         End If
 #End Region
 
-        Dim bootData As Byte() = GlobalState.ActiveHost.dzw(offset, 0, 2048, buffer)
-        AppState.esd(bootData, 0UI, CUInt(Marshal.SizeOf(_geometry)), _geometry)
+        Dim bootData As Byte() = GlobalState.ActiveHost.ReadBytes(offset, 0, 2048, buffer)
+        AppState.ReadStruct(bootData, 0UI, CUInt(Marshal.SizeOf(_geometry)), _geometry)
 
         If _geometry.IsGeometryValid Then
             DebugLog.WriteLine(StringTable.djw(-1732795377))
@@ -142,7 +142,7 @@ Friend MustInherit Class UfsVolume
             DebugLog.WriteLine(StringTable.djw(-1732794954) & _geometry.MinBlocks)
             ' The listed size is GetMaxSize × TotalBlocks × 512 bytes, computed in Long. For
             ' example, 1000 × 16 × 512 = 8192000.
-            ListViewHelper.ghg(StringTable.djw(-1732794980), offset, AppState.etl(_geometry.GetMaxSize() * _geometry.TotalBlocks * 512L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ListViewHelper.ShowStatus(StringTable.djw(-1732794980), offset, AppState.FormatSize(_geometry.GetMaxSize() * _geometry.TotalBlocks * 512L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 #Region "Label coordinates"
             ' Both positions count from StartSector in ChunkBlocks units, then add offset. For
@@ -152,20 +152,20 @@ Friend MustInherit Class UfsVolume
             Dim dataOffset As Long = (0 - _geometry.StartSector + _geometry.GetHeadCount()) * _geometry.ChunkBlocks + offset
 #End Region
 
-            Dim partitionSectorBuff As AppInfo.SectorBuffer = AppInfo.dri
-            GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(labelOffset, partitionSectorBuff)
-            AppState.esd(partitionSectorBuff.dsj, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
+            Dim partitionSectorBuff As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
+            GlobalState.ActiveHost.TryReadBlock(labelOffset, partitionSectorBuff)
+            AppState.ReadStruct(partitionSectorBuff.Data, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
 
 #Region "Is this a group header?"
             ' Up to three places are tried for a header with the expected magic: the label
             ' position, then one bytes-per-block step past offset, then cylinders × TotalBlocks
             ' past offset. The candidate is dropped only if all three fail.
             If Not _primaryHeader.IsValidMagic() Then
-                GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(offset + _geometry.GetBytesPerBlock(), partitionSectorBuff)
-                AppState.esd(partitionSectorBuff.dsj, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
+                GlobalState.ActiveHost.TryReadBlock(offset + _geometry.GetBytesPerBlock(), partitionSectorBuff)
+                AppState.ReadStruct(partitionSectorBuff.Data, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
                 If Not _primaryHeader.IsValidMagic() Then
-                    GlobalState.ActiveHost.__na091c25ade3f10bae52a5dac(offset + _geometry.GetCylinders() * _geometry.TotalBlocks, partitionSectorBuff)
-                    AppState.esd(partitionSectorBuff.dsj, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
+                    GlobalState.ActiveHost.TryReadBlock(offset + _geometry.GetCylinders() * _geometry.TotalBlocks, partitionSectorBuff)
+                    AppState.ReadStruct(partitionSectorBuff.Data, 0UI, CUInt(Marshal.SizeOf(_primaryHeader)), _primaryHeader)
                     If Not _primaryHeader.IsValidMagic() Then
                         Return
                     End If
@@ -173,7 +173,7 @@ Friend MustInherit Class UfsVolume
             End If
 #End Region
 
-            FileDiagnostics.djg(FileEnums.FileType.AnyObject, offset)
+            FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, offset)
             Dim partitionStart As Long = 0
 
 #Region "Cylinder groups"
@@ -194,7 +194,7 @@ Friend MustInherit Class UfsVolume
                     Dim groupPosition As Long = groupSector * _geometry.ChunkBlocks + partitionStart
                     ' Positions only grow with the group index, so once one passes this limit
                     ' every later group would too.
-                    If groupPosition > GlobalState.ActiveHost.__n6c9a12fffae6674a0a7c8b0c() Then
+                    If groupPosition > GlobalState.ActiveHost.Capacity() Then
                         Exit For
                     End If
                     BlockWriter.cjh(groupPosition)
@@ -223,8 +223,8 @@ Friend MustInherit Class UfsVolume
             If _primaryHeader.GetTotalSectors() = 0 Then
                 Dim backupBase As Long = offset - 16
                 Dim backupOffset As Long = backupBase + _geometry.StartSector * _geometry.ChunkBlocks
-                Dim backupLabelSectorBuffer As Byte() = GlobalState.ActiveHost.dzw(backupOffset, 0, 2048, buffer)
-                AppState.esd(backupLabelSectorBuffer, 0UI, CUInt(Marshal.SizeOf(_backupGeometry)), _backupGeometry)
+                Dim backupLabelSectorBuffer As Byte() = GlobalState.ActiveHost.ReadBytes(backupOffset, 0, 2048, buffer)
+                AppState.ReadStruct(backupLabelSectorBuffer, 0UI, CUInt(Marshal.SizeOf(_backupGeometry)), _backupGeometry)
                 If _backupGeometry.IsGeometryValid Then
                     Return
                 End If
@@ -239,7 +239,7 @@ Friend MustInherit Class UfsVolume
             If VBRSize > maxVBRSize Then
                 Return
             End If
-            Dim buff As Byte() = GlobalState.ActiveHost.dzw(dataOffset, 0, CInt(VBRSize), Nothing)
+            Dim buff As Byte() = GlobalState.ActiveHost.ReadBytes(dataOffset, 0, CInt(VBRSize), Nothing)
             awy(dataOffset, buff, _labelTable, _geometry, CInt(_primaryHeader.GetTotalSectors()), partitionStart)
         End If
     End Sub
@@ -601,7 +601,7 @@ Friend MustInherit Class UfsVolume
 
         Friend Overrides ReadOnly Property Timestamp As DateTime
             Get
-                Return AppState.esm(AppState.esl(SwapInt32(timestamp_)))
+                Return AppState.UtcToLocal(AppState.FromUnixTime(SwapInt32(timestamp_)))
             End Get
         End Property
 
@@ -675,12 +675,12 @@ Friend MustInherit Class UfsVolume
                 End If
                 For k As Integer = 0 To CInt(SlotCount - 1)
                     ' For example, a limit of 1000000 allows slot values up to 1100000.
-                    If GetPrimarySlot(k) > GlobalState.ActiveHost.__n6c9a12fffae6674a0a7c8b0c() * 1.1 Then
+                    If GetPrimarySlot(k) > GlobalState.ActiveHost.Capacity() * 1.1 Then
                         Return False
                     End If
                 Next
                 For m As Integer = 0 To 2
-                    If GetSecondarySlot(m) > GlobalState.ActiveHost.__n6c9a12fffae6674a0a7c8b0c() * 1.1 Then
+                    If GetSecondarySlot(m) > GlobalState.ActiveHost.Capacity() * 1.1 Then
                         Return False
                     End If
                 Next
@@ -721,7 +721,7 @@ Friend MustInherit Class UfsVolume
                 End If
                 Return True
             End If
-            Dim slots As Byte() = GlobalState.ActiveHost.dzw(sector, 0, CInt(blockSectors * 512), Nothing)
+            Dim slots As Byte() = GlobalState.ActiveHost.ReadBytes(sector, 0, CInt(blockSectors * 512), Nothing)
             For i As Integer = 0 To slots.Length \ 4 - 1
                 If Not AddBlocks(descriptor, position, SwapUInt32(BitConverter.ToUInt32(slots, i * 4)), level - 1, remaining) Then Return False
             Next

@@ -18,7 +18,7 @@ Public Class ScanTests
 		Friend Overrides Function TryReadBlock(ByVal sector As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
 			If sector = PauseAt Then AppState.IsPaused = True
 			If sector >= BadFrom AndAlso sector < BadTo Then
-				block = AppInfo.dri
+				block = AppInfo.EmptyBuffer
 				Return False
 			End If
 			Return MyBase.TryReadBlock(sector, block)

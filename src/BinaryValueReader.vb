@@ -22,23 +22,23 @@ Friend NotInheritable Class BinaryValueReader
     End Sub
 
     Public Sub New(ByVal input As ByteStream, ByVal encoding As Text.Encoding)
-        If input Is Nothing Then Throw New ArgumentNullException(StringTable.djw(-1732819414))
-        If encoding Is Nothing Then Throw New ArgumentNullException(StringTable.djw(-1732819426))
-        If Not input.eef Then Throw New ArgumentException(StringTable.djw(-1732819439))
+        If input Is Nothing Then Throw New ArgumentNullException(StringTable.GetString(-1732819414))
+        If encoding Is Nothing Then Throw New ArgumentNullException(StringTable.GetString(-1732819426))
+        If Not input.CanRead Then Throw New ArgumentException(StringTable.GetString(-1732819439))
 
         stream = input
         charDecoder = encoding.GetDecoder()
         ' This is the char capacity needed to decode one 128-byte chunk, the largest chunk
         ' ReadString and InternalReadChars pass to the decoder.
         maxCharsSize = encoding.GetMaxCharCount(128)
-        Dim mb As Integer = encoding.GetMaxByteCount(1) ' max bytes per one char
+        Dim maxBytesPerChar As Integer = encoding.GetMaxByteCount(1) ' max bytes per one char
 
         ' Sixteen bytes also covers ReadDecimal, the largest fixed-size read, so FillBuffer never
         ' runs past readBuffer.
-        If mb < 16 Then ' we can read at least one char always
-            mb = 16
+        If maxBytesPerChar < 16 Then ' we can read at least one char always
+            maxBytesPerChar = 16
         End If
-        readBuffer = New Byte(mb - 1) {}
+        readBuffer = New Byte(maxBytesPerChar - 1) {}
         charBuffer = Nothing
         charBytes = Nothing
         ' UTF-16 needs two bytes per char, which doubles the byte counts requested in
@@ -63,7 +63,7 @@ Friend NotInheritable Class BinaryValueReader
         If disposing Then
             Dim copy As ByteStream = stream
             stream = Nothing ' Set the stream to Nothing to prevent reentrancy.
-            If Not copy Is Nothing Then copy.eei()
+            If Not copy Is Nothing Then copy.Close()
         End If
         stream = Nothing
         readBuffer = Nothing
@@ -78,18 +78,18 @@ Friend NotInheritable Class BinaryValueReader
     End Sub
 
     Public Function PeekChar() As Integer
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
-        If Not stream.eeg Then
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
+        If Not stream.CanSeek Then
             Return -1
         End If
-        Dim s As Long = stream.eeu()
+        Dim s As Long = stream.Position()
         Dim value As Integer = ReadCharCode()
-        stream.eev(s) ' restore the stream back to where we were
+        stream.Position = s ' restore the stream back to where we were
         Return value
     End Function
 
     Public Function ReadCharCode() As Integer
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
         Return InternalReadOneChar()
     End Function
 
@@ -99,9 +99,9 @@ Friend NotInheritable Class BinaryValueReader
     End Function
 
     Public Function ReadByte() As Byte
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
-        Dim v As Integer = stream.eex()
-        If v = -1 Then Throw New Exception(StringTable.djw(-1732819364))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
+        Dim v As Integer = stream.ReadByte()
+        If v = -1 Then Throw New Exception(StringTable.GetString(-1732819364))
         Return CByte(v)
     End Function
 
@@ -114,7 +114,7 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function ReadChar() As Char
         Dim value As Integer = ReadCharCode()
-        If value = -1 Then Throw New Exception(StringTable.djw(-1732819364))
+        If value = -1 Then Throw New Exception(StringTable.GetString(-1732819364))
         Return ChrW(value)
     End Function
 
@@ -132,7 +132,7 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function ReadInt32() As Integer
         If isPlainStream Then
-            Return stream.eep()
+            Return stream.ReadInt32()
         End If
         FillBuffer(4)
         ' Byte 0 is the least significant; e.g. 01 00 00 00 gives 1.
@@ -205,12 +205,12 @@ Friend NotInheritable Class BinaryValueReader
     Public Function ReadString() As String
         Dim count As Integer = 0
         Dim byteLen As Integer
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
 
         ' Length of string is stored as a 7-bit encoded Int32
         byteLen = Read7BitEncodedInt()
         ' A five-byte prefix can set bit 31, which yields a negative length.
-        If byteLen < 0 Then Throw New IO.IOException(String.Format(Globalization.CultureInfo.CurrentCulture, StringTable.djw(-1732819380), byteLen))
+        If byteLen < 0 Then Throw New IO.IOException(String.Format(Globalization.CultureInfo.CurrentCulture, StringTable.GetString(-1732819380), byteLen))
 
         If byteLen = 0 Then ' string with length 0, return empty string
             Return String.Empty
@@ -228,10 +228,10 @@ Friend NotInheritable Class BinaryValueReader
             If n > 128 Then
                 n = 128
             End If
-            Dim bytesRead As Integer = stream.eew(charBytes, 0, n)
+            Dim bytesRead As Integer = stream.Read(charBytes, 0, n)
             ' A zero-byte read before byteLen bytes have arrived means the stream ended inside the
             ' string.
-            If bytesRead = 0 Then Throw New Exception(StringTable.djw(-1732819364))
+            If bytesRead = 0 Then Throw New Exception(StringTable.GetString(-1732819364))
             ' The decoder keeps state between calls, so a char split across two chunks is finished
             ' by the next GetChars.
             Dim charsRead As Integer = charDecoder.GetChars(charBytes, 0, bytesRead, charBuffer, 0)
@@ -252,21 +252,21 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function Read(ByVal buffer() As Char, ByVal index As Integer, ByVal count As Integer) As Integer
         If buffer Is Nothing Then
-            Throw New ArgumentNullException(StringTable.djw(-1732819283), StringTable.djw(-1732819296))
+            Throw New ArgumentNullException(StringTable.GetString(-1732819283), StringTable.GetString(-1732819296))
         End If
 
         If index < 0 Then
-            Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819322), StringTable.djw(-1732819203))
+            Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819322), StringTable.GetString(-1732819203))
         End If
         If count < 0 Then
-            Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819244), StringTable.djw(-1732819203))
+            Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819244), StringTable.GetString(-1732819203))
         End If
         If buffer.Length - index < count Then
-            Throw New ArgumentException(StringTable.djw(-1732819253))
+            Throw New ArgumentException(StringTable.GetString(-1732819253))
         End If
 
         If stream Is Nothing Then
-            Throw New Exception(StringTable.djw(-1732819346))
+            Throw New Exception(StringTable.GetString(-1732819346))
         End If
 
         Return InternalReadChars(buffer, index, count)
@@ -288,21 +288,21 @@ Friend NotInheritable Class BinaryValueReader
             If numBytes > 128 Then numBytes = 128
 
             If (isPlainStream) Then
-                Dim PB As ByteStream = stream
-                ' The position is taken before eeq is called, and the chars are decoded straight
-                ' from PB.eem at that position, without a copy into charBytes.
-                Dim pos As Integer = PB.eeo
+                Dim plainStream As ByteStream = stream
+                ' The position is taken before SkipBytes is called, and the chars are decoded straight
+                ' from plainStream.GetBuffer at that position, without a copy into charBytes.
+                Dim pos As Integer = plainStream.Position
 
-                numBytes = PB.eeq(numBytes)
+                numBytes = plainStream.SkipBytes(numBytes)
                 If numBytes = 0 Then
                     ' At end of stream this returns the number of chars decoded so far, which can
                     ' be below count.
                     Return (count - charsRemaining)
                 End If
-                i = charDecoder.GetChars(PB.eem, pos, numBytes, buffer, bufferIndex)
+                i = charDecoder.GetChars(plainStream.GetBuffer, pos, numBytes, buffer, bufferIndex)
             Else
 
-                numBytes = stream.eew(charBytes, 0, numBytes)
+                numBytes = stream.Read(charBytes, 0, numBytes)
                 If numBytes = 0 Then
                     Return (count - charsRemaining)
                 End If
@@ -327,9 +327,9 @@ Friend NotInheritable Class BinaryValueReader
         Dim pos As Long
         pos = 0
 
-        ' pos is recorded only when eeg is true, and only then is it used to rewind after a
+        ' pos is recorded only when CanSeek is true, and only then is it used to rewind after a
         ' decoding failure.
-        If stream.eeg Then pos = stream.eeu
+        If stream.CanSeek Then pos = stream.Position
 
         If charBytes Is Nothing Then charBytes = New Byte(127) {}
         If singleChar Is Nothing Then singleChar = New Char(0) {}
@@ -340,13 +340,13 @@ Friend NotInheritable Class BinaryValueReader
             ' Assume 1 byte can be 1 char unless the encoding uses two bytes per char.
             readLength = 1
             If twoBytesPerChar Then readLength = 2
-            numCharsRead = stream.eex()
+            numCharsRead = stream.ReadByte()
             charBytes(0) = CByte(numCharsRead And &HFF)
             ' An end of stream on the first byte returns -1; an end on the second byte of a pair
             ' decodes only the one byte read.
             If numCharsRead = -1 Then readLength = 0
             If readLength = 2 Then
-                numCharsRead = stream.eex()
+                numCharsRead = stream.ReadByte()
                 charBytes(1) = CByte(numCharsRead And &HFF)
                 If numCharsRead = -1 Then readLength = 1
             End If
@@ -356,7 +356,7 @@ Friend NotInheritable Class BinaryValueReader
                 charsRead = charDecoder.GetChars(charBytes, 0, readLength, singleChar, 0)
             Catch
                 ' If decoding fails, rewind the stream to where the char started.
-                If stream.eeg Then stream.eey(pos - stream.eeu, IO.SeekOrigin.Current)
+                If stream.CanSeek Then stream.Seek(pos - stream.Position, IO.SeekOrigin.Current)
                 Throw
             End Try
         End While
@@ -368,10 +368,10 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function ReadChars(ByVal count As Integer) As Char()
         If stream Is Nothing Then
-            Throw New Exception(StringTable.djw(-1732819346))
+            Throw New Exception(StringTable.GetString(-1732819346))
         End If
         If count < 0 Then
-            Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819156), StringTable.djw(-1732819203))
+            Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819156), StringTable.GetString(-1732819203))
         End If
 
         ' A count of 0 gives an empty array.
@@ -389,18 +389,18 @@ Friend NotInheritable Class BinaryValueReader
     End Function
 
     Public Function ReadBytesInto(ByVal buffer() As Byte, ByVal index As Integer, ByVal count As Integer) As Integer
-        If buffer Is Nothing Then Throw New ArgumentNullException(StringTable.djw(-1732819165), StringTable.djw(-1732819296))
-        If index < 0 Then Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819178), StringTable.djw(-1732819203))
-        If count < 0 Then Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819187), StringTable.djw(-1732819203))
-        If buffer.Length - index < count Then Throw New ArgumentException(StringTable.djw(-1732819253))
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
+        If buffer Is Nothing Then Throw New ArgumentNullException(StringTable.GetString(-1732819165), StringTable.GetString(-1732819296))
+        If index < 0 Then Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819178), StringTable.GetString(-1732819203))
+        If count < 0 Then Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819187), StringTable.GetString(-1732819203))
+        If buffer.Length - index < count Then Throw New ArgumentException(StringTable.GetString(-1732819253))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
 
-        Return stream.eew(buffer, index, count)
+        Return stream.Read(buffer, index, count)
     End Function
 
     Public Function ReadBytes(ByVal count As Integer) As Byte()
-        If count < 0 Then Throw New ArgumentOutOfRangeException(StringTable.djw(-1732819200), StringTable.djw(-1732819203))
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
+        If count < 0 Then Throw New ArgumentOutOfRangeException(StringTable.GetString(-1732819200), StringTable.GetString(-1732819203))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
         Dim result(count - 1) As Byte
         Dim index As Integer = 0
         Dim rd As Integer
@@ -409,7 +409,7 @@ Friend NotInheritable Class BinaryValueReader
 
             ' The stream may return fewer bytes than asked, so count shrinks and index advances
             ' until it is satisfied or a zero read ends the loop.
-            rd = stream.eew(result, index, count)
+            rd = stream.Read(result, index, count)
             If rd = 0 Then Exit Do
             index += rd
             count -= rd
@@ -430,20 +430,20 @@ Friend NotInheritable Class BinaryValueReader
         Dim offset As Integer = 0
         Dim bytesRead As Integer = 0
 
-        If stream Is Nothing Then Throw New Exception(StringTable.djw(-1732819346))
+        If stream Is Nothing Then Throw New Exception(StringTable.GetString(-1732819346))
 
-        ' eex signals end of stream with -1 rather than a zero count.
+        ' ReadByte signals end of stream with -1 rather than a zero count.
         If numBytes = 1 Then   ' fast path for a single byte
-            bytesRead = stream.eex()
-            If bytesRead = -1 Then Throw New Exception(StringTable.djw(-1732819364))
+            bytesRead = stream.ReadByte()
+            If bytesRead = -1 Then Throw New Exception(StringTable.GetString(-1732819364))
             readBuffer(0) = CByte(bytesRead)
             Return
         End If
         Do    ' Otherwise repeatedly read more data from the stream until we read all of it.
             ' A short read is continued at offset; a zero read before numBytes bytes have arrived
             ' throws.
-            bytesRead = stream.eew(readBuffer, offset, numBytes - offset)
-            If bytesRead = 0 Then Throw New Exception(StringTable.djw(-1732819364))
+            bytesRead = stream.Read(readBuffer, offset, numBytes - offset)
+            If bytesRead = 0 Then Throw New Exception(StringTable.GetString(-1732819364))
             offset += bytesRead
         Loop While (offset < numBytes)
     End Sub
@@ -457,7 +457,7 @@ Friend NotInheritable Class BinaryValueReader
             ' Each byte adds 7 bits, and five bytes give 35 bits, enough for an Int32, so a
             ' continuation bit on the fifth byte is rejected.
             If shift = 5 * 7 Then ' catch malformed input
-                Throw New FormatException(StringTable.djw(-1732819081))
+                Throw New FormatException(StringTable.GetString(-1732819081))
             End If
             b = ReadByte() ' ReadByte handles end of stream cases
             ' Example: bytes AC 02 give &H2C Or (2 << 7) = 300.
@@ -476,73 +476,23 @@ Friend NotInheritable Class BinaryValueReader
 End Class
 
 ''' <summary>
-''' An in-memory stream (a MemoryStream) under the short member names BinaryValueReader uses.
+''' An in-memory stream (a MemoryStream) with the two reads BinaryValueReader adds to it.
 ''' </summary>
 Friend Class ByteStream
     Inherits IO.MemoryStream
 
-    Friend ReadOnly Property eef As Boolean
-        Get
-            Return CanRead
-        End Get
-    End Property
-
-    Friend ReadOnly Property eeg As Boolean
-        Get
-            Return CanSeek
-        End Get
-    End Property
-
-    Friend Sub eei()
-        Close()
-    End Sub
-
-    ''' <summary>The buffer behind the stream.</summary>
-    Friend ReadOnly Property eem As Byte()
-        Get
-            Return GetBuffer()
-        End Get
-    End Property
-
-    Friend ReadOnly Property eeo As Integer
-        Get
-            Return CInt(Position)
-        End Get
-    End Property
-
     ''' <summary>Reads a little-endian Int32.</summary>
-    Friend Function eep() As Integer
+    Friend Function ReadInt32() As Integer
         Dim b(3) As Byte
         If Read(b, 0, 4) < 4 Then Throw New IO.EndOfStreamException()
         Return BitConverter.ToInt32(b, 0)
     End Function
 
     ''' <summary>Skips up to count bytes without copying them; returns how many were skipped.</summary>
-    Friend Function eeq(ByVal count As Integer) As Integer
+    Friend Function SkipBytes(ByVal count As Integer) As Integer
         Dim n As Integer = CInt(Math.Max(0L, Math.Min(CLng(count), Length - Position)))
         Position += n
         Return n
     End Function
 
-    Friend ReadOnly Property eeu As Long
-        Get
-            Return Position
-        End Get
-    End Property
-
-    Friend Sub eev(ByVal value As Long)
-        Position = value
-    End Sub
-
-    Friend Function eew(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
-        Return Read(buffer, offset, count)
-    End Function
-
-    Friend Function eex() As Integer
-        Return ReadByte()
-    End Function
-
-    Friend Function eey(ByVal offset As Long, ByVal origin As IO.SeekOrigin) As Long
-        Return Seek(offset, origin)
-    End Function
 End Class

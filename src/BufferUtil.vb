@@ -9,7 +9,7 @@ Friend Module BufferUtil
   Private zeroBuffer(100000) As Byte
   Friend Function IsZeroBuffer(ByVal buffer() As Byte) As Boolean
 
-    'Dieses API ist 200x schneller als die VB "For/next" Schleife
+    'Dieses API ist 200x schneller QueueCluster die VB "For/next" Schleife
     'Eine try Catch Prüfung habe ich mir vorerst gespart, für Massenumwandlungen adden.
     ' This API is 200x more faster as a 'for/step' loop
     ' Firther The 'Try/Catch'-check is not used - the User has to be sure not to  add irregular input

@@ -388,7 +388,7 @@ Partial Module CacheModule
                 wsmBytesInThisRound = Math.Min(((Me.ChunkSize - blockLocationInDataBlock) * 512) - offset, length)
                 Trace.Assert(sectorsIn < Me.Stripes.Count, StringTable.Lookup(-1732884706) & sectorsIn & StringTable.Lookup(-1732816061) & Me.Stripes.Count)
 
-                Dim bWork = False
+                Dim dataRead = False
                 ' A slot encodes row * Children.Count + drive within one cycle of StripeCount
                 ' rows. Example with 4 drives, StripeCount 3 and ChunkSize 128: slot 6 is drive 2,
                 ' row 1. In cycle 2 that row becomes 1 + 3 * 2 = 7, so the read starts at sector 7
@@ -415,14 +415,14 @@ Partial Module CacheModule
                     ' slots are not tried for this round.
                     If Me.Children(CInt(driveIndex)).Transfer(wspSectorInBlock, offset, wsmBytesInThisRound, buffer, bufferOffset, True, 0UI) Then
                         Me.Stripes(CInt(sectorsIn)).Promote(i)
-                        bWork = True
+                        dataRead = True
                         Exit For
                     End If
                 Next
 
                 ' When no data slot reads, the chunk is rebuilt as the XOR of all parity slots at
                 ' the same offset, starting from a cleared range.
-                If bWork = False AndAlso Me.Stripes(CInt(sectorsIn)).ParitySlots.Count > 0 Then
+                If dataRead = False AndAlso Me.Stripes(CInt(sectorsIn)).ParitySlots.Count > 0 Then
 
                     ''MUST REBUILD
 
@@ -432,9 +432,9 @@ Partial Module CacheModule
                     ' wsmBytesInThisRound may be stale, but they are never XORed.
                     If Me._parityBuffer.Length < wsmBytesInThisRound Then ReDim _parityBuffer(CInt(wsmBytesInThisRound - 1))
 
-                    For athDiskData = 0 To Me.Stripes(CInt(sectorsIn)).ParitySlots.Count - 1
+                    For paritySlotIndex = 0 To Me.Stripes(CInt(sectorsIn)).ParitySlots.Count - 1
 
-                        slot = Me.Stripes(CInt(sectorsIn)).ParitySlots(athDiskData)
+                        slot = Me.Stripes(CInt(sectorsIn)).ParitySlots(paritySlotIndex)
 
                         ''physical drive number
                         Dim driveIndex = slot Mod Me.Children.Count
@@ -459,7 +459,7 @@ Partial Module CacheModule
                             buffer(CInt(bufferOffset + i)) = buffer(CInt(bufferOffset + i)) Xor Me._parityBuffer(i)
                         Next
                     Next
-                ElseIf bWork = False Then
+                ElseIf dataRead = False Then
                     ' No data slot read and there is no parity to rebuild from.
                     AppInfo.FillUnreadable(buffer, CInt(bufferOffset), CInt(wsmBytesInThisRound))
                     anyError = False

@@ -28,15 +28,15 @@ Partial Friend Module CacheModule
     Friend Function DescribeKind(ByVal kind As AppInfo.NodeKind2) As String
         Select Case kind
             Case AppInfo.NodeKind2.RAID0_x
-                Return StringTable.djw(-1732884164)
+                Return StringTable.GetString(-1732884164)
             Case AppInfo.NodeKind2.RAID1_x
-                Return StringTable.djw(-1732836403)
+                Return StringTable.GetString(-1732836403)
             Case AppInfo.NodeKind2.Raid3_e
-                Return StringTable.djw(-1732884175)
+                Return StringTable.GetString(-1732884175)
             Case AppInfo.NodeKind2.RAID5_x
-                Return StringTable.djw(-1732886053)
+                Return StringTable.GetString(-1732886053)
             Case Else
-                Return StringTable.djw(-1732884188)
+                Return StringTable.GetString(-1732884188)
         End Select
     End Function
 

@@ -303,24 +303,24 @@ Partial Friend Module CacheModule
         Friend Overrides Function DescribeLayout() As String
             Dim column, slot, row As Integer
             Dim layoutText As String = String.Empty
-            Dim bara_count As Integer = Children.Count
-            Dim num_4k_blocks As Integer = CInt(((bara_count - 1) * Stride()) + Copies())
+            Dim columnCount As Integer = Children.Count
+            Dim num_4k_blocks As Integer = CInt(((columnCount - 1) * Stride()) + Copies())
             If (Stride() <> Copies()) Then
-                num_4k_blocks = CInt(num_4k_blocks + (bara_count * Stride()))
+                num_4k_blocks = CInt(num_4k_blocks + (columnCount * Stride()))
             End If
             Dim label As Integer = 1
             For row = 0 To num_4k_blocks - 1
-                Dim cells(bara_count - 1) As String
+                Dim cells(columnCount - 1) As String
                 Dim stripe As Long = (row - _copies + _stride) \ _stride
-                Dim parityColumn As Integer = CInt((Extent() + (Offset() * stripe)) Mod bara_count)
+                Dim parityColumn As Integer = CInt((Extent() + (Offset() * stripe)) Mod columnCount)
                 cells(parityColumn) = StringTable.Lookup(-1732884677)
                 slot = parityColumn + 1
                 If (_loadMode = ReadMode.Async) Then
                     slot = 0
                 End If
-                For column = 0 To bara_count - 1
-                    If ((slot Mod bara_count) <> parityColumn) Then
-                        cells(slot Mod bara_count) = CStr(label)
+                For column = 0 To columnCount - 1
+                    If ((slot Mod columnCount) <> parityColumn) Then
+                        cells(slot Mod columnCount) = CStr(label)
                         label = label + 1
                     End If
                     slot = slot + 1

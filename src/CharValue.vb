@@ -29,33 +29,33 @@ Friend NotInheritable Class CharValue
     End Function
 
     ''' <summary>
-    ''' fhx is copied after the type switch, so an unknown code throws ArgumentOutOfRangeException
-    ''' with fhy not yet applied and the character unchanged.
+    ''' GetStateId is copied after the type switch, so an unknown code throws ArgumentOutOfRangeException
+    ''' with SetStateId not yet applied and the character unchanged.
     ''' </summary>
     Public Overrides Function AssignFrom(ByVal value As FieldValue) As FieldValue
         Select Case value.GetTypeCode()
             Case 12
                 ' Convert.ToChar throws when the value has no Char equivalent instead of
                 ' truncating it.
-                Me.SetChar(Convert.ToChar(CType(value, ShortOperand).azv()))
+                Me.SetChar(Convert.ToChar(CType(value, ShortOperand).GetInt16Value()))
             Case 13
                 ' Wider integers keep only their low 16 bits, so &H10041 becomes &H41; the IntPtr
                 ' and UIntPtr cases below mask the same way.
-                Me.SetChar(ChrW(CInt(CType(value, Int64Value).ahl() And &HFFFFL)))
+                Me.SetChar(ChrW(CInt(CType(value, Int64Value).GetInt64Value() And &HFFFFL)))
             Case 23
-                Me.SetChar(ChrW(CType(value, ByteField).azm()))
+                Me.SetChar(ChrW(CType(value, ByteField).GetByteValue()))
             Case 7
-                Me.SetChar(ChrW(CType(value, ShortField).fwh()))
+                Me.SetChar(ChrW(CType(value, ShortField).GetInt16Value()))
             Case 18
-                Me.SetChar(ChrW(CType(value, ByteOperand).agz()))
+                Me.SetChar(ChrW(CType(value, ByteOperand).GetByteValue()))
             Case 1
-                Me.SetChar(ChrW(CType(value, BoolOperand).ahf()))
+                Me.SetChar(ChrW(CType(value, BoolOperand).GetBooleanValue()))
             Case 6
-                Me.SetChar(ChrW(CType(value, Int16Value).cmw()))
+                Me.SetChar(ChrW(CType(value, Int16Value).GetInt16Value()))
             Case 20
-                Me.SetChar(ChrW(CType(CType(value, IntPtrOperand).dec(), IntPtr).ToInt32() And &HFFFF))
+                Me.SetChar(ChrW(CType(CType(value, IntPtrOperand).GetIntPtrValue(), IntPtr).ToInt32() And &HFFFF))
             Case 10
-                Me.SetChar(ChrW(CInt(CType(CType(value, UIntPtrOperand).bfy(), UIntPtr).ToUInt32() And &HFFFFUI)))
+                Me.SetChar(ChrW(CInt(CType(CType(value, UIntPtrOperand).GetUIntPtrValue(), UIntPtr).ToUInt32() And &HFFFFUI)))
             Case 14
                 Me.SetChar(Convert.ToChar(CType(value, ObjectBox).GetValue()))
             Case 22
@@ -63,7 +63,7 @@ Friend NotInheritable Class CharValue
                 ' range: -1 gives U+FFFF.
                 Me.SetChar(ChrW(CType(value, SByteValue).GetSByteValue()))
             Case 0
-                Me.SetChar(ChrW(CType(value, BoolField).cnt()))
+                Me.SetChar(ChrW(CType(value, BoolField).GetBooleanValue()))
             Case 21
                 Me.SetChar(CType(value, CharValue).GetChar())
             Case 9
@@ -71,18 +71,18 @@ Friend NotInheritable Class CharValue
             Case Else
                 Throw New ArgumentOutOfRangeException
         End Select
-        Me.fhy(value.fhx())
+        Me.SetStateId(value.GetStateId())
         Return Me
     End Function
 
     ''' <summary>
-    ''' The copy carries both the character and the fhx value.
+    ''' The copy carries both the character and the GetStateId value.
     ''' </summary>
     Public Overrides Function Clone() As FieldValue
         Dim toBeReturned As _
             New CharValue
         toBeReturned.SetChar(Me._value)
-        toBeReturned.fhy(Me.fhx())
+        toBeReturned.SetStateId(Me.GetStateId())
         Return toBeReturned
     End Function
 End Class

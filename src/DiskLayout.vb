@@ -44,7 +44,7 @@ Module DiskLayout
         ''' file's blocks from block position on. Runs stay in file order; one already known is skipped.
         ''' </summary>
         Private Sub ReadRawSector(ByVal key As CacheKey, ByVal offset As UInteger, ByVal length As UInteger, ByVal position As Long)
-            Dim runs As List(Of Long()) = key.cvg.Runs
+            Dim runs As List(Of Long()) = key.DataLocation.Runs
             Dim index As Integer = 0
             Dim block As Long = 0
             While index < runs.Count AndAlso block < position
@@ -52,7 +52,7 @@ Module DiskLayout
                 index += 1
             End While
             If block <> position OrElse index < runs.Count Then Return
-            key.cvg.AddRun(GetStartBlockOfExtent(offset), length * SectorsPerCluster())
+            key.DataLocation.AddRun(FindStartSectorOf(offset), length * SectorsPerCluster())
         End Sub
 
         ''' <summary>
@@ -70,9 +70,9 @@ Module DiskLayout
                     If data2.Length < 70 Then Return
                     AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(nodeRecord)), nodeRecord)
                     If Not nodeRecord.HasValidCounts() OrElse nodeRecord.GetRecordSize() <= 2 Then Return
-                    Dim folder As ak.ExplorerItem = __n975fefb16f0941d219ea461e(nodeRecord.GetRecordSize())
-                    folder.__nd3cd318ea496829e2944e0bf(name)
-                    folder.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(parentId))
+                    Dim folder As FoundFolders.ExplorerItem = GetFolder(nodeRecord.GetRecordSize())
+                    folder.SetDisplayName(name)
+                    folder.SetParentFolder(GetFolder(parentId))
                 Case 2
                     If data2.Length < 102 Then Return
                     AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(masterRecord)), masterRecord)
@@ -81,16 +81,16 @@ Module DiskLayout
                     Dim key As CacheKey = Nothing
                     If Not fileKeys.TryGetValue(fileId, key) Then
                         key = New CacheKey(FileSystemDefs.FsType.Hfs)
-                        key.cvg = New SectorRuns.SectorRequest()
+                        key.DataLocation = New SectorRuns.SectorRequest()
                         fileKeys.Add(fileId, key)
-                        FsRegistry.edu(FileSystemDefs.FsType.Hfs)
+                        FsRegistry.AddFound(FileSystemDefs.FsType.Hfs)
                     End If
-                    key.__nd3cd318ea496829e2944e0bf(name)
-                    key.__n42e9704823703ced61c2f33b(masterRecord.GetPartitionSize())
+                    key.SetDisplayName(name)
+                    key.SetSize(masterRecord.GetPartitionSize())
                     ' Dates count seconds from 1 January 1904.
-                    key.cvh = New lq.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetFreeCount()), position)
-                    key.cvi = New lq.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetTotalCount()), position)
-                    key.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(parentId))
+                    key.CreationTime = New ItemTimes.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetFreeCount()), position)
+                    key.LastWriteTime = New ItemTimes.ClusterRange(New Date(1904, 1, 1).AddSeconds(masterRecord.GetTotalCount()), position)
+                    key.SetParentFolder(GetFolder(parentId))
                     ' The first three extents of the data fork, then those the extents file held.
                     Dim table As ClusterRangeTable = ReadRangeTable(data2, 74)
                     Dim fileBlock As Long = 0
@@ -192,13 +192,13 @@ Module DiskLayout
 
                     DebugLog.WriteFormatted(StringTable.GetString(-1732789940), header.GetTotalSectors(), sect, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-                    SetVolumeUsedBytes(header.ConvertClusterToSector(sect))
-                    SetVolumeDemandTotalBytes(header.GetTotalSectors())
+                    SetFirstDataSector(header.ConvertClusterToSector(sect))
+                    SetSectorsPerCluster(header.GetTotalSectors())
                     scanComplete = True
 
                     For i = 0 To ClusterRangeTable.GetEntryCount() - 1
                         If header.GetFatTable(currentVolume).GetLength(i) <> 0 Then
-                            blk = GetStartBlockOfExtent(header.GetFatTable(currentVolume).GetStartCluster(i))
+                            blk = FindStartSectorOf(header.GetFatTable(currentVolume).GetStartCluster(i))
                             cnt = header.GetFatTable(currentVolume).GetLength(i) * GetBlockCount()
                             DebugLog.WriteFormatted(StringTable.GetString(-1732789838), blk, cnt, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             BlockWriter.AddBlankRange(blk, cnt)
@@ -207,7 +207,7 @@ Module DiskLayout
 
                     For j = 0 To ClusterRangeTable.GetEntryCount() - 1
                         If header.GetRootTable(currentVolume).GetLength(j) <> 0 Then
-                            treeBlk = GetStartBlockOfExtent(header.GetRootTable(currentVolume).GetStartCluster(j))
+                            treeBlk = FindStartSectorOf(header.GetRootTable(currentVolume).GetStartCluster(j))
                             treeCnt = header.GetRootTable(currentVolume).GetLength(j) * GetBlockCount()
                             DebugLog.WriteFormatted(StringTable.GetString(-1732789870), treeBlk, treeCnt, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             BlockWriter.AddBlankRange(treeBlk, treeCnt)

@@ -60,7 +60,7 @@ End Class
 
 ''' <summary>
 ''' Base of the UFS driver: its per-sector call is ParseVolumeImage, its hooks are the Report
-''' methods, and awy turns one group's inode table into found folders and files.
+''' methods, and ReadInodeTable turns one group's inode table into found folders and files.
 ''' </summary>
 Friend MustInherit Class DiskBase
     Inherits FileSystemDefs.ChangeNotifier
@@ -112,8 +112,8 @@ Friend MustInherit Class DiskBase
     Private Function FileOf(ByVal inode As Long) As CacheKey
         Dim key As CacheKey = Nothing
         If Not _files.TryGetValue(inode, key) Then
-            key = New CacheKey(alo())
-            key.__nd3cd318ea496829e2944e0bf(inode.ToString())
+            key = New CacheKey(GetFileSystemType())
+            key.SetDisplayName(inode.ToString())
             _files(inode) = key
         End If
         Return key
@@ -124,7 +124,7 @@ Friend MustInherit Class DiskBase
     ''' folder (by inode number) or a file. table.ProcessSector fills its descriptor with its
     ''' blocks, counted from partitionStart. A folder's entries name its children.
     ''' </summary>
-    Protected Sub awy(ByVal position As Long, ByVal data As Byte(), ByVal table As ILabelDescriptor, ByVal geometry As IVolumeGeometry, ByVal group As Integer, ByVal partitionStart As Long)
+    Protected Sub ReadInodeTable(ByVal position As Long, ByVal data As Byte(), ByVal table As ILabelDescriptor, ByVal geometry As IVolumeGeometry, ByVal group As Integer, ByVal partitionStart As Long)
         Dim size As Integer = geometry.BlockLength
         Dim tableSize As Integer = Marshal.SizeOf(table)
         For i As Integer = 0 To data.Length \ size - 1
@@ -135,17 +135,17 @@ Friend MustInherit Class DiskBase
             table.ProcessSector(descriptor, partitionStart)
             Dim item As CacheKey
             If table.IsBootable Then
-                item = __n975fefb16f0941d219ea461e(FolderId(inode))
+                item = GetFolder(FolderId(inode))
             Else
                 item = FileOf(inode)
-                item.__n42e9704823703ced61c2f33b(table.TotalSize)
-                FsRegistry.edu(alo())
+                item.SetSize(table.TotalSize)
+                FsRegistry.AddFound(GetFileSystemType())
             End If
-            item.cvg = descriptor
-            item.__n6c63138deef52c04b41ff251(table.HasNoExtraFlags)
-            item.cvh = New lq.ClusterRange(table.CreatedTime, position * 512 + i * size)
-            item.cvi = New lq.ClusterRange(table.ModifiedTime, position * 512 + i * size)
-            If table.IsBootable Then ReadFolder(DirectCast(item, ak.ExplorerItem), inode, descriptor, table.TotalSize)
+            item.DataLocation = descriptor
+            item.SetDeleted(table.HasNoExtraFlags)
+            item.CreationTime = New ItemTimes.ClusterRange(table.CreatedTime, position * 512 + i * size)
+            item.LastWriteTime = New ItemTimes.ClusterRange(table.ModifiedTime, position * 512 + i * size)
+            If table.IsBootable Then ReadFolder(DirectCast(item, FoundFolders.ExplorerItem), inode, descriptor, table.TotalSize)
         Next
     End Sub
 
@@ -153,10 +153,10 @@ Friend MustInherit Class DiskBase
     ''' Reads a folder's entries (inode 4, record length 2, type 1, name length 1, name): the first
     ''' is the folder itself, the second its parent, the rest its children (type 4 a folder).
     ''' </summary>
-    Private Sub ReadFolder(ByVal folder As ak.ExplorerItem, ByVal inode As Long, ByVal descriptor As SectorDescriptor, ByVal length As Long)
+    Private Sub ReadFolder(ByVal folder As FoundFolders.ExplorerItem, ByVal inode As Long, ByVal descriptor As SectorDescriptor, ByVal length As Long)
         If length > 16777216 Then Return
         Dim data(CInt(length) - 1) As Byte
-        If Not OpenStream(descriptor, length).ewy(0, data.Length, data, 0) Then Return
+        If Not OpenStream(descriptor, length).TryRead(0, data.Length, data, 0) Then Return
         Dim offset As Integer = 0
         Dim index As Integer = 0
         While offset + 8 <= data.Length
@@ -168,16 +168,16 @@ Friend MustInherit Class DiskBase
             If recordLength < 8 OrElse offset + recordLength > data.Length OrElse 8 + nameLength > recordLength Then Exit While
             If entry <> 0 Then
                 If index = 1 Then
-                    If inode <> 2 Then folder.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(FolderId(entry)))
+                    If inode <> 2 Then folder.SetParentFolder(GetFolder(FolderId(entry)))
                 ElseIf index > 1 Then
                     Dim child As CacheKey
                     If type = 4 Then
-                        child = __n975fefb16f0941d219ea461e(FolderId(entry))
+                        child = GetFolder(FolderId(entry))
                     Else
                         child = FileOf(entry)
                     End If
-                    child.__nd3cd318ea496829e2944e0bf(Text.Encoding.UTF8.GetString(data, offset + 8, nameLength))
-                    child.__ncb5bf7384f6c3c5a15188d0d(folder)
+                    child.SetDisplayName(Text.Encoding.UTF8.GetString(data, offset + 8, nameLength))
+                    child.SetParentFolder(folder)
                 End If
                 index += 1
             End If

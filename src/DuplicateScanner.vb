@@ -71,8 +71,8 @@ Friend Module DuplicateScanner
 	End Function
 
 	Private Sub Trace_Partition(ByVal segments As List(Of CacheModule.OffsetSegment))
-		For Each pu As CacheModule.OffsetSegment In segments
-			DebugLog.WriteFormatted(StringTable.GetString(-1732807658), pu.Children(0).ToConfigText(), pu.StartOffset(), pu.GetSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		For Each segment As CacheModule.OffsetSegment In segments
+			DebugLog.WriteFormatted(StringTable.GetString(-1732807658), segment.Children(0).ToConfigText(), segment.StartOffset(), segment.GetSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		Next
 	End Sub
 
@@ -277,8 +277,8 @@ Friend Module DuplicateScanner
 				' Each check drops a removable or floppy entry within 5% of the byte count. For
 				' example, 1,024,000 covers 972,800 to 1,075,200 bytes.
 				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
-					Dim d3 As Double = Math.Abs(item.GetSize() / 204800 - 1)
-					If d3 < 0.05 Then
+					Dim deviationFrom200K As Double = Math.Abs(item.GetSize() / 204800 - 1)
+					If deviationFrom200K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
 						ALIST.Items.RemoveAt(index)
 						Continue Do
@@ -286,8 +286,8 @@ Friend Module DuplicateScanner
 				End If
 
 				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
-					Dim ag As Double = Math.Abs(item.GetSize() / 409600 - 1)
-					If ag < 0.05 Then
+					Dim deviationFrom400K As Double = Math.Abs(item.GetSize() / 409600 - 1)
+					If deviationFrom400K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
 						ALIST.Items.RemoveAt(index)
 						Continue Do
@@ -295,8 +295,8 @@ Friend Module DuplicateScanner
 				End If
 
 				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
-					Dim aj As Double = Math.Abs(item.GetSize() / 716800 - 1)
-					If aj < 0.05 Then
+					Dim deviationFrom700K As Double = Math.Abs(item.GetSize() / 716800 - 1)
+					If deviationFrom700K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
 						ALIST.Items.RemoveAt(index)
 						Continue Do
@@ -304,8 +304,8 @@ Friend Module DuplicateScanner
 				End If
 
 				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
-					Dim ak As Double = Math.Abs(item.GetSize() / 1024000 - 1)
-					If ak < 0.05 Then
+					Dim deviationFrom1000K As Double = Math.Abs(item.GetSize() / 1024000 - 1)
+					If deviationFrom1000K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
 						ALIST.Items.RemoveAt(index)
 						Continue Do
@@ -316,10 +316,10 @@ Friend Module DuplicateScanner
 				' The +1 keeps a zero-size entry from giving NaN. For example, 980 bytes written
 				' of 1000 gives 980 / 1001 ≈ 0.979, which is above 0.95, so the entry is removed.
 				Dim counter As IntervalSet = itemsFilter(item.ToConfigText())
-				Dim al As Double = counter.CountValues() / (item.GetSize() + 1L)
+				Dim coveredFraction As Double = counter.CountValues() / (item.GetSize() + 1L)
 
-				If al > 0.95 Then
-					ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, String.Format(StringTable.GetString(-1732808013), al), True)
+				If coveredFraction > 0.95 Then
+					ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, String.Format(StringTable.GetString(-1732808013), coveredFraction), True)
 					ALIST.Items.RemoveAt(index)
 				ElseIf TypeOf item Is CacheModule.CacheNode AndAlso CONTAININTOLIST(DirectCast(item, CacheModule.CacheNode)) Then
 					ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808057), True)
@@ -357,7 +357,7 @@ Friend Module DuplicateScanner
 		Loop
 	End Sub
 
-	Friend Sub ScanAndPopulate(ByVal ALIST As ListView, ByVal CIT As AppInfo.Disk)
+	Friend Sub ScanAndPopulate(ByVal ALIST As ListView, ByVal singleItem As AppInfo.Disk)
 		Dim interrupted As Boolean
 		Dim startTime As Date = Now
 
@@ -371,12 +371,12 @@ Friend Module DuplicateScanner
 		ScanState.Prepare(ALIST)
 
 
-		If CIT Is Nothing Then
+		If singleItem Is Nothing Then
 			LOADALLFILESLIST(ALIST)
 
 			ScanState.SetScanned(True)
 		Else
-			ScanState.Items.Add(CIT)
+			ScanState.Items.Add(singleItem)
 		End If
 
 		' Pending items come after the drive letters or the given item.
@@ -384,11 +384,11 @@ Friend Module DuplicateScanner
 
 		interrupted = False
 		' Generated entries are added only on a full scan.
-		ADDVIRTUALITEMS(ALIST, CIT Is Nothing, interrupted)
+		ADDVIRTUALITEMS(ALIST, singleItem Is Nothing, interrupted)
 		ActionScope.Start(StringTable.GetString(-1732807891), False, False, Nothing)
-		Dim mo As AppInfo.Disk
-		For Each mo In ScanState.Items
-			ALIST.Items.Add(AppInfo.GetListViewItem(mo, ALIST))
+		Dim scanItem As AppInfo.Disk
+		For Each scanItem In ScanState.Items
+			ALIST.Items.Add(AppInfo.GetListViewItem(scanItem, ALIST))
 		Next
 
 		ListViewHelper.ShowStatus(StringTable.GetString(-1732807924))

@@ -155,8 +155,8 @@ Friend Module FatVolumeHelper
         ''' True only when the first name byte is 0 or 0xE5 and all 16 entries are empty.
         ''' </summary>
         Friend Function IsFreeTable() As Boolean
-            Dim iWhether As Byte = _entries(0)._nameBytes(0)
-            If iWhether <> 0 And iWhether <> &HE5 Then _
+            Dim firstByte As Byte = _entries(0)._nameBytes(0)
+            If firstByte <> 0 And firstByte <> &HE5 Then _
                 Return False
             For n = LBound(_entries) To UBound(_entries)
                 If Not _entries(n).IsEmpty() Then _
@@ -204,15 +204,15 @@ Friend Module FatVolumeHelper
         Private _state As ScanState = ScanState.None
         Private _startSector As Long = 0
         Private _endSector As Long = 0
-        Private _primaryCache As SectorCache = New SectorCache(StringTable.djw(-1732788937), 50, 3)
-        Private _secondaryCache As SectorCache = New SectorCache(StringTable.djw(-1732788953), 50, 3)
+        Private _primaryCache As SectorCache = New SectorCache(StringTable.GetString(-1732788937), 50, 3)
+        Private _secondaryCache As SectorCache = New SectorCache(StringTable.GetString(-1732788953), 50, 3)
         Private _directory As DirectorySector = New DirectorySector()
         Private _firstEntry As DirectoryEntry = New DirectoryEntry()
         Private _currentSector As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
         Private _seenBytes(255) As Boolean
 
         Public Sub New()
-            alp(FileSystemDefs.FsType.FAT)
+            SetFileSystemType(FileSystemDefs.FsType.FAT)
             FatVolumeHelper.Initialize()
             GuessSpec.SetClusterCounts(_candidateOffsets)
         End Sub
@@ -220,7 +220,7 @@ Friend Module FatVolumeHelper
         Friend Overrides Sub NotifyAdded()
             ' A new scan looks for the volume afresh.
             _state = ScanState.None
-            _primaryCache = New SectorCache(StringTable.djw(-1732788937), 50, 3)
+            _primaryCache = New SectorCache(StringTable.GetString(-1732788937), 50, 3)
             MyBase.NotifyAdded()
         End Sub
 
@@ -244,12 +244,12 @@ Friend Module FatVolumeHelper
             ' Backing off two clusters makes cluster 2 land on the first sector after both FAT
             ' copies.
             Dim dataStart As Long = start + 2 * fatLength - 2 * clusterEstimate
-            DebugLog.WriteLine(StringTable.djw(-1732788969) & clusterEstimate.ToString() & StringTable.djw(-1732788986) & dataStart.ToString())
+            DebugLog.WriteLine(StringTable.GetString(-1732788969) & clusterEstimate.ToString() & StringTable.GetString(-1732788986) & dataStart.ToString())
             ' Only an estimate found in _candidateOffsets is applied. Once the state reaches
             ' Located, later blocks cannot overwrite it, so the first match wins.
             If _candidateOffsets.Contains(clusterEstimate) AndAlso _state < ScanState.Located Then
-                __n6eeadd1b1d164aacf8787911(dataStart)
-                __n9490e618e033b8aa2d007a64(clusterEstimate)
+                SetFirstDataSector(dataStart)
+                SetSectorsPerCluster(clusterEstimate)
                 _state = ScanState.Located
             End If
         End Sub
@@ -291,8 +291,8 @@ Friend Module FatVolumeHelper
             Dim rootLength As Long = (CLng(boot._rootEntryCount) * 32 + 511) \ 512
             _startSector = sectorNumber
             Dim dataStart As Long = _startSector + boot._reservedSectors + boot._fatCount * fatLength + rootLength
-            __n6eeadd1b1d164aacf8787911(dataStart - 2L * boot._sectorsPerCluster)
-            __n9490e618e033b8aa2d007a64(CLng(boot._sectorsPerCluster))
+            SetFirstDataSector(dataStart - 2L * boot._sectorsPerCluster)
+            SetSectorsPerCluster(CLng(boot._sectorsPerCluster))
             _state = ScanState.Located
             ' The FAT is handed on for the tables, unless it is FAT12 (under 4085 clusters), whose
             ' 12-bit entries they do not read.
@@ -305,7 +305,7 @@ Friend Module FatVolumeHelper
 
         Private Sub ScanDirectory(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
             Dim entryIndex As Long
-            Dim item As ak.ExplorerItem
+            Dim item As FoundFolders.ExplorerItem
             Dim longName As String = String.Empty
             ' A sector whose first byte is 0 holds no entries and is skipped.
             If sector.Data(0) = 0 Then
@@ -314,7 +314,7 @@ Friend Module FatVolumeHelper
             Dim parentCluster As Long
             Dim i As Integer
             Dim subDirectory As DirectorySector
-            Dim parentItem As ak.ExplorerItem
+            Dim parentItem As FoundFolders.ExplorerItem
             Dim entryOffset, grandParentCluster As Long
 
             For i = 0 To DirectorySector.GetCapacity() - 1
@@ -334,11 +334,11 @@ Friend Module FatVolumeHelper
             End If
             FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, sectorNumber)
             BuildTables()
-            parentCluster = FindRoot(alr(sectorNumber))
-            grandParentCluster = FindParent(alr(sectorNumber))
-            ' Only a parent cluster above 2 is passed to als.
+            parentCluster = FindRoot(ClusterOfSector(sectorNumber))
+            grandParentCluster = FindParent(ClusterOfSector(sectorNumber))
+            ' Only a parent cluster above 2 is passed to QueueCluster.
             If grandParentCluster > 2 Then
-                als(grandParentCluster)
+                QueueCluster(grandParentCluster)
             End If
             ' Cluster numbers below 2 are treated as the root, 0.
             If parentCluster < 2 Then
@@ -347,17 +347,17 @@ Friend Module FatVolumeHelper
             ' Cluster 2 counts as the root when its sector holds a well-formed table whose first
             ' entry lacks the name compared for entry 0 below.
             If parentCluster = 2 Then
-                Dim rootSector As Long = __n9ac7ebbc82b36e0ce3ca4bb3(2)
+                Dim rootSector As Long = FindStartSectorOf(2)
                 Dim rootBuffer As AppInfo.SectorBuffer = AppInfo.EmptyBuffer
                 If GlobalState.ActiveHost.TryReadBlock(rootSector, rootBuffer) Then
                     subDirectory = New DirectorySector()
                     subDirectory.LoadFrom(rootBuffer)
-                    If subDirectory.IsWellFormed() AndAlso subDirectory.GetEntry(0).GetBaseName() <> StringTable.djw(-1732819553) Then
+                    If subDirectory.IsWellFormed() AndAlso subDirectory.GetEntry(0).GetBaseName() <> StringTable.GetString(-1732819553) Then
                         parentCluster = 0
                     End If
                 End If
             End If
-            parentItem = __n975fefb16f0941d219ea461e(parentCluster)
+            parentItem = GetFolder(parentCluster)
 
             For entryIndex = 0 To DirectorySector.GetCapacity() - 1
                 Dim entry As DirectoryEntry = _directory.GetEntry(CInt(entryIndex))
@@ -387,26 +387,26 @@ Friend Module FatVolumeHelper
                             ' Entries passing IsFileEntry become items looked up by first cluster
                             ' and parented to parentItem. Entry 0 and entry 1 with their special
                             ' names are handled separately below.
-                            If (entryIndex <> 0 Or entry.GetBaseName() <> StringTable.djw(-1732819553)) And (entryIndex <> 1 Or entry.GetBaseName() <> StringTable.djw(-1732804838)) Then
-                                item = __n975fefb16f0941d219ea461e(entry.GetFirstCluster())
-                                item.__n6c63138deef52c04b41ff251(entry.IsDeleted())
-                                item.__nd3cd318ea496829e2944e0bf(entry.GetFullName())
-                                item.cvh = New lq.ClusterRange()
-                                item.cvh.dlt = AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime)
-                                item.cvh.dlu = entryOffset
-                                item.cvi = New lq.ClusterRange()
-                                item.cvi.dlt = AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime)
-                                item.cvi.dlu = entryOffset
+                            If (entryIndex <> 0 Or entry.GetBaseName() <> StringTable.GetString(-1732819553)) And (entryIndex <> 1 Or entry.GetBaseName() <> StringTable.GetString(-1732804838)) Then
+                                item = GetFolder(entry.GetFirstCluster())
+                                item.SetDeleted(entry.IsDeleted())
+                                item.SetDisplayName(entry.GetFullName())
+                                item.CreationTime = New ItemTimes.ClusterRange()
+                                item.CreationTime.Timestamp = AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime)
+                                item.CreationTime.RecordOffset = entryOffset
+                                item.LastWriteTime = New ItemTimes.ClusterRange()
+                                item.LastWriteTime.Timestamp = AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime)
+                                item.LastWriteTime.RecordOffset = entryOffset
                                 If longName <> String.Empty Then
-                                    item.__nd3cd318ea496829e2944e0bf(longName)
+                                    item.SetDisplayName(longName)
                                 End If
-                                item.__ncb5bf7384f6c3c5a15188d0d(parentItem)
-                                als(entry.GetFirstCluster())
-                            ElseIf entryIndex = 0 And entry.GetBaseName() = StringTable.djw(-1732819553) Then
+                                item.SetParentFolder(parentItem)
+                                QueueCluster(entry.GetFirstCluster())
+                            ElseIf entryIndex = 0 And entry.GetBaseName() = StringTable.GetString(-1732819553) Then
                                 HandleDotEntry(entry, sectorNumber)
-                            ElseIf entryIndex = 1 And entry.GetBaseName() = StringTable.djw(-1732804838) Then
-                                Dim grandParentItem As ak.ExplorerItem = __n975fefb16f0941d219ea461e(entry.GetFirstCluster())
-                                parentItem.__ncb5bf7384f6c3c5a15188d0d(grandParentItem)
+                            ElseIf entryIndex = 1 And entry.GetBaseName() = StringTable.GetString(-1732804838) Then
+                                Dim grandParentItem As FoundFolders.ExplorerItem = GetFolder(entry.GetFirstCluster())
+                                parentItem.SetParentFolder(grandParentItem)
                             End If
                         ElseIf entry.FileSize > 0 Then
                             AddFileEntry(entry, parentItem, longName, entryOffset)
@@ -425,20 +425,20 @@ Friend Module FatVolumeHelper
         ''' Registers one file record. The long name, when present, replaces the short name set just
         ''' before it. Both time ranges share the directory entry's byte offset.
         ''' </summary>
-        Private Sub AddFileEntry(ByVal entry As DirectoryEntry, ByVal parent As ak.ExplorerItem, ByRef longName As String, ByVal entryOffset As Long)
+        Private Sub AddFileEntry(ByVal entry As DirectoryEntry, ByVal parent As FoundFolders.ExplorerItem, ByRef longName As String, ByVal entryOffset As Long)
             Dim key As New CacheKey(FileSystemDefs.FsType.File)
-            FsRegistry.edu(FileSystemDefs.FsType.FAT)
-            alx(entry.GetFirstCluster())
-            key.cvg = New FileDiagnostics.StreamSource(entry.GetFirstCluster())
-            key.__nd3cd318ea496829e2944e0bf(entry.GetFullName())
+            FsRegistry.AddFound(FileSystemDefs.FsType.FAT)
+            NoteFileCluster(entry.GetFirstCluster())
+            key.DataLocation = New FileDiagnostics.StreamSource(entry.GetFirstCluster())
+            key.SetDisplayName(entry.GetFullName())
             If longName <> String.Empty Then
-                key.__nd3cd318ea496829e2944e0bf(longName)
+                key.SetDisplayName(longName)
             End If
-            key.__ncb5bf7384f6c3c5a15188d0d(parent)
-            key.__n42e9704823703ced61c2f33b(entry.FileSize)
-            key.__n6c63138deef52c04b41ff251(entry.IsDeleted())
-            key.cvh = New lq.ClusterRange(AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime), entryOffset)
-            key.cvi = New lq.ClusterRange(AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime), entryOffset)
+            key.SetParentFolder(parent)
+            key.SetSize(entry.FileSize)
+            key.SetDeleted(entry.IsDeleted())
+            key.CreationTime = New ItemTimes.ClusterRange(AppState.FromFatDateTime(entry.CreateDate, entry.CreateTime), entryOffset)
+            key.LastWriteTime = New ItemTimes.ClusterRange(AppState.FromFatDateTime(entry.WriteDate, entry.WriteTime), entryOffset)
         End Sub
 
         ''' <summary>
@@ -461,8 +461,8 @@ Friend Module FatVolumeHelper
             End If
             Dim clusterSize As Long = (sectorNumber - origin) \ cluster
             If _candidateOffsets.Contains(clusterSize) Then
-                __n6eeadd1b1d164aacf8787911(origin)
-                __n9490e618e033b8aa2d007a64(clusterSize)
+                SetFirstDataSector(origin)
+                SetSectorsPerCluster(clusterSize)
                 _state = ScanState.Located
             End If
         End Sub
@@ -563,7 +563,7 @@ Friend Module FatVolumeHelper
             ' A stored first byte of 0x05 or 0xE5 is not shown as such. The first character is
             ' replaced with that table string.
             If sWhat.Length > 0 AndAlso (_nameBytes(0) = 5 Or _nameBytes(0) = &HE5) Then _
-                sWhat = StringTable.djw(-1732792126) & Right(sWhat, Len(sWhat) - 1)
+                sWhat = StringTable.GetString(-1732792126) & Right(sWhat, Len(sWhat) - 1)
             Return sWhat
         End Function
 
@@ -575,7 +575,7 @@ Friend Module FatVolumeHelper
         Friend Function GetFullName() As String
             Dim sName = GetBaseName()
             If GetExtension() <> String.Empty Then _
-                sName = sName & StringTable.djw(-1732819553) & GetExtension()
+                sName = sName & StringTable.GetString(-1732819553) & GetExtension()
             Return sName
         End Function
 
@@ -626,7 +626,7 @@ Friend Module FatVolumeHelper
 
             ' A zero first cluster passes only for the name compared against entry 1 in
             ' ScanDirectory.
-            If GetFirstCluster() = 0 And GetBaseName() <> StringTable.djw(-1732804838) Then _
+            If GetFirstCluster() = 0 And GetBaseName() <> StringTable.GetString(-1732804838) Then _
                 Return False
 
             Return True

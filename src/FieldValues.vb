@@ -18,7 +18,7 @@ Friend NotInheritable Class FloatValue
     Public Overrides Function Clone() As FieldValue
         Dim copy As New FloatValue
         copy.SetSingleValue(_value)
-        copy.fhy(fhx)
+        copy.SetStateId(GetStateId)
         Return copy
     End Function
 
@@ -30,28 +30,28 @@ Friend NotInheritable Class FloatValue
     End Property
 
     Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
-        fhy(source.fhx)
+        SetStateId(source.GetStateId)
         Select Case source.GetTypeCode()
             Case 4
                 SetSingleValue(DirectCast(source, FloatValue).GetSingleValue())
             Case 0
-                SetSingleValue(DirectCast(source, BoolField).cnt())
+                SetSingleValue(DirectCast(source, BoolField).GetBooleanValue())
             Case 7
-                SetSingleValue(DirectCast(source, ShortField).fwh())
+                SetSingleValue(DirectCast(source, ShortField).GetInt16Value())
             Case 13
-                SetSingleValue(DirectCast(source, Int64Value).ahl())
+                SetSingleValue(DirectCast(source, Int64Value).GetInt64Value())
             Case 23
-                SetSingleValue(DirectCast(source, ByteField).azm())
+                SetSingleValue(DirectCast(source, ByteField).GetByteValue())
             Case 22
                 SetSingleValue(DirectCast(source, SByteValue).GetSByteValue())
             Case 6
-                SetSingleValue(DirectCast(source, Int16Value).cmw())
+                SetSingleValue(DirectCast(source, Int16Value).GetInt16Value())
             Case 18
-                SetSingleValue(DirectCast(source, ByteOperand).agz())
+                SetSingleValue(DirectCast(source, ByteOperand).GetByteValue())
             Case 1
-                SetSingleValue(DirectCast(source, BoolOperand).ahf())
+                SetSingleValue(DirectCast(source, BoolOperand).GetBooleanValue())
             Case 11
-                SetSingleValue(DirectCast(source, UInt32Value).ahc())
+                SetSingleValue(DirectCast(source, UInt32Value).GetUInt32Value())
             Case 9
                 SetSingleValue(Convert.ToSingle(DirectCast(source, EnumWrapper).GetEnumValue()))
             Case 14
@@ -123,7 +123,7 @@ Friend NotInheritable Class SByteValue
     Public Overrides Function Clone() As FieldValue
         Dim copy As New SByteValue
         copy.SetSByteValue(_value)
-        copy.fhy(fhx)
+        copy.SetStateId(GetStateId)
         Return copy
     End Function
 
@@ -135,36 +135,36 @@ Friend NotInheritable Class SByteValue
 
 
     Public Overrides Function CopyFrom(ByVal source As FieldValue) As FieldValue
-        fhy(source.fhx)
+        SetStateId(source.GetStateId)
         Select Case source.GetTypeCode()
             Case 12
-                SetSByteValue(Convert.ToSByte(DirectCast(source, ShortOperand).azv()))
+                SetSByteValue(Convert.ToSByte(DirectCast(source, ShortOperand).GetInt16Value()))
             Case 22
                 SetSByteValue(DirectCast(source, SByteValue).GetSByteValue())
             Case 9
                 SetSByteValue(Convert.ToSByte(DirectCast(source, EnumWrapper).GetEnumValue()))
             Case 0
-                SetSByteValue(DirectCast(source, BoolField).cnt())
+                SetSByteValue(DirectCast(source, BoolField).GetBooleanValue())
             Case 7
-                SetSByteValue(DirectCast(source, ShortField).fwh())
+                SetSByteValue(DirectCast(source, ShortField).GetInt16Value())
             Case 13
-                SetSByteValue(DirectCast(source, Int64Value).ahl())
+                SetSByteValue(DirectCast(source, Int64Value).GetInt64Value())
             Case 6
-                SetSByteValue(DirectCast(source, Int16Value).cmw())
+                SetSByteValue(DirectCast(source, Int16Value).GetInt16Value())
             Case 18
-                SetSByteValue(DirectCast(source, ByteOperand).agz())
+                SetSByteValue(DirectCast(source, ByteOperand).GetByteValue())
             Case 23
-                SetSByteValue(DirectCast(source, ByteField).azm())
+                SetSByteValue(DirectCast(source, ByteField).GetByteValue())
             Case 1
-                SetSByteValue(DirectCast(source, BoolOperand).ahf())
+                SetSByteValue(DirectCast(source, BoolOperand).GetBooleanValue())
             Case 14
                 SetSByteValue(Convert.ToSByte(DirectCast(source, ObjectBox).GetValue()))
             Case 20
-                SetSByteValue(CSByte(CInt(DirectCast(source, IntPtrOperand).dec())))
+                SetSByteValue(CSByte(CInt(DirectCast(source, IntPtrOperand).GetIntPtrValue())))
             Case 4
                 SetSByteValue(CSByte(Fix(DirectCast(source, FloatValue).GetSingleValue())))
             Case 11
-                SetSByteValue(DirectCast(source, UInt32Value).ahc())
+                SetSByteValue(DirectCast(source, UInt32Value).GetUInt32Value())
             Case Else
                 Throw New ArgumentOutOfRangeException()
         End Select

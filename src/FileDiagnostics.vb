@@ -34,24 +34,24 @@ Friend Module FileDiagnostics
         Private Const MaxObjectBytes As Long = 104857600
 
         Public Sub New()
-            alp(FileSystemDefs.FsType.RAW)
+            SetFileSystemType(FileSystemDefs.FsType.RAW)
         End Sub
 
         Friend Overrides Sub Reset()
             MyBase.Reset()
-            __n975fefb16f0941d219ea461e(0)
+            GetFolder(0)
         End Sub
 
         Friend Sub AddObject(ByVal type As FileEnums.FileType, ByVal sector As Long, ByVal size As Long)
             Dim key As New CacheKey(FileSystemDefs.FsType.LargeFile)
-            key.cvg = New SectorRuns.SectorRequest(sector)
-            key.__nd3cd318ea496829e2944e0bf(sector.ToString() & "." & type.ToString().ToLower())
-            key.__n42e9704823703ced61c2f33b(size)
-            key.__ncb5bf7384f6c3c5a15188d0d(__n975fefb16f0941d219ea461e(-CInt(type)))
+            key.DataLocation = New SectorRuns.SectorRequest(sector)
+            key.SetDisplayName(sector.ToString() & "." & type.ToString().ToLower())
+            key.SetSize(size)
+            key.SetParentFolder(GetFolder(-CInt(type)))
             For Each record As FileEnums.TypeRecord In FileEnums.TypeRecords
                 If record.ObjectType = type Then record.WasFound = True
             Next
-            If type <> FileEnums.FileType.AnyObject Then FsRegistry.edu(FileSystemDefs.FsType.RAW)
+            If type <> FileEnums.FileType.AnyObject Then FsRegistry.AddFound(FileSystemDefs.FsType.RAW)
         End Sub
 
         Friend Overrides Sub OnSectorRead(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
@@ -92,7 +92,7 @@ Friend Module FileDiagnostics
             Dim position As Long = 8
             Dim head(7) As Byte
             While position + 12 <= reach
-                If Not source.ewy(position, 8, head, 0) Then Return -1
+                If Not source.TryRead(position, 8, head, 0) Then Return -1
                 Dim length As Long = CLng(head(0)) << 24 Or CLng(head(1)) << 16 Or CLng(head(2)) << 8 Or head(3)
                 For i As Integer = 4 To 7
                     If Not Char.IsLetter(ChrW(head(i))) Then Return -1
@@ -111,7 +111,7 @@ Friend Module FileDiagnostics
             Dim position As Long = 2
             Dim head(3) As Byte
             Do
-                If position + 4 > reach OrElse Not source.ewy(position, 4, head, 0) Then Return -1
+                If position + 4 > reach OrElse Not source.TryRead(position, 4, head, 0) Then Return -1
                 If head(0) <> &HFF Then Return -1
                 Dim length As Long = CLng(head(2)) << 8 Or head(3)
                 If head(1) = &HD9 Then Return position + 2
@@ -123,7 +123,7 @@ Friend Module FileDiagnostics
             Dim previous As Byte = 0
             While position < reach
                 Dim count As Integer = CInt(Math.Min(buffer.Length, reach - position))
-                If Not source.ewy(position, count, buffer, 0) Then Return -1
+                If Not source.TryRead(position, count, buffer, 0) Then Return -1
                 For i As Integer = 0 To count - 1
                     If previous = &HFF AndAlso buffer(i) = &HD9 Then Return position + i + 1
                     previous = buffer(i)

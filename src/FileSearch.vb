@@ -10,14 +10,14 @@ Partial Friend Module FileSearch
         End Function
         Private _dirty As Boolean = True
         Private _kind As SearchKind
-        Private _rootFolder As ak.ExplorerItem = Nothing
+        Private _rootFolder As FoundFolders.ExplorerItem = Nothing
         Private _minSize As Long = -1
         Private _maxSize As Long = -1
         Private _violationFilter As DeletedFilter
-        Public Sub New(ByVal pattern As String, ByVal kind As SearchKind, ByVal rootFolder As ak.ExplorerItem, ByVal violationFilter As DeletedFilter, ByVal minSize As Long, ByVal maxSize As Long)
+        Public Sub New(ByVal pattern As String, ByVal kind As SearchKind, ByVal rootFolder As FoundFolders.ExplorerItem, ByVal violationFilter As DeletedFilter, ByVal minSize As Long, ByVal maxSize As Long)
             MyBase.New()
             _pattern = pattern
-            _hasWildcards = _pattern.IndexOf(StringTable.djw(-1732819406)) >= 0 Or _pattern.IndexOf(StringTable.djw(-1732797613)) >= 0
+            _hasWildcards = _pattern.IndexOf(StringTable.GetString(-1732819406)) >= 0 Or _pattern.IndexOf(StringTable.GetString(-1732797613)) >= 0
             _kind = kind
             _rootFolder = rootFolder
             _violationFilter = violationFilter
@@ -31,7 +31,7 @@ Partial Friend Module FileSearch
                 Return _dirty
             End Get
         End Property
-        Friend Function GetRootFolder() As ak.ExplorerItem
+        Friend Function GetRootFolder() As FoundFolders.ExplorerItem
             Return _rootFolder
         End Function
         Private Function WildcardMatch(ByVal name As String, ByVal pattern As String) As Boolean
@@ -40,15 +40,15 @@ Partial Friend Module FileSearch
             pattern = pattern.ToLower
             name = name.ToLower
 
-            If name.IndexOf(StringTable.djw(-1732819553)) < 0 Then name += StringTable.djw(-1732819553)
+            If name.IndexOf(StringTable.GetString(-1732819553)) < 0 Then name += StringTable.GetString(-1732819553)
 
             Do While Len(pattern) > 0 And Len(name) > 0
-                If pattern(0) = StringTable.djw(-1732797613) Then
+                If pattern(0) = StringTable.GetString(-1732797613) Then
                     pattern = pattern.Remove(0, 1)
                     name = name.Remove(0, 1)
-                ElseIf pattern = StringTable.djw(-1732819406) Then
+                ElseIf pattern = StringTable.GetString(-1732819406) Then
                     Return True
-                ElseIf pattern(0) = StringTable.djw(-1732819406) Then
+                ElseIf pattern(0) = StringTable.GetString(-1732819406) Then
                     ' Every place where the character after the star occurs is tried in turn.
                     Dim position As Integer = name.IndexOf(pattern(1))
                     Do While position >= 0
@@ -70,7 +70,7 @@ Partial Friend Module FileSearch
                 If name = String.Empty Then Return True
 
 
-                If name = StringTable.djw(-1732819553) Then Return True
+                If name = StringTable.GetString(-1732819553) Then Return True
 
                 Return False
 
@@ -88,61 +88,61 @@ Partial Friend Module FileSearch
             End If
         End Function
         Friend Function Matches(ByVal item As CacheKey) As Boolean
-            If item.__n2794b6b2e70cb33251b61e30 = 0 Then Return False
-            If _minSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 < _minSize Then Return False
-            If _maxSize >= 0 AndAlso item.__n2794b6b2e70cb33251b61e30 > _maxSize Then Return False
+            If item.Size = 0 Then Return False
+            If _minSize >= 0 AndAlso item.Size < _minSize Then Return False
+            If _maxSize >= 0 AndAlso item.Size > _maxSize Then Return False
             Select Case _kind
                 Case SearchKind.FilesFoldersLinks
                 Case SearchKind.OnlyFiles
-                    If TypeOf item Is ak.ExplorerItem Then Return False
+                    If TypeOf item Is FoundFolders.ExplorerItem Then Return False
                 Case SearchKind.OnlyFolders
-                    If Not TypeOf item Is ak.ExplorerItem Then Return False
+                    If Not TypeOf item Is FoundFolders.ExplorerItem Then Return False
             End Select
             Select Case _violationFilter
                 Case DeletedFilter.OnlyAuthorisedEntries
                 Case DeletedFilter.OnlyCurrentViolations
-                    If Not item.__n0233ea7fa203b516e3f7274e Then Return False
+                    If Not item.IsDeleted Then Return False
                 Case DeletedFilter.OnlyFoundViolations
-                    If item.__n0233ea7fa203b516e3f7274e Then Return False
+                    If item.IsDeleted Then Return False
             End Select
             If _rootFolder IsNot Nothing Then
-                Dim parent As ak.ExplorerItem = item.__ne9d1f78da1cd36adb31c52f7
+                Dim parent As FoundFolders.ExplorerItem = item.ParentFolder
                 Do
                     If parent Is Nothing Then Return False
                     If parent.Equals(_rootFolder) Then Exit Do
-                    parent = parent.__ne9d1f78da1cd36adb31c52f7
+                    parent = parent.ParentFolder
                 Loop
 
 
             End If
             If _hasWildcards Then
 
-                Return WildcardMatch(item.__n94f1d934b16149ca18d39cbe, _pattern)
+                Return WildcardMatch(item.GetDisplayName, _pattern)
 
 
             Else
-                Return (item.__n94f1d934b16149ca18d39cbe.ToLower.IndexOf(_pattern.ToLower) >= 0)
+                Return (item.GetDisplayName.ToLower.IndexOf(_pattern.ToLower) >= 0)
 
             End If
         End Function
         Private Sub AddMatch(ByVal item As CacheKey)
             SyncLock FileSearch._syncRoot
-                If _matches.dma(item) Then Return
-                _matches.dly(item)
+                If _matches.ContainsItem(item) Then Return
+                _matches.AddItem(item)
             End SyncLock
         End Sub
         Private Sub RemoveMatch(ByVal item As CacheKey)
             SyncLock FileSearch._syncRoot
-                If Not _matches.dma(item) Then Return
-                _matches.dlz(item)
+                If Not _matches.ContainsItem(item) Then Return
+                _matches.RemoveItem(item)
             End SyncLock
         End Sub
         Friend Sub UpdateMatch(ByVal item As CacheKey)
             Dim isMatch As Boolean = Matches(item)
             SyncLock FileSearch._syncRoot
-                If Not (isMatch Xor _matches.dma(item)) Then Return
+                If Not (isMatch Xor _matches.ContainsItem(item)) Then Return
 
-                If isMatch And _matches.dlw < 12000 Then
+                If isMatch And _matches.Count < 12000 Then
                     AddMatch(item)
                 ElseIf Not isMatch Then
                     RemoveMatch(item)
@@ -158,7 +158,7 @@ Partial Friend Module FileSearch
                     For Each match As CacheKey In GetMatches
                         items.Add(New ListHelpers.ItemView(match))
                     Next
-                    items.Sort(ItemComparer.awh)
+                    items.Sort(ItemComparer.Sorter)
                     listView.VirtualListSize = 0
                     listView.VirtualListSize = items.Count
                     If listView.VirtualListSize > 0 Then listView.RedrawItems(0, listView.VirtualListSize - 1, False)
@@ -166,17 +166,17 @@ Partial Friend Module FileSearch
                 End SyncLock
             End SyncLock
         End Sub
-        Private Sub CollectMatches(ByVal folder As ak.ExplorerItem)
-            If folder.__n2794b6b2e70cb33251b61e30 = 0 Then Return
-            If ActionScope.bjo Then Return
+        Private Sub CollectMatches(ByVal folder As FoundFolders.ExplorerItem)
+            If folder.Size = 0 Then Return
+            If ActionScope.IsCancelled Then Return
             AppState.PumpEvents()
-            For Each child In folder.__n0e1a3829edc0e6d694799b0c
-                If TypeOf child Is ak.ExplorerItem Then CollectMatches(child)
-                If _matches.dlw < 12000 AndAlso Matches(child) Then AddMatch(child)
-                If _matches.dlw = 12000 Then Return
+            For Each child In folder.GetMatches
+                If TypeOf child Is FoundFolders.ExplorerItem Then CollectMatches(child)
+                If _matches.Count < 12000 AndAlso Matches(child) Then AddMatch(child)
+                If _matches.Count = 12000 Then Return
             Next
         End Sub
-        Friend Sub Search(ByVal folder As ak.ExplorerItem)
+        Friend Sub Search(ByVal folder As FoundFolders.ExplorerItem)
             SyncLock FileSearch._syncRoot
                 CollectMatches(folder)
             End SyncLock
@@ -190,17 +190,17 @@ Partial Friend Module FileSearch
         End Property
         Public ReadOnly Property MatchCount() As Integer
             Get
-                Return _matches.dlw()
+                Return _matches.Count()
             End Get
         End Property
         Public Sub BindNode(ByVal node As TreeNode) Implements ITreeBinder.BindNode
-            node.Text = StringTable.djw(-1732797621) & _pattern
+            node.Text = StringTable.GetString(-1732797621) & _pattern
             node.ImageIndex = 2
             node.SelectedImageIndex = node.ImageIndex
             node.Tag = Me
         End Sub
         Public Sub FillListView(ByVal listView As ListView, ByVal items As List(Of ListHelpers.ItemView)) Implements ITreeBinder.FillListView
-            If listView.Columns.Count < 5 Then listView.Columns.Add(StringTable.djw(-1732797514), 100, HorizontalAlignment.Left)
+            If listView.Columns.Count < 5 Then listView.Columns.Add(StringTable.GetString(-1732797514), 100, HorizontalAlignment.Left)
             _dirty = True
             FillListView2(listView, items)
             listView.Columns(listView.Columns.Count - 1).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
@@ -209,13 +209,13 @@ Partial Friend Module FileSearch
             Get
                 Dim total As Long = 0
                 For Each match In GetMatches()
-                    total += match.__n2794b6b2e70cb33251b61e30()
+                    total += match.Size()
                 Next
                 Return total
             End Get
         End Property
         Friend Function GetDisplayName() As String
-            Return AppState.RemoveControlChars(StringTable.djw(-1732797527) & _pattern)
+            Return AppState.RemoveControlChars(StringTable.GetString(-1732797527) & _pattern)
         End Function
         Public ReadOnly Property IsFolder() As Boolean Implements ITreeBinder.IsFolder
             Get

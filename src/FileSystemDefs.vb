@@ -34,20 +34,16 @@ Friend Module FileSystemDefs
     ''' </summary>
     Friend MustInherit Class ChangeNotifier
         Private _fsType As FsType = FsType.Unknown
-        Private _folders As New Dictionary(Of Long, ak.ExplorerItem)
+        Private _folders As New Dictionary(Of Long, FoundFolders.ExplorerItem)
         Private _firstDataSector As Long = 0
         Private _sectorsPerCluster As Long = 1
 
-        Friend Function alo() As FsType
+        Friend Function GetFileSystemType() As FsType
             Return _fsType
         End Function
 
-        Friend Sub alp(ByVal type As FsType)
-            _fsType = type
-        End Sub
-
         Friend Sub SetFileSystemType(ByVal type As FsType)
-            alp(type)
+            _fsType = type
         End Sub
 
         ''' <summary>Before the first sector of a scan.</summary>
@@ -92,16 +88,16 @@ Friend Module FileSystemDefs
         ''' named after the file system kind and kept in GlobalState.TypeHandlers. Other folders
         ''' have no parent until the driver sets one.
         ''' </summary>
-        Friend Function __n975fefb16f0941d219ea461e(ByVal id As Long) As ak.ExplorerItem
-            Dim folder As ak.ExplorerItem = Nothing
+        Friend Function GetFolder(ByVal id As Long) As FoundFolders.ExplorerItem
+            Dim folder As FoundFolders.ExplorerItem = Nothing
             If _folders.TryGetValue(id, folder) Then Return folder
-            folder = New ak.ExplorerItem(alo())
+            folder = New FoundFolders.ExplorerItem(GetFileSystemType())
             _folders(id) = folder
             If id = 0 Then
-                folder.__nd3cd318ea496829e2944e0bf(alo().ToString())
-                GlobalState.TypeHandlers(alo()) = folder
+                folder.SetDisplayName(GetFileSystemType().ToString())
+                GlobalState.TypeHandlers(GetFileSystemType()) = folder
             Else
-                folder.__nd3cd318ea496829e2944e0bf(id.ToString())
+                folder.SetDisplayName(id.ToString())
             End If
             Return folder
         End Function
@@ -112,55 +108,35 @@ Friend Module FileSystemDefs
             Return _firstDataSector
         End Function
 
-        Friend Sub __n6eeadd1b1d164aacf8787911(ByVal sector As Long)
+        Friend Sub SetFirstDataSector(ByVal sector As Long)
             _firstDataSector = sector
-        End Sub
-
-        Friend Sub SetVolumeUsedBytes(ByVal sector As Long)
-            __n6eeadd1b1d164aacf8787911(sector)
-        End Sub
-
-        Friend Sub aln(ByVal sector As Long)
-            __n6eeadd1b1d164aacf8787911(sector)
         End Sub
 
         Friend Function SectorsPerCluster() As Long
             Return _sectorsPerCluster
         End Function
 
-        Friend Sub __n9490e618e033b8aa2d007a64(ByVal count As Long)
+        Friend Sub SetSectorsPerCluster(ByVal count As Long)
             If count > 0 Then _sectorsPerCluster = count
-        End Sub
-
-        Friend Sub SetVolumeDemandTotalBytes(ByVal count As Long)
-            __n9490e618e033b8aa2d007a64(count)
         End Sub
 
         Friend Function FindStartSectorOf(ByVal cluster As Long) As Long
             Return _firstDataSector + cluster * _sectorsPerCluster
         End Function
 
-        Friend Function __n9ac7ebbc82b36e0ce3ca4bb3(ByVal cluster As Long) As Long
-            Return FindStartSectorOf(cluster)
-        End Function
-
-        Friend Function GetStartBlockOfExtent(ByVal cluster As Long) As Long
-            Return FindStartSectorOf(cluster)
-        End Function
-
         ''' <summary>The cluster that holds a sector.</summary>
-        Friend Function alr(ByVal sector As Long) As Long
+        Friend Function ClusterOfSector(ByVal sector As Long) As Long
             Return (sector - _firstDataSector) \ _sectorsPerCluster
         End Function
 
         ''' <summary>Queues a directory cluster so that BlockWriter reads it next.</summary>
-        Friend Sub als(ByVal cluster As Long)
+        Friend Sub QueueCluster(ByVal cluster As Long)
             BlockWriter.AddBlankRange(FindStartSectorOf(cluster), _sectorsPerCluster)
             BlockWriter.Finish()
         End Sub
 
         ''' <summary>Notes the first cluster of a found file; nothing reads it back.</summary>
-        Friend Sub alx(ByVal cluster As Long)
+        Friend Sub NoteFileCluster(ByVal cluster As Long)
         End Sub
 #End Region
 
@@ -189,14 +165,14 @@ Friend Module FileSystemDefs
         ''' fails throws.
         ''' </summary>
         Friend Sub Read(ByVal key As CacheKey, ByVal output As IO.Stream, ByVal maxBytes As Long, ByVal copy As IO.Stream)
-            Dim length As Long = Math.Min(key.__n2794b6b2e70cb33251b61e30, maxBytes)
-            Dim source As PreviewWriter.IRandomAccessSource = OpenStream(key.cvg, key.__n2794b6b2e70cb33251b61e30)
+            Dim length As Long = Math.Min(key.Size, maxBytes)
+            Dim source As PreviewWriter.IRandomAccessSource = OpenStream(key.DataLocation, key.Size)
             Dim buffer(65535) As Byte
             Dim position As Long = 0
             While position < length
                 If GlobalState.Options.PreviewCancelled Then Exit While
                 Dim count As Integer = CInt(Math.Min(buffer.Length, length - position))
-                If Not source.ewy(position, count, buffer, 0) Then
+                If Not source.TryRead(position, count, buffer, 0) Then
                     Throw New IO.IOException()
                 End If
                 output.Write(buffer, 0, count)

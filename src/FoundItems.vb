@@ -1,6 +1,6 @@
 ''' <summary>
-''' A found file: name, size, deleted state, parent folder, where its data is (cvg) and its two
-''' times (cvh created, cvi written). A change marks the parent folder dirty and queues it and its
+''' A found file: name, size, deleted state, parent folder, where its data is (DataLocation) and its two
+''' times (CreationTime created, LastWriteTime written). A change marks the parent folder dirty and queues it and its
 ''' root for the tree (GlobalState.Enqueue).
 ''' </summary>
 Friend Class CacheKey
@@ -8,10 +8,10 @@ Friend Class CacheKey
     Private _name As String = String.Empty
     Protected _size As Long = 0
     Private _deleted As Boolean = False
-    Private _parent As ak.ExplorerItem = Nothing
-    Friend cvg As SectorRuns.SectorRequest = Nothing
-    Friend cvh As lq.ClusterRange = Nothing
-    Friend cvi As lq.ClusterRange = Nothing
+    Private _parent As FoundFolders.ExplorerItem = Nothing
+    Friend DataLocation As SectorRuns.SectorRequest = Nothing
+    Friend CreationTime As ItemTimes.ClusterRange = Nothing
+    Friend LastWriteTime As ItemTimes.ClusterRange = Nothing
 
     Public Sub New(ByVal type As FileSystemDefs.FsType)
         _fsType = type
@@ -21,14 +21,7 @@ Friend Class CacheKey
         Return _fsType
     End Function
 
-    ''' <summary>Name.</summary>
-    Friend ReadOnly Property __n94f1d934b16149ca18d39cbe() As String
-        Get
-            Return _name
-        End Get
-    End Property
-
-    Friend Sub __nd3cd318ea496829e2944e0bf(ByVal name As String)
+    Friend Sub SetDisplayName(ByVal name As String)
         If name Is Nothing Then name = String.Empty
         If name = _name Then Return
         _name = name
@@ -36,13 +29,13 @@ Friend Class CacheKey
     End Sub
 
     ''' <summary>Size in bytes; for a folder, the total of everything below it.</summary>
-    Friend ReadOnly Property __n2794b6b2e70cb33251b61e30() As Long
+    Friend ReadOnly Property Size() As Long
         Get
             Return _size
         End Get
     End Property
 
-    Friend Sub __n42e9704823703ced61c2f33b(ByVal size As Long)
+    Friend Sub SetSize(ByVal size As Long)
         AddSize(size - _size)
     End Sub
 
@@ -54,20 +47,20 @@ Friend Class CacheKey
     End Sub
 
     ''' <summary>Deleted.</summary>
-    Friend ReadOnly Property __n0233ea7fa203b516e3f7274e() As Boolean
+    Friend ReadOnly Property IsDeleted() As Boolean
         Get
             Return _deleted
         End Get
     End Property
 
-    Friend Sub __n6c63138deef52c04b41ff251(ByVal deleted As Boolean)
+    Friend Sub SetDeleted(ByVal deleted As Boolean)
         If deleted = _deleted Then Return
         _deleted = deleted
         Changed()
     End Sub
 
     ''' <summary>Parent folder.</summary>
-    Friend ReadOnly Property __ne9d1f78da1cd36adb31c52f7() As ak.ExplorerItem
+    Friend ReadOnly Property ParentFolder() As FoundFolders.ExplorerItem
         Get
             Return _parent
         End Get
@@ -77,7 +70,7 @@ Friend Class CacheKey
     ''' Moves the item under parent. A parent that lies below the item itself is refused, so the
     ''' folders never form a loop.
     ''' </summary>
-    Friend Sub __ncb5bf7384f6c3c5a15188d0d(ByVal parent As ak.ExplorerItem)
+    Friend Sub SetParentFolder(ByVal parent As FoundFolders.ExplorerItem)
         If parent Is _parent Then Return
         Dim up As CacheKey = parent
         While up IsNot Nothing
@@ -100,7 +93,7 @@ Friend Class CacheKey
         While top._parent IsNot Nothing
             top = top._parent
         End While
-        GlobalState.Enqueue(TryCast(top, ak.ExplorerItem))
+        GlobalState.Enqueue(TryCast(top, FoundFolders.ExplorerItem))
     End Sub
 
     Friend Function GetDisplayName() As String
@@ -126,24 +119,21 @@ Friend Class ItemList
     Inherits List(Of CacheKey)
     Private _index As New HashSet(Of CacheKey)
 
-    Friend Function dma(ByVal item As CacheKey) As Boolean
+    Friend Function ContainsItem(ByVal item As CacheKey) As Boolean
         Return _index.Contains(item)
     End Function
 
-    Friend Sub dly(ByVal item As CacheKey)
+    Friend Sub AddItem(ByVal item As CacheKey)
         If _index.Add(item) Then Add(item)
     End Sub
 
-    Friend Sub dlz(ByVal item As CacheKey)
+    Friend Sub RemoveItem(ByVal item As CacheKey)
         If _index.Remove(item) Then Remove(item)
     End Sub
 
-    Friend Function dlw() As Integer
-        Return Count
-    End Function
 End Class
 
-Friend Module ak
+Friend Module FoundFolders
     ''' <summary>
     ''' A found folder: a CacheKey whose size is the total of its entries, shown as a tree node.
     ''' Clone() gives the parent folder.
@@ -164,18 +154,14 @@ Friend Module ak
             Return _entries
         End Function
 
-        Friend Function __n0e1a3829edc0e6d694799b0c() As ItemList
-            Return _entries
-        End Function
-
         Friend Sub AddEntry(ByVal item As CacheKey, ByVal size As Long)
-            _entries.dly(item)
+            _entries.AddItem(item)
             AddSize(size)
             MarkDirty()
         End Sub
 
         Friend Sub RemoveEntry(ByVal item As CacheKey, ByVal size As Long)
-            _entries.dlz(item)
+            _entries.RemoveItem(item)
             AddSize(-size)
             MarkDirty()
         End Sub
@@ -186,14 +172,14 @@ Friend Module ak
         End Sub
 
         Friend Function GetTotalSize() As Long
-            Return __n2794b6b2e70cb33251b61e30
+            Return Size
         End Function
 
         ''' <summary>A folder node has an expander when it holds a folder with something in it.</summary>
         Public ReadOnly Property IsFolder() As Boolean Implements ITreeBinder.IsFolder
             Get
                 For Each entry As CacheKey In _entries
-                    If TypeOf entry Is ExplorerItem AndAlso entry.__n2794b6b2e70cb33251b61e30 > 0 Then Return True
+                    If TypeOf entry Is ExplorerItem AndAlso entry.Size > 0 Then Return True
                 Next
                 Return False
             End Get
@@ -201,7 +187,7 @@ Friend Module ak
 
         ''' <summary>Only the root of a driver (GlobalState.TypeHandlers) may become a top node of the tree.</summary>
         Friend Function IsValid() As Boolean
-            Return __ne9d1f78da1cd36adb31c52f7 Is Nothing AndAlso GlobalState.TypeHandlers.ContainsValue(Me)
+            Return ParentFolder Is Nothing AndAlso GlobalState.TypeHandlers.ContainsValue(Me)
         End Function
 
         Friend Function IsDirty() As Boolean
@@ -225,7 +211,7 @@ Friend Module ak
                 For Each entry As CacheKey In _entries
                     items.Add(New ListHelpers.ItemView(entry))
                 Next
-                items.Sort(ItemComparer.awh)
+                items.Sort(ItemComparer.Sorter)
                 listView.VirtualListSize = 0
                 listView.VirtualListSize = items.Count
                 If listView.VirtualListSize > 0 Then listView.RedrawItems(0, listView.VirtualListSize - 1, False)
@@ -246,23 +232,23 @@ Friend Module ak
 
         ''' <summary>The parent folder.</summary>
         Public Function Clone() As ITreeBinder Implements ITreeBinder.Clone
-            Return __ne9d1f78da1cd36adb31c52f7
+            Return ParentFolder
         End Function
     End Class
 End Module
 
 ''' <summary>A time and the byte offset of the record it was read from.</summary>
-Friend Module lq
+Friend Module ItemTimes
     Friend Class ClusterRange
-        Friend dlt As Date
-        Friend dlu As Long
+        Friend Timestamp As Date
+        Friend RecordOffset As Long
 
         Public Sub New()
         End Sub
 
         Public Sub New(ByVal time As Date, ByVal offset As Long)
-            dlt = time
-            dlu = offset
+            Timestamp = time
+            RecordOffset = offset
         End Sub
     End Class
 End Module

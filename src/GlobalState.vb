@@ -6,7 +6,7 @@ Imports FileSystemDefs
 ''' </summary>
 Friend Module GlobalState
 	Friend ActiveHost As AppInfo.Disk = Nothing
-	Friend TypeHandlers As New SortedList(Of FsType, ak.ExplorerItem)
+	Friend TypeHandlers As New SortedList(Of FsType, FoundFolders.ExplorerItem)
 	''' <summary>
 	''' 17 slots indexed by FsType values. CreateDrivers fills only some of them, so any loop over
 	''' Drivers must skip Nothing entries.
@@ -27,7 +27,7 @@ Friend Module GlobalState
 	Friend Finder As FileDiagnostics.ItemFinder = Nothing
 	Friend Ticks As Long = 0
 	Private QueueLock As New Object
-	Private PendingItems As New AppState.ByteSet(Of ak.ExplorerItem)
+	Private PendingItems As New AppState.ByteSet(Of FoundFolders.ExplorerItem)
 	Friend Progress As Double = 0
 	Friend ListLock As New Object
 	Friend IsRunning As Boolean = False
@@ -39,13 +39,13 @@ Friend Module GlobalState
 
 	Friend Sub ResetDrivers()
 		TypeHandlers.Clear()
-		' Drivers whose alo() reports RAW are skipped here.
+		' Drivers whose GetFileSystemType() reports RAW are skipped here.
 		For Each driver In Drivers
-			If driver IsNot Nothing AndAlso driver.alo() <> FsType.RAW Then
+			If driver IsNot Nothing AndAlso driver.GetFileSystemType() <> FsType.RAW Then
 				driver.Reset()
 			End If
 		Next
-		' The LargeFile entry gets the call no matter what its alo() returns. If that is not RAW,
+		' The LargeFile entry gets the call no matter what its GetFileSystemType() returns. If that is not RAW,
 		' it was already called once in the loop above.
 		If Drivers(FsType.LargeFile) IsNot Nothing Then
 			Drivers(FsType.LargeFile).Reset()
@@ -63,9 +63,9 @@ Friend Module GlobalState
 			' seen is keyed on CInt(ObjectType), so only the first result for each value is processed and
 			' later duplicates are skipped.
 			If result.WasFound AndAlso Not seen.Contains(CInt(result.ObjectType)) Then
-				Dim item = Finder.__n975fefb16f0941d219ea461e(-CInt(result.ObjectType))
-				item.__nd3cd318ea496829e2944e0bf(result.FolderName)
-				item.__ncb5bf7384f6c3c5a15188d0d(TypeHandlers(FsType.RAW))
+				Dim item = Finder.GetFolder(-CInt(result.ObjectType))
+				item.SetDisplayName(result.FolderName)
+				item.SetParentFolder(TypeHandlers(FsType.RAW))
 				seen.Add(CInt(result.ObjectType))
 			End If
 		Next
@@ -113,7 +113,7 @@ Friend Module GlobalState
 		Finder = DirectCast(Drivers(FsType.LargeFile), FileDiagnostics.ItemFinder)
 	End Sub
 
-	Public Sub Enqueue(item As ak.ExplorerItem)
+	Public Sub Enqueue(item As FoundFolders.ExplorerItem)
 		' Nothing is dropped here, so DequeueAll never returns Nothing entries from Enqueue.
 		If item Is Nothing Then Return
 		SyncLock QueueLock
@@ -121,12 +121,12 @@ Friend Module GlobalState
 		End SyncLock
 	End Sub
 
-	Public Function DequeueAll() As ak.ExplorerItem()
+	Public Function DequeueAll() As FoundFolders.ExplorerItem()
 		' Sizing, copying and clearing happen under one lock. An item enqueued by another thread
 		' cannot slip in between the copy and the clear and be lost.
 		SyncLock QueueLock
 			' When Count is 0 the upper bound is -1, which gives an empty array and skips the copy.
-			Dim items As ak.ExplorerItem() = New ak.ExplorerItem(PendingItems.Count - 1) {}
+			Dim items As FoundFolders.ExplorerItem() = New FoundFolders.ExplorerItem(PendingItems.Count - 1) {}
 			If PendingItems.Count > 0 Then
 				PendingItems.CopyTo(items, 0)
 			End If

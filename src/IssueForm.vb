@@ -25,7 +25,7 @@ Friend Class IssueForm
 
 	Private _filter As FileSearch.SearchFilter = Nothing
 	Private _command As NavigationCommand = NavigationCommand.AddFilter
-	Private _folder As ak.ExplorerItem = Nothing
+	Private _folder As FoundFolders.ExplorerItem = Nothing
 
 	Friend ReadOnly Property Filter() As FileSearch.SearchFilter
 		Get
@@ -100,7 +100,7 @@ Friend Class IssueForm
 		_filter = Nothing
 		_folder = Nothing
 		For Each main As MainForm2 In Application.OpenForms.OfType(Of MainForm2)()
-			If main.FolderTree.SelectedNode IsNot Nothing Then _folder = TryCast(main.FolderTree.SelectedNode.Tag, ak.ExplorerItem)
+			If main.FolderTree.SelectedNode IsNot Nothing Then _folder = TryCast(main.FolderTree.SelectedNode.Tag, FoundFolders.ExplorerItem)
 		Next
 		FolderBox.Enabled = _folder IsNot Nothing
 		If _folder Is Nothing Then
@@ -120,7 +120,7 @@ Friend Class IssueForm
 	End Function
 
 	Friend Sub RunCommand(ByVal command As NavigationCommand)
-		Dim root As ak.ExplorerItem = Nothing
+		Dim root As FoundFolders.ExplorerItem = Nothing
 		If FolderBox.Checked Then root = _folder
 		_command = command
 		_filter = New FileSearch.SearchFilter(PatternBox.Text, CType(KindBox.SelectedItem, SearchKind), root, CType(StateBox.SelectedItem, DeletedFilter), ReadSize(MinSizeBox), ReadSize(MaxSizeBox))

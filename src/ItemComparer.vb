@@ -16,12 +16,6 @@ Friend NotInheritable Class ItemComparer
 
 	Friend Shared ReadOnly Sorter As New ItemComparer()
 
-	Friend Shared ReadOnly Property awh() As ItemComparer
-		Get
-			Return Sorter
-		End Get
-	End Property
-
 	Friend Column As SortColumn = SortColumn.Name
 	Friend Direction As Integer = 1
 	Friend PreviousColumn As SortColumn = SortColumn.Name

@@ -333,27 +333,27 @@ Partial Friend Module CacheModule
             Array.Sort(_sorted_key)
 
             ret.Append(CType(_layout, Byte).ToString)
-            ret.Append(StringTable.djw(-1732884897))
+            ret.Append(StringTable.GetString(-1732884897))
 
             Dim _count As Integer
             For _count = 0 To _sorted_key.Length - 1
                 _key = _sorted_key(_count)
 
-                ret.Append(_key.ToString(StringTable.djw(-1732810773)))
-                ret.Append(StringTable.djw(-1732884897))
+                ret.Append(_key.ToString(StringTable.GetString(-1732810773)))
+                ret.Append(StringTable.GetString(-1732884897))
 
                 Dim _segment As Integer
                 For _segment = 0 To _chunkCount - 1
-                    ret.Append(ChunkMap(_key).Item(_segment).ToString(StringTable.djw(-1732810773)))
+                    ret.Append(ChunkMap(_key).Item(_segment).ToString(StringTable.GetString(-1732810773)))
                     If _segment <> _chunkCount - 1 Then
                         ret.Append(";"c)
                     End If
                 Next
-                ret.Append(StringTable.djw(-1732884897))
+                ret.Append(StringTable.GetString(-1732884897))
             Next
 
             For Each _drive_drive As AppInfo.Disk In Children
-                ret.Append(StringTable.djw(-1732884248) & _drive_drive.ToConfigText)
+                ret.Append(StringTable.GetString(-1732884248) & _drive_drive.ToConfigText)
             Next
 
             _cachedText = ret.ToString
@@ -365,27 +365,27 @@ Partial Friend Module CacheModule
             Dim _drive As Integer
             Dim _segment As Integer
 
-            writer.WriteStartElement(StringTable.djw(-1732884258))
+            writer.WriteStartElement(StringTable.GetString(-1732884258))
 
-            writer.WriteStartAttribute(StringTable.djw(-1732884278))
+            writer.WriteStartAttribute(StringTable.GetString(-1732884278))
             writer.WriteValue(_chunkCount)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.djw(-1732837209))
+            writer.WriteStartAttribute(StringTable.GetString(-1732837209))
 
             Select Case _layout
                 Case AppInfo.NodeKind2.RAID0_x
-                    writer.WriteValue(StringTable.djw(-1732884164))
+                    writer.WriteValue(StringTable.GetString(-1732884164))
                 Case AppInfo.NodeKind2.RAID1_x
-                    writer.WriteValue(StringTable.djw(-1732836403))
+                    writer.WriteValue(StringTable.GetString(-1732836403))
                 Case AppInfo.NodeKind2.Raid3_e
-                    writer.WriteValue(StringTable.djw(-1732884175))
+                    writer.WriteValue(StringTable.GetString(-1732884175))
 
                 Case AppInfo.NodeKind2.RAID5_x
-                    writer.WriteValue(StringTable.djw(-1732886053))
+                    writer.WriteValue(StringTable.GetString(-1732886053))
 
                 Case AppInfo.NodeKind2.RAID6_x
-                    writer.WriteValue(StringTable.djw(-1732884188))
+                    writer.WriteValue(StringTable.GetString(-1732884188))
 
                 Case Else
                     Diagnostics.Trace.Assert(False)
@@ -408,24 +408,24 @@ Partial Friend Module CacheModule
                 _map = String.Empty
 
                 For _segment = 0 To _chunkCount - 1
-                    _map &= ChunkMap(_key).Item(_segment).ToString(StringTable.djw(-1732810773))
+                    _map &= ChunkMap(_key).Item(_segment).ToString(StringTable.GetString(-1732810773))
 
                     If _segment <> _chunkCount - 1 Then
-                        _map &= StringTable.djw(-1732884205)
+                        _map &= StringTable.GetString(-1732884205)
                     End If
                 Next
 
-                writer.WriteStartElement(StringTable.djw(-1732884213))
+                writer.WriteStartElement(StringTable.GetString(-1732884213))
 
-                writer.WriteStartAttribute(StringTable.djw(-1732884223))
-                writer.WriteValue(_key.ToString(StringTable.djw(-1732810773)))
+                writer.WriteStartAttribute(StringTable.GetString(-1732884223))
+                writer.WriteValue(_key.ToString(StringTable.GetString(-1732810773)))
                 writer.WriteEndAttribute()
 
-                writer.WriteStartAttribute(StringTable.djw(-1732884107))
+                writer.WriteStartAttribute(StringTable.GetString(-1732884107))
                 writer.WriteValue(ChunkCounts.Item(_key.ToString))
                 writer.WriteEndAttribute()
 
-                writer.WriteStartAttribute(StringTable.djw(-1732884122))
+                writer.WriteStartAttribute(StringTable.GetString(-1732884122))
                 writer.WriteValue(_map)
                 writer.WriteEndAttribute()
 
@@ -543,7 +543,7 @@ Partial Friend Module CacheModule
 
                             ' Iterate of each stripe
                             For _drv_idx_of_member = _header_start To _header_start + _stripe_size - 1
-                                Diagnostics.Trace.Assert(_drv_idx_of_member < ChunkMap(_drv_idx_of_zone).Count, StringTable.djw(-1732884133))
+                                Diagnostics.Trace.Assert(_drv_idx_of_member < ChunkMap(_drv_idx_of_zone).Count, StringTable.GetString(-1732884133))
 
                                 _member_idx = ChunkMap(_drv_idx_of_zone).Item(_drv_idx_of_member)
                                 If _member_idx < 0 Then
@@ -582,18 +582,18 @@ Partial Friend Module CacheModule
             ' Only the top level shows the full detail rows. Nested calls add just the label row
             ' before passing on the next index.
             If index = 0 Then
-                AddRow(LV, StringTable.djw(-1732884036), Label(), index)
-                AddRow(LV, StringTable.djw(-1732810944), Summary(), index)
-                AddRow(LV, StringTable.djw(-1732884056), CStr(Capacity()), index)
-                AddRow(LV, StringTable.djw(-1732884089), CStr(CountAvailable()), index)
-                AddRow(LV, StringTable.djw(-1732884852), CStr(StatusValue()), index)
-                AddRow(LV, StringTable.djw(-1732883995), GetLevelName(), index)
-                AddRow(LV, StringTable.djw(-1732884014), CStr(GetChunkCount()), index)
-                AddRow(LV, StringTable.djw(-1732787909), String.Empty, index)
+                AddRow(LV, StringTable.GetString(-1732884036), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732810944), Summary(), index)
+                AddRow(LV, StringTable.GetString(-1732884056), CStr(Capacity()), index)
+                AddRow(LV, StringTable.GetString(-1732884089), CStr(CountAvailable()), index)
+                AddRow(LV, StringTable.GetString(-1732884852), CStr(StatusValue()), index)
+                AddRow(LV, StringTable.GetString(-1732883995), GetLevelName(), index)
+                AddRow(LV, StringTable.GetString(-1732884014), CStr(GetChunkCount()), index)
+                AddRow(LV, StringTable.GetString(-1732787909), String.Empty, index)
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                AddRow(LV, StringTable.djw(-1732884144), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732884144), Label(), index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -617,17 +617,17 @@ Partial Friend Module CacheModule
         Public Sub New()
             MyBase.New()
 
-            Name = StringTable.djw(-1732884908)
+            Name = StringTable.GetString(-1732884908)
         End Sub
 
         Public Sub New(Optional ByVal vol As String = "")
             MyBase.New()
 
-            Name = StringTable.djw(-1732884908)
+            Name = StringTable.GetString(-1732884908)
             Caption = vol
             If Caption = String.Empty Then
 
-                Caption = StringTable.djw(-1732884922)
+                Caption = StringTable.GetString(-1732884922)
 
             End If
         End Sub
@@ -747,7 +747,7 @@ Partial Friend Module CacheModule
 
         ' Return the raid group name
         Friend Overrides Function TypeName() As String
-            Return If(Caption() <> String.Empty, Caption() & StringTable.djw(-1732811493), String.Empty) & StringTable.djw(-1732813309) & Children.Count & StringTable.djw(-1732884811)
+            Return If(Caption() <> String.Empty, Caption() & StringTable.GetString(-1732811493), String.Empty) & StringTable.GetString(-1732813309) & Children.Count & StringTable.GetString(-1732884811)
         End Function
 
         ''' <summary>
@@ -766,15 +766,15 @@ Partial Friend Module CacheModule
         Friend Overrides Sub FillListView(LV As ListView, Optional ByVal index As Integer = 0)
             If index = 0 Then
 
-                AddRow(LV, StringTable.djw(-1732884922), Label(), index)
-                AddRow(LV, StringTable.djw(-1732810944), Summary(), index)
-                AddRow(LV, StringTable.djw(-1732884828), CStr(Capacity()), index)
-                AddRow(LV, StringTable.djw(-1732884852), CStr(StatusValue()), index)
-                AddRow(LV, StringTable.djw(-1732884745), String.Empty, index)
+                AddRow(LV, StringTable.GetString(-1732884922), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732810944), Summary(), index)
+                AddRow(LV, StringTable.GetString(-1732884828), CStr(Capacity()), index)
+                AddRow(LV, StringTable.GetString(-1732884852), CStr(StatusValue()), index)
+                AddRow(LV, StringTable.GetString(-1732884745), String.Empty, index)
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                AddRow(LV, StringTable.djw(-1732884922), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732884922), Label(), index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -850,9 +850,9 @@ Partial Friend Module CacheModule
             _blockSize = number
             _mode = mode
             _byteCount = cap
-            Name = StringTable.djw(-1732885767)
-            Name &= _blockSize.ToString() + StringTable.djw(-1732884897)
-            Name &= _byteCount.ToString() + StringTable.djw(-1732884897)
+            Name = StringTable.GetString(-1732885767)
+            Name &= _blockSize.ToString() + StringTable.GetString(-1732884897)
+            Name &= _byteCount.ToString() + StringTable.GetString(-1732884897)
             Name &= _mode.ToString
         End Sub
 
@@ -881,7 +881,7 @@ Partial Friend Module CacheModule
         End Property
 
         Friend Overrides Function TypeName() As String
-            Return String.Format(StringTable.djw(-1732885782), GetMode(), GetSkew(), Children.Count)
+            Return String.Format(StringTable.GetString(-1732885782), GetMode(), GetSkew(), Children.Count)
         End Function
 
         Friend Function GetBlockSize() As Long
@@ -940,7 +940,7 @@ Partial Friend Module CacheModule
             For _into_file_system = 0 To 1
                 Dim _disk_id As Integer
                 For _disk_id = 0 To Children.Count - 1
-                    _layout += _space & StringTable.djw(-1732811493)
+                    _layout += _space & StringTable.GetString(-1732811493)
                     If _start Then
                         _space += 1
                         _start = False
@@ -950,7 +950,7 @@ Partial Friend Module CacheModule
 
                 Next
 
-                _layout = _layout.Trim & StringTable.djw(-1732817141)
+                _layout = _layout.Trim & StringTable.GetString(-1732817141)
             Next
 
             Return _layout.Trim()
@@ -1036,14 +1036,14 @@ Partial Friend Module CacheModule
 
             ' When the mapping fails, a fixed text is returned instead of member descriptions.
             If Not TryMapOffset(pos, _directions_through_HD1, _direction_through_HD2, _start_sector_in_HD1, _start_sector_in_HD2) Then
-                Return StringTable.djw(-1732885703)
+                Return StringTable.GetString(-1732885703)
 
             End If
 
             Dim _display As String
 
             _display = Children(_directions_through_HD1).DescribeOffset(_start_sector_in_HD1, block)
-            _display += StringTable.djw(-1732817141) & Children(_direction_through_HD2).DescribeOffset(_start_sector_in_HD2, block)
+            _display += StringTable.GetString(-1732817141) & Children(_direction_through_HD2).DescribeOffset(_start_sector_in_HD2, block)
             Return _display.Trim
 
         End Function

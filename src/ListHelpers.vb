@@ -28,15 +28,15 @@ Friend Module ListHelpers
 		''' <summary>A folder's size is the total of what it holds.</summary>
 		Friend ReadOnly Property Size() As Long
 			Get
-				If TypeOf _item Is ak.ExplorerItem Then Return DirectCast(_item, ak.ExplorerItem).GetTotalSize()
-				Return _item.__n2794b6b2e70cb33251b61e30
+				If TypeOf _item Is FoundFolders.ExplorerItem Then Return DirectCast(_item, FoundFolders.ExplorerItem).GetTotalSize()
+				Return _item.Size
 			End Get
 		End Property
 
 		Friend ReadOnly Property Modified() As Date
 			Get
-				If _item.cvi Is Nothing Then Return Date.MinValue
-				Return _item.cvi.dlt
+				If _item.LastWriteTime Is Nothing Then Return Date.MinValue
+				Return _item.LastWriteTime.Timestamp
 			End Get
 		End Property
 

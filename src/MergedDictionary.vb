@@ -49,9 +49,9 @@ Partial Friend NotInheritable Class MergedDictionary(Of T0, T1)
             Get
                 ' index -1 means MoveNext has not been called since construction or Reset.
                 If index < 0 Then _
-                    Throw New InvalidOperationException(StringTable.djw(-1732816583))
+                    Throw New InvalidOperationException(StringTable.GetString(-1732816583))
                 If currentEnumerator Is Nothing Then _
-                    Throw New InvalidOperationException(StringTable.djw(-1732816605))
+                    Throw New InvalidOperationException(StringTable.GetString(-1732816605))
 
                 Dim result As Object = currentEnumerator.Current
                 ' Current is a structure, so returning Nothing gives a pair with default key and

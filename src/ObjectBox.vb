@@ -27,9 +27,9 @@ Friend NotInheritable Class ObjectBox
     End Function
 
     Public Overrides Function CopyFrom(ByVal [source] As FieldValue) As FieldValue
-        ' The fhx value is carried over along with the value; Clone assigns the same object
+        ' The GetStateId value is carried over along with the value; Clone assigns the same object
         ' reference, so both boxes share it.
-        Me.fhy([source].fhx())
+        Me.SetStateId([source].GetStateId())
         Me.SetValue([source].ReadValue())
         Return Me
     End Function
@@ -37,7 +37,7 @@ Friend NotInheritable Class ObjectBox
     Public Overrides Function Clone() As FieldValue
         Dim box As New ObjectBox
         box.SetValue(Me.boxedValue)
-        box.fhy(Me.fhx())
+        box.SetStateId(Me.GetStateId())
         Return box
 
     End Function

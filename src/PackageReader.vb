@@ -147,7 +147,7 @@ Friend Module PackageReader
 		End Function
 
 		''' <summary>The bytes of the named stream, or Nothing when the storage holds no such stream.</summary>
-		Friend Function ejw(ByVal streamName As String) As Byte()
+		Friend Function ReadStream(ByVal streamName As String) As Byte()
 			Dim index As Integer = FindChild(_entries(0).Child, streamName)
 			If index < 0 Then Return Nothing
 			Dim entry As DirectoryEntry = _entries(index)

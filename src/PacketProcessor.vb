@@ -6,7 +6,7 @@ Friend NotInheritable Class PacketProcessor
     Private LastOffset As Int64
 
     Public Sub New()
-        alp(FileSystemDefs.FsType.Zfs)
+        SetFileSystemType(FileSystemDefs.FsType.Zfs)
     End Sub
 
     ''' <summary>
@@ -50,7 +50,7 @@ Friend NotInheritable Class PacketProcessor
 
         ' rootbp was built before MinOffset changed, so this position uses the MinOffset from
         ' before this call. The second argument is the AllocSize field.
-        BlockWriter.cjg(rootbp.Slots(0).GetTimestamp(), rootbp.Slots(0).GetPosition())
+        BlockWriter.AddBlankRange(rootbp.Slots(0).GetTimestamp(), rootbp.Slots(0).GetPosition())
     End Sub
 
     ''' <summary>
@@ -183,7 +183,7 @@ Friend NotInheritable Class PacketProcessor
     End Sub
 
     Friend Overrides Sub Reset()
-        aln(0L)
+        SetFirstDataSector(0L)
     End Sub
 
     Friend Overrides Function CreateState(ByVal request As SectorRuns.SectorRequest, ByVal position As Int64) As PreviewWriter.IRandomAccessSource
@@ -291,9 +291,9 @@ ByVal destLength As Integer) As Integer
         Dim lp As Integer
 
         Try
-            Dim dliminus12 = sourceLength
+            Dim srcEnd = sourceLength
             Dim dst_n = 0
-            Dim dest_ae = destLength
+            Dim dstEnd = destLength
             Dim lempel(7) As UInt32
             lempel(0) = 4
             lempel(1) = 1
@@ -331,7 +331,7 @@ ByVal destLength As Integer) As Integer
                         t1 = source(src_n)
                         src_n = src_n + 1
                         copymask += t1
-                    Loop While src_n < dliminus12 - 15 And t1 = 255
+                    Loop While src_n < srcEnd - 15 And t1 = 255
                     If is_first_time Then
                         If CUInt(dst_n + copymask) < CUInt(dst_n) Then Throw New OverflowException()
                     End If
@@ -343,9 +343,9 @@ ByVal destLength As Integer) As Integer
                 ' Near the end of either buffer the exact-length copy is used. There the literals
                 ' must end exactly at sourceLength and fit within destLength, otherwise
                 ' ArgumentException is thrown.
-                If dst_i > dest_ae - 12 OrElse src_n + copymask > dliminus12 - 8 Then
+                If dst_i > dstEnd - 12 OrElse src_n + copymask > srcEnd - 8 Then
 
-                    If (src_n + copymask <> dliminus12) OrElse (dst_i > dest_ae) Then
+                    If (src_n + copymask <> srcEnd) OrElse (dst_i > dstEnd) Then
                         Throw New ArgumentException()
                     End If
 
@@ -378,7 +378,7 @@ ByVal destLength As Integer) As Integer
                     Do
                         t1 = source(src_n)
                         src_n += 1
-                        If src_n > dliminus12 - 5 Then _
+                        If src_n > srcEnd - 5 Then _
 Throw New Exception()
                         copymask += t1
                     Loop While t1 = 255
@@ -406,9 +406,9 @@ Throw New Exception()
                 End If
                 dst_n += 8
 
-                If dst_i > dest_ae - 12 Then
-                    lpos = dest_ae - 7
-                    If dst_i > dest_ae - 5 Then _
+                If dst_i > dstEnd - 12 Then
+                    lpos = dstEnd - 7
+                    If dst_i > dstEnd - 5 Then _
                         Throw New Exception()
 
                     If dst_n < lpos Then
@@ -459,7 +459,7 @@ Throw New Exception()
         ''' bonus length.
         ''' </summary>
         Public Shared Function Parse(ByVal data As Byte()) As PacketProcessor.ImageHeader
-            Dim ob As New PacketProcessor.ImageHeader()
+            Dim parsed As New PacketProcessor.ImageHeader()
             Dim type As Byte = data(0)
             Dim indblkshift As Byte = data(1)
             Dim nlevels As Byte = data(2)
@@ -491,21 +491,21 @@ Throw New Exception()
                     ' Together with the line above, a bonus type must be set exactly when a bonus
                     ' length is.
                     If bonustype <> 0 AndAlso bonuslen = 0 Then Return Nothing
-                    ob.Major = type
-                    ob.Minor = indblkshift
-                    ob.Channels = nlevels
-                    ob.Kind = nblkptr
-                    ob.BonusType = bonustype
-                    ob.ChecksumType = checksum
-                    ob.CompressionType = compress
-                    ob.FlagBits = flags
-                    ob.MaxBlockId = maxblkid
-                    ob.Padding = pad2_0
-                    ob.DataBlockSize = datablkszsec
-                    ob.BonusLength = bonuslen
+                    parsed.Major = type
+                    parsed.Minor = indblkshift
+                    parsed.Channels = nlevels
+                    parsed.Kind = nblkptr
+                    parsed.BonusType = bonustype
+                    parsed.ChecksumType = checksum
+                    parsed.CompressionType = compress
+                    parsed.FlagBits = flags
+                    parsed.MaxBlockId = maxblkid
+                    parsed.Padding = pad2_0
+                    parsed.DataBlockSize = datablkszsec
+                    parsed.BonusLength = bonuslen
 
                     ' read block pointers:
-                    ReDim ob.Entries(-1)
+                    ReDim parsed.Entries(-1)
                     ' All-zero 128-byte slots are dropped, so Entries can be shorter than Kind. An
                     ' index into Entries need not match the slot's place in the record.
                     For ix As Integer = 0 To nblkptr - 1
@@ -520,19 +520,19 @@ Throw New Exception()
                         Next
 
                         If Not allZero Then
-                            Dim ln = ob.Entries.Length
-                            ReDim Preserve ob.Entries(ln)
-                            ob.Entries(ln) = New PacketProcessor.SlotBlock(data, 64 + ix * 128)
+                            Dim ln = parsed.Entries.Length
+                            ReDim Preserve parsed.Entries(ln)
+                            parsed.Entries(ln) = New PacketProcessor.SlotBlock(data, 64 + ix * 128)
                         End If
                     Next
                     ' Bonus bytes are always taken from offset 192, right after the first pointer,
                     ' whatever Kind is.
                     If bonuslen > 0 Then
-                        ReDim ob.Payload(bonuslen - 1)
-                        Array.Copy(data, 192, ob.Payload, 0, bonuslen)
+                        ReDim parsed.Payload(bonuslen - 1)
+                        Array.Copy(data, 192, parsed.Payload, 0, bonuslen)
 
                     End If
-                    Return ob
+                    Return parsed
 
             End Select
 
@@ -588,26 +588,26 @@ Throw New Exception()
         ''' 256 bytes.
         ''' </summary>
         Public Shared Function Parse(ByVal data As Byte()) As Footer
-            Dim ob As New Footer()
-            ob.Header = BitConverter.ToInt64(data, 0)
-            ob.Word08 = BitConverter.ToInt64(data, 8)
-            ob.Word16 = BitConverter.ToInt64(data, 16)
-            ob.Word24 = BitConverter.ToInt64(data, 24)
-            ob.Word32 = BitConverter.ToInt64(data, 32)
-            ob.Word40 = BitConverter.ToInt64(data, 40)
-            ob.Word48 = BitConverter.ToInt64(data, 48)
-            ob.Word56 = BitConverter.ToInt64(data, 56)
-            ob.Word64 = BitConverter.ToInt64(data, 64)
-            ob.Word72 = BitConverter.ToInt64(data, 72)
-            ob.Total = BitConverter.ToInt64(data, 80)
-            ob.Checksum = BitConverter.ToInt64(data, 88)
-            ob.Word96 = BitConverter.ToInt64(data, 96)
-            ob.Word104 = BitConverter.ToInt64(data, 104)
-            ob.Word112 = BitConverter.ToInt64(data, 112)
-            ob.Word120 = BitConverter.ToInt64(data, 120)
-            ob.Trailer = New SlotBlock(data, 128)
+            Dim parsed As New Footer()
+            parsed.Header = BitConverter.ToInt64(data, 0)
+            parsed.Word08 = BitConverter.ToInt64(data, 8)
+            parsed.Word16 = BitConverter.ToInt64(data, 16)
+            parsed.Word24 = BitConverter.ToInt64(data, 24)
+            parsed.Word32 = BitConverter.ToInt64(data, 32)
+            parsed.Word40 = BitConverter.ToInt64(data, 40)
+            parsed.Word48 = BitConverter.ToInt64(data, 48)
+            parsed.Word56 = BitConverter.ToInt64(data, 56)
+            parsed.Word64 = BitConverter.ToInt64(data, 64)
+            parsed.Word72 = BitConverter.ToInt64(data, 72)
+            parsed.Total = BitConverter.ToInt64(data, 80)
+            parsed.Checksum = BitConverter.ToInt64(data, 88)
+            parsed.Word96 = BitConverter.ToInt64(data, 96)
+            parsed.Word104 = BitConverter.ToInt64(data, 104)
+            parsed.Word112 = BitConverter.ToInt64(data, 112)
+            parsed.Word120 = BitConverter.ToInt64(data, 120)
+            parsed.Trailer = New SlotBlock(data, 128)
 
-            Return ob
+            Return parsed
 
         End Function
 

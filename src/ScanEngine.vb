@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The scan engine: reads every sector of GlobalState.ActiveHost once and hands it to every
-''' driver. Ranges that drivers queue (AddBlankRange, cjh, committed by Finish) are read first.
+''' driver. Ranges that drivers queue (AddBlankRange, QueueSector, committed by Finish) are read first.
 ''' GlobalState.IsCancelled is True while a scan runs; GlobalState.IsRunning set to True asks it
 ''' to stop.
 ''' </summary>
@@ -23,12 +23,8 @@ Friend Module BlockWriter
         End SyncLock
     End Sub
 
-    Friend Sub cjg(ByVal start As Long, ByVal count As Long)
-        AddBlankRange(start, count)
-    End Sub
-
     ''' <summary>Queues one sector.</summary>
-    Friend Sub cjh(ByVal position As Long)
+    Friend Sub QueueSector(ByVal position As Long)
         AddBlankRange(position, 1)
     End Sub
 
@@ -162,7 +158,7 @@ Friend Module FsRegistry
     End Sub
 
     ''' <summary>Counts one entry found of this kind.</summary>
-    Friend Sub edu(ByVal type As FileSystemDefs.FsType)
+    Friend Sub AddFound(ByVal type As FileSystemDefs.FsType)
         SyncLock _counts
             Dim count As Long = 0
             _counts.TryGetValue(type, count)
@@ -188,7 +184,7 @@ Friend Module FsRegistry
     Friend Function FoundSize() As String
         Dim total As Long = 0
         SyncLock GlobalState.ListLock
-            For Each root As ak.ExplorerItem In GlobalState.TypeHandlers.Values
+            For Each root As FoundFolders.ExplorerItem In GlobalState.TypeHandlers.Values
                 total += root.GetTotalSize()
             Next
         End SyncLock
@@ -242,10 +238,6 @@ Friend Module ActionScope
         Return IsCancelled()
     End Function
 
-    Friend Function bjo() As Boolean
-        Return IsCancelled()
-    End Function
-
     Friend Sub Finish()
         CloseWindow()
         Cursor.Current = Cursors.Default
@@ -294,7 +286,7 @@ Friend Module PreviewWriter
         End Function
 
         ''' <summary>Reads count bytes at position into buffer; False when any byte cannot be read.</summary>
-        Friend Function ewy(ByVal position As Long, ByVal count As Integer, ByVal buffer As Byte(), ByVal bufferOffset As Integer) As Boolean
+        Friend Function TryRead(ByVal position As Long, ByVal count As Integer, ByVal buffer As Byte(), ByVal bufferOffset As Integer) As Boolean
             Dim sector As AppInfo.SectorBuffer = AppInfo.NewSectorBuffer()
             Dim lastSector As Long = -1
             While count > 0

@@ -7,7 +7,7 @@ Partial Friend Module SettingsStore
     Private _secondPath As String = String.Empty
     Friend Sub SetValue(ByVal key As String, ByVal scope As SettingsScope, ByVal value As Object)
         If Not _loaded Then
-            DebugLog.WriteLine(StringTable.djw(-1732814839))
+            DebugLog.WriteLine(StringTable.GetString(-1732814839))
             Return
         End If
         key = key.ToLower
@@ -17,7 +17,7 @@ Partial Friend Module SettingsStore
     End Sub
     Friend Function GetValue(ByVal key As String, ByVal scope As SettingsScope) As Object
         If Not _loaded Then
-            DebugLog.WriteLine(StringTable.djw(-1732814752))
+            DebugLog.WriteLine(StringTable.GetString(-1732814752))
             Return Nothing
         End If
         key = key.ToLower

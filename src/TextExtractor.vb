@@ -6,7 +6,7 @@ Partial Friend Module TextExtractor
     End Function
 
     Friend Function ExtractText(ByVal fs As IO.MemoryStream) As String
-        Dim wd, i As Integer
+        Dim charCode, i As Integer
         Dim n As Integer
         Dim s As System.Text.StringBuilder = New System.Text.StringBuilder
 
@@ -23,15 +23,15 @@ Partial Friend Module TextExtractor
             ' Fills the header from offset 0 of the named stream. Marshal.SizeOf covers through
             ' the last field, 422 + 4 = 426 bytes. The same stream is read again below for the
             ' text bytes.
-            AppState.ReadStruct(oleStorage.ejw(StringTable.djw(-1732796158)), 0UI, _
+            AppState.ReadStruct(oleStorage.ReadStream(StringTable.GetString(-1732796158)), 0UI, _
                 CType(System.Runtime.InteropServices.Marshal.SizeOf(wordTextHere), UInt32), wordTextHere)
             If Not wordTextHere.Validate(errMsg) Then _
-                Return Identity(StringTable.djw(-1732796050) & errMsg)
+                Return Identity(StringTable.GetString(-1732796050) & errMsg)
 
             'bit 9 of the flags selects the table stream
-            Dim sLoc1TbleStrm As String = StringTable.djw(-1732817002) & (CUShort(wordTextHere.Flags) \ 512 Mod 2).ToString(StringTable.djw(-1732796093)) & StringTable.djw(-1732795976)
+            Dim sLoc1TbleStrm As String = StringTable.GetString(-1732817002) & (CUShort(wordTextHere.Flags) \ 512 Mod 2).ToString(StringTable.GetString(-1732796093)) & StringTable.GetString(-1732795976)
 
-            Dim wTbleStrmBytes() As Byte = oleStorage.ejw(sLoc1TbleStrm)
+            Dim wTbleStrmBytes() As Byte = oleStorage.ReadStream(sLoc1TbleStrm)
             ' A missing table stream or an offset past its end yields an empty result.
             If wTbleStrmBytes Is Nothing OrElse wordTextHere._directoryOffset >= CUInt(wTbleStrmBytes.Length) Then _
                 Return s.ToString
@@ -45,23 +45,23 @@ Partial Friend Module TextExtractor
             ' At least one type byte plus the 4-byte length must remain.
             If idxLocOfPlcfTxt > wTbleStrmBytes.Length - 5 Then _
                 Return s.ToString
-            Dim lfc As UInt32 = BitConverter.ToUInt32(wTbleStrmBytes, idxLocOfPlcfTxt + 1)
+            Dim pieceTableValue As UInt32 = BitConverter.ToUInt32(wTbleStrmBytes, idxLocOfPlcfTxt + 1)
             'the piece table has to lie entirely inside the table stream
-            If lfc < 4UI OrElse CLng(lfc) > CLng(wTbleStrmBytes.Length) - (idxLocOfPlcfTxt + 5) Then _
+            If pieceTableValue < 4UI OrElse CLng(pieceTableValue) > CLng(wTbleStrmBytes.Length) - (idxLocOfPlcfTxt + 5) Then _
                 Return s.ToString
 
             ' n pieces take 4(n + 1) bytes of CPs plus 8n bytes of descriptors, 12n + 4 in all, so
-            ' lfc 40 gives 3 pieces. The lower bound checked above keeps this subtraction from
+            ' pieceTableValue 40 gives 3 pieces. The lower bound checked above keeps this subtraction from
             ' wrapping.
-            Dim lcb As UInt32 = (lfc - 4UI) \ 12UI
+            Dim pieceCount As UInt32 = (pieceTableValue - 4UI) \ 12UI
             'After the CPs (4 bytes each) come the piece descriptors (8 bytes each)
 
             'Decode each piece descriptor
             Dim utf16Enc As New System.Text.UnicodeEncoding
             Dim ANSIenc As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
             Dim text As Text.StringBuilder = New Text.StringBuilder
-            Dim wDocStrmBytes() As Byte = oleStorage.ejw(StringTable.djw(-1732796158))
-            For i = 0 To CInt(lcb) - 1
+            Dim wDocStrmBytes() As Byte = oleStorage.ReadStream(StringTable.GetString(-1732796158))
+            For i = 0 To CInt(pieceCount) - 1
                 Dim iFoffStart As Integer = BitConverter.ToInt32 _
                             (wTbleStrmBytes, idxLocOfPlcfTxt + 4 + 1 + i * 4)
                 Dim iFoffFinish As Integer = BitConverter.ToInt32 _
@@ -69,17 +69,17 @@ Partial Friend Module TextExtractor
 
                 'the piece descriptors are the 8 bytes after the last set of CPs
                 Dim fcrLoc As Integer = idxLocOfPlcfTxt + 4 + 1 _
-                    + (lcb + 1) * 4 + i * 8
+                    + (pieceCount + 1) * 4 + i * 8
                 ' The file offset starts 2 bytes into each 8-byte descriptor.
-                lfc = BitConverter.ToUInt32(wTbleStrmBytes, fcrLoc + 2)
+                pieceTableValue = BitConverter.ToUInt32(wTbleStrmBytes, fcrLoc + 2)
                 ' Bit 30 marks 8-bit text, decoded as code page 1252, at half the offset. Without
                 ' it the bytes are read as UTF-16, two for each CP.
-                Dim bIsCompressed As Boolean = (lfc And &H40000000UI) = &H40000000UI
+                Dim bIsCompressed As Boolean = (pieceTableValue And &H40000000UI) = &H40000000UI
                 ' Descriptors with bit 31 set are skipped, so the masked offset below always fits
                 ' a non-negative Integer.
-                If (lfc And &H80000000UI) <> 0UI Then _
+                If (pieceTableValue And &H80000000UI) <> 0UI Then _
                     Continue For
-                Dim iOffsetFc As Integer = CInt(lfc And &HBFFFFFFFUI)
+                Dim iOffsetFc As Integer = CInt(pieceTableValue And &HBFFFFFFFUI)
                 If bIsCompressed Then iOffsetFc \= 2
 
                 ' The CP difference is the byte count of 8-bit text. Only sizes from 1 byte to
@@ -107,34 +107,34 @@ Partial Friend Module TextExtractor
                 ' Codes 7, 10, 11 and 13 all become the same table string. Codes 0, 12, 14, 31 and
                 ' any other code below space are dropped. 30 becomes a hyphen and 160 becomes a
                 ' plain space.
-                wd = AscW(text(n))
-                If wd = 7 Then
-                    s.Append(StringTable.djw(-1732817141))
-                ElseIf wd = 11 Then
-                    s.Append(StringTable.djw(-1732817141))
-                ElseIf wd = 10 Then
-                    s.Append(StringTable.djw(-1732817141))
-                ElseIf wd = 13 Then
-                    s.Append(StringTable.djw(-1732817141))
-                ElseIf wd = 12 Then
+                charCode = AscW(text(n))
+                If charCode = 7 Then
+                    s.Append(StringTable.GetString(-1732817141))
+                ElseIf charCode = 11 Then
+                    s.Append(StringTable.GetString(-1732817141))
+                ElseIf charCode = 10 Then
+                    s.Append(StringTable.GetString(-1732817141))
+                ElseIf charCode = 13 Then
+                    s.Append(StringTable.GetString(-1732817141))
+                ElseIf charCode = 12 Then
 
-                ElseIf wd = 14 Then
+                ElseIf charCode = 14 Then
 
-                ElseIf wd = 31 Then
+                ElseIf charCode = 31 Then
 
                 Else
 
-                    If wd = 45 _
-                       Or (wd = 30) Then
+                    If charCode = 45 _
+                       Or (charCode = 30) Then
 
                         s.Append("-")
 
-                    ElseIf wd = 160 _
-                        Or wd = 32 Then
+                    ElseIf charCode = 160 _
+                        Or charCode = 32 Then
 
                         s.Append(" ")
 
-                    ElseIf wd = 0 Then
+                    ElseIf charCode = 0 Then
 
                     ElseIf text(n) > " "c Then
 
@@ -191,16 +191,16 @@ Partial Friend Module TextExtractor
 
                 ' &HA5EC is the identifier Word 97-2003 documents carry at offset 0.
                 If _identifier <> &HA5EC Then _
-                    Throw New Exception(StringTable.djw(-1732796339))
+                    Throw New Exception(StringTable.GetString(-1732796339))
 
                 If (Flags And FileFlags.Encrypted) <> 0 Then _
-                    Throw New Exception(StringTable.djw(-1732796162))
+                    Throw New Exception(StringTable.GetString(-1732796162))
 
                 If _extraWord <> 0 Then _
-                    Throw New Exception(StringTable.djw(-1732796196))
+                    Throw New Exception(StringTable.GetString(-1732796196))
 
                 If (Flags And FileFlags.Complex) <> 0 Then _
-                    Throw New Exception(StringTable.djw(-1732796121))
+                    Throw New Exception(StringTable.GetString(-1732796121))
 
                 Return True
 

@@ -29,7 +29,7 @@ Module TiffParser
     '-- Verify given offset exactly matches the specified value.
     Private Function MatchesAt(ByVal offset As Long, ByVal expected() As Byte) As Boolean
         Dim buffer As Byte() = New Byte(expected.Length - 1) {}
-        If Not source.ewy(offset, buffer.Length, buffer, 0) Then
+        If Not source.TryRead(offset, buffer.Length, buffer, 0) Then
             Return False
         End If
         For index As Integer = 0 To (expected.Length - 1)
@@ -58,7 +58,7 @@ Module TiffParser
         If (count > 4) Then
             If (offset < 8) OrElse (count > 1400000) Then Return
             buff = New Byte(CInt(count - 1)) {}
-            If Not source.ewy(offset, count, buff, 0) Then Return
+            If Not source.TryRead(offset, count, buff, 0) Then Return
         End If
         For index As Integer = 0 To CInt(count \ unitSize - 1)
             If unitSize = 2 Then values.Add(GetUInt16(buff, (index * 2))) Else values.Add(GetUInt32(buff, (index * 4)))
@@ -69,7 +69,7 @@ Module TiffParser
         Dim valueCount As Long
         ' An IFD entry is 12 bytes: tag (2), type (2), count (4), value or offset (4).
         Dim entry() As Byte = New Byte(11) {}
-        If Not source.ewy(entryOffset, entry.Length, entry, 0) Then
+        If Not source.TryRead(entryOffset, entry.Length, entry, 0) Then
             Return AppState.ParseResult.Invalid
         End If
         Dim tag As Long = GetUInt16(entry, 0)
@@ -129,25 +129,25 @@ Module TiffParser
                 ' Maker note directories skip the strip offset and length checks.
                 Dim validateStrips As Boolean = Not (tag = 37500)
                 If Not skipMakerNote Then
-                    Dim ss As AppState.ParseResult
+                    Dim result As AppState.ParseResult
                     If (valueCount = 1) Then
-                        ss = ParseDirectory(valueOffset, (depth + 1), validateStrips, singleDirectory)
+                        result = ParseDirectory(valueOffset, (depth + 1), validateStrips, singleDirectory)
 
-                        If (ss <> AppState.ParseResult.NoError) Then Return ss
+                        If (result <> AppState.ParseResult.NoError) Then Return result
 
                     Else
                         ' The dataSz bytes are read as valueCount 32-bit directory offsets.
                         Dim offsetData As Byte() = New Byte(CInt(dataSz - 1)) {}
-                        If Not source.ewy(valueOffset, offsetData.Length, offsetData, 0) Then
+                        If Not source.TryRead(valueOffset, offsetData.Length, offsetData, 0) Then
                             Return AppState.ParseResult.Invalid
                         End If
                         For index As Integer = 0 To CInt(valueCount - 1)
                             Dim subOffset As UInt32 = GetUInt32(offsetData, (index * 4))
 
-                            Dim ss2 As AppState.ParseResult = ParseDirectory(subOffset, (depth + 1), validateStrips, singleDirectory)
+                            Dim subResult As AppState.ParseResult = ParseDirectory(subOffset, (depth + 1), validateStrips, singleDirectory)
 
-                            If (ss2 <> AppState.ParseResult.NoError) Then
-                                Return ss2
+                            If (subResult <> AppState.ParseResult.NoError) Then
+                                Return subResult
                             End If
                         Next
                     End If
@@ -191,7 +191,7 @@ Module TiffParser
             Dim lengths As List(Of Long) = New List(Of Long)
             Dim buffer As Byte() = New Byte(1) {}
 
-            If Not source.ewy(offset, buffer.Length, buffer, 0) Then
+            If Not source.TryRead(offset, buffer.Length, buffer, 0) Then
                 Return AppState.ParseResult.Invalid
             End If
             Dim entryCount As Integer = GetUInt16(buffer, 0)
@@ -204,20 +204,20 @@ Module TiffParser
             End If
             dataEndOffset = Math.Max(dataEndOffset, (offset + 2 + 12L * entryCount + 4))
             For index As Integer = 0 To (entryCount - 1)
-                Dim ss As AppState.ParseResult
+                Dim result As AppState.ParseResult
 
                 Try
 
-                    ss = ParseEntry(offset + 2 + 12L * index, depth, offsets, lengths)
+                    result = ParseEntry(offset + 2 + 12L * index, depth, offsets, lengths)
 
                 Catch ex As OverflowException
                     Return AppState.ParseResult.Invalid
                 End Try
 
-                If (ss <> AppState.ParseResult.NoError) Then Return ss
+                If (result <> AppState.ParseResult.NoError) Then Return result
             Next
             Dim buffer2 As Byte() = New Byte(3) {}
-            If Not source.ewy(offset + 2 + 12L * entryCount, buffer2.Length, buffer2, 0) Then
+            If Not source.TryRead(offset + 2 + 12L * entryCount, buffer2.Length, buffer2, 0) Then
                 Return AppState.ParseResult.Invalid
             End If
             If bigEndian Then
@@ -273,7 +273,7 @@ Module TiffParser
             Return AppState.ParseResult.Invalid
         End If
         Dim buffer As Byte() = New Byte(7) {}
-        If Not source.ewy(0, buffer.Length, buffer, 0) Then
+        If Not source.TryRead(0, buffer.Length, buffer, 0) Then
             Return AppState.ParseResult.Invalid
         End If
         ' The byte order mark is two equal bytes: &H49 for little-endian, &H4D for big-endian.
@@ -308,9 +308,9 @@ Module TiffParser
             Return AppState.ParseResult.Invalid
         End If
 
-        Dim ss As AppState.ParseResult = ParseDirectory(firstOffset, 0, True, False)
+        Dim result As AppState.ParseResult = ParseDirectory(firstOffset, 0, True, False)
 
-        If (ss <> AppState.ParseResult.NoError) Then Return ss
+        If (result <> AppState.ParseResult.NoError) Then Return result
 
         dataEnd = dataEndOffset
         ' With a known size, the computed end must equal the file size, possibly after padding to

@@ -16,7 +16,7 @@ Friend MustInherit Class UfsVolume
 
 #Region "Constructors"
     Public Sub New()
-        alp(FileSystemDefs.FsType.UfsBE)
+        SetFileSystemType(FileSystemDefs.FsType.UfsBE)
     End Sub
 #End Region
 
@@ -30,21 +30,21 @@ Friend MustInherit Class UfsVolume
 
     ''' <summary>After the last sector: the files found under this driver's root go to the debug log.</summary>
     Friend Overrides Sub ReportGeometry()
-        If Not GlobalState.TypeHandlers.ContainsKey(alo()) Then Return
+        If Not GlobalState.TypeHandlers.ContainsKey(GetFileSystemType()) Then Return
         Dim count As Integer = 0
-        SyncItem(count, GlobalState.TypeHandlers(alo()))
-        DebugLog.WriteLine(alo().ToString() & " " & count.ToString())
+        SyncItem(count, GlobalState.TypeHandlers(GetFileSystemType()))
+        DebugLog.WriteLine(GetFileSystemType().ToString() & " " & count.ToString())
     End Sub
 
 #Region "Syncronization"
     ''' <summary>
     ''' Adds the files in item and in the folders below it to value; True when item holds any.
     ''' </summary>
-    Private Function SyncItem(ByRef value As Integer, ByVal item As ak.ExplorerItem) As Boolean
+    Private Function SyncItem(ByRef value As Integer, ByVal item As FoundFolders.ExplorerItem) As Boolean
         Dim before As Integer = value
         For Each entry As CacheKey In item.GetMatches()
-            If TypeOf entry Is ak.ExplorerItem Then
-                SyncItem(value, DirectCast(entry, ak.ExplorerItem))
+            If TypeOf entry Is FoundFolders.ExplorerItem Then
+                SyncItem(value, DirectCast(entry, FoundFolders.ExplorerItem))
             Else
                 value += 1
             End If
@@ -126,23 +126,23 @@ Friend MustInherit Class UfsVolume
         AppState.ReadStruct(bootData, 0UI, CUInt(Marshal.SizeOf(_geometry)), _geometry)
 
         If _geometry.IsGeometryValid Then
-            DebugLog.WriteLine(StringTable.djw(-1732795377))
-            DebugLog.WriteLine(StringTable.djw(-1732795298) & _geometry.StartSector)
-            DebugLog.WriteLine(StringTable.djw(-1732795323) & _geometry.GetCylinders())
-            DebugLog.WriteLine(StringTable.djw(-1732795221) & _geometry.GetTracksPerCylinder().ToString(StringTable.djw(-1732795245)))
-            DebugLog.WriteLine(StringTable.djw(-1732795256) & _geometry.GetBytesPerBlock())
-            DebugLog.WriteLine(StringTable.djw(-1732795156) & _geometry.GetHeadCount())
-            DebugLog.WriteLine(StringTable.djw(-1732795178) & _geometry.GetSectorsPerTrack())
-            DebugLog.WriteLine(StringTable.djw(-1732795197) & _geometry.GroupCount)
-            DebugLog.WriteLine(StringTable.djw(-1732795095) & _geometry.GetMaxSize())
-            DebugLog.WriteLine(StringTable.djw(-1732795116) & _geometry.TotalBlocks)
-            DebugLog.WriteLine(StringTable.djw(-1732795133) & _geometry.GetChunkCount())
-            DebugLog.WriteLine(StringTable.djw(-1732795032) & _geometry.GetAlignment())
-            DebugLog.WriteLine(StringTable.djw(-1732795058) & _geometry.MaxSectors)
-            DebugLog.WriteLine(StringTable.djw(-1732794954) & _geometry.MinBlocks)
+            DebugLog.WriteLine(StringTable.GetString(-1732795377))
+            DebugLog.WriteLine(StringTable.GetString(-1732795298) & _geometry.StartSector)
+            DebugLog.WriteLine(StringTable.GetString(-1732795323) & _geometry.GetCylinders())
+            DebugLog.WriteLine(StringTable.GetString(-1732795221) & _geometry.GetTracksPerCylinder().ToString(StringTable.GetString(-1732795245)))
+            DebugLog.WriteLine(StringTable.GetString(-1732795256) & _geometry.GetBytesPerBlock())
+            DebugLog.WriteLine(StringTable.GetString(-1732795156) & _geometry.GetHeadCount())
+            DebugLog.WriteLine(StringTable.GetString(-1732795178) & _geometry.GetSectorsPerTrack())
+            DebugLog.WriteLine(StringTable.GetString(-1732795197) & _geometry.GroupCount)
+            DebugLog.WriteLine(StringTable.GetString(-1732795095) & _geometry.GetMaxSize())
+            DebugLog.WriteLine(StringTable.GetString(-1732795116) & _geometry.TotalBlocks)
+            DebugLog.WriteLine(StringTable.GetString(-1732795133) & _geometry.GetChunkCount())
+            DebugLog.WriteLine(StringTable.GetString(-1732795032) & _geometry.GetAlignment())
+            DebugLog.WriteLine(StringTable.GetString(-1732795058) & _geometry.MaxSectors)
+            DebugLog.WriteLine(StringTable.GetString(-1732794954) & _geometry.MinBlocks)
             ' The listed size is GetMaxSize × TotalBlocks × 512 bytes, computed in Long. For
             ' example, 1000 × 16 × 512 = 8192000.
-            ListViewHelper.ShowStatus(StringTable.djw(-1732794980), offset, AppState.FormatSize(_geometry.GetMaxSize() * _geometry.TotalBlocks * 512L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ListViewHelper.ShowStatus(StringTable.GetString(-1732794980), offset, AppState.FormatSize(_geometry.GetMaxSize() * _geometry.TotalBlocks * 512L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 #Region "Label coordinates"
             ' Both positions count from StartSector in ChunkBlocks units, then add offset. For
@@ -183,7 +183,7 @@ Friend MustInherit Class UfsVolume
                 ' the partition start.
                 Dim groupCycle As Long = _primaryHeader.GetTotalSectors() And Not _geometry.GetTracksPerCylinder()
                 partitionStart = offset - _geometry.ChunkBlocks * (_geometry.GetStride() * _primaryHeader.GetTotalSectors() + _geometry.GetBytesPerBlock() * groupCycle + _geometry.StartSector)
-                DebugLog.WriteFormatted(StringTable.djw(-1732794884), _primaryHeader.GetTotalSectors(), offset, partitionStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.WriteFormatted(StringTable.GetString(-1732794884), _primaryHeader.GetTotalSectors(), offset, partitionStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 For group As Long = 0 To _geometry.GroupCount - 1
                     Dim groupBase As Long = _geometry.GetStride() * group
                     ' The tracks-per-cylinder value acts as a bit mask. With mask 15, group 37
@@ -197,7 +197,7 @@ Friend MustInherit Class UfsVolume
                     If groupPosition > GlobalState.ActiveHost.Capacity() Then
                         Exit For
                     End If
-                    BlockWriter.cjh(groupPosition)
+                    BlockWriter.QueueSector(groupPosition)
                 Next
                 ' Commits only after every group position of this volume has been queued.
                 CommitBlocks()
@@ -205,12 +205,12 @@ Friend MustInherit Class UfsVolume
                 ' This format has no per-cycle shift, so a group's sector is just stride × group +
                 ' StartSector.
                 partitionStart = offset - _geometry.ChunkBlocks * (_geometry.GetStride() * _primaryHeader.GetTotalSectors() + _geometry.StartSector)
-                DebugLog.WriteFormatted(StringTable.djw(-1732794884), _primaryHeader.GetTotalSectors(), offset, partitionStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.WriteFormatted(StringTable.GetString(-1732794884), _primaryHeader.GetTotalSectors(), offset, partitionStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 For group As Long = 0 To _geometry.GroupCount - 1
                     Dim groupBase As Long = _geometry.GetStride() * group
                     Dim groupSector As Long = groupBase + _geometry.StartSector
                     Dim groupPosition As Long = groupSector * _geometry.ChunkBlocks + partitionStart
-                    BlockWriter.cjh(groupPosition)
+                    BlockWriter.QueueSector(groupPosition)
                 Next
                 CommitBlocks()
             End If
@@ -240,7 +240,7 @@ Friend MustInherit Class UfsVolume
                 Return
             End If
             Dim buff As Byte() = GlobalState.ActiveHost.ReadBytes(dataOffset, 0, CInt(VBRSize), Nothing)
-            awy(dataOffset, buff, _labelTable, _geometry, CInt(_primaryHeader.GetTotalSectors()), partitionStart)
+            ReadInodeTable(dataOffset, buff, _labelTable, _geometry, CInt(_primaryHeader.GetTotalSectors()), partitionStart)
         End If
     End Sub
 

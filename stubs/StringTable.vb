@@ -15,8 +15,4 @@ Friend NotInheritable Class StringTable
 		Return GetString(id)
 	End Function
 
-	Friend Shared Function djw(ByVal id As Integer) As String
-		Return GetString(id)
-	End Function
-
 End Class

@@ -63,8 +63,8 @@ Public Class BrowseTests
 		For s = 0 To 127
 			Put(file, 512 + s * 4, If(s = 0, -3, If(s = 1 OrElse s = 9 OrElse s = 17, -2, If(s < 17, s + 1, -1))), 4)
 		Next
-		Dim tableName = StringTable.djw(-1732817002) & 0.ToString(StringTable.djw(-1732796093)) & StringTable.djw(-1732795976)
-		Dim entries = {Tuple.Create("Root Entry", 5, -1, 1, -2, 0), Tuple.Create(StringTable.djw(-1732796158), 2, 2, -1, 2, 4096), Tuple.Create(tableName, 2, -1, -1, 10, 4096)}
+		Dim tableName = StringTable.GetString(-1732817002) & 0.ToString(StringTable.GetString(-1732796093)) & StringTable.GetString(-1732795976)
+		Dim entries = {Tuple.Create("Root Entry", 5, -1, 1, -2, 0), Tuple.Create(StringTable.GetString(-1732796158), 2, 2, -1, 2, 4096), Tuple.Create(tableName, 2, -1, -1, 10, 4096)}
 		For i = 0 To 2
 			Dim d = 1024 + i * 128, e = entries(i)
 			System.Text.Encoding.Unicode.GetBytes(e.Item1).CopyTo(file, d)

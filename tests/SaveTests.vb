@@ -10,7 +10,7 @@ Public Class SaveTests
 	Private ReadOnly first As Byte() = Bytes(3000, 3), second As Byte() = Bytes(700, 4), inner As Byte() = Bytes(5000, 5)
 	Private ReadOnly deep As Byte() = Bytes(100, 6), gone As Byte() = Bytes(1500, 7)
 	Private ReadOnly form As New MainForm2()
-	Private ReadOnly root As ak.ExplorerItem
+	Private ReadOnly root As FoundFolders.ExplorerItem
 	' The destination sits one level down, so that a found folder name leading up stays in the test's folder.
 	Private ReadOnly target As String = Path.Combine(NewFolder(), "saved")
 
@@ -41,7 +41,7 @@ Public Class SaveTests
 
 	<Fact>
 	Public Sub SavingTwoFilesAndAFolderWritesTheirBytesInTheirStructure()
-		Dim folder As ak.ExplorerItem = SubFolder(root)
+		Dim folder As FoundFolders.ExplorerItem = SubFolder(root)
 		Assert.Equal(New Long() {4, 3000 + 700 + 5000 + 100}, Save(Find(root, "first file.bin"), Find(root, "second file.txt"), folder))
 
 		Assert.Equal(first, File.ReadAllBytes(Path.Combine(target, "first file.bin")))
@@ -55,7 +55,7 @@ Public Class SaveTests
 	<Fact>
 	Public Sub ADeletedFileIsSaved()
 		Dim deleted As CacheKey = Find(root, "gone file.bin")
-		Assert.True(deleted.__n0233ea7fa203b516e3f7274e)
+		Assert.True(deleted.IsDeleted)
 		Assert.Equal(New Long() {1, 1500}, Save(deleted))
 		Assert.Equal(gone, File.ReadAllBytes(Path.Combine(target, "gone file.bin")))
 	End Sub

@@ -40,18 +40,18 @@ Public Class ScanTests
 			FileOf("DOCS/HELLO.TXT", hello), FileOf("GONE.TXT", gone, True))))
 
 		' The folder, the long-named file and the deleted file; the folder holds HELLO.TXT.
-		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
+		Dim root As FoundFolders.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
 		Assert.Equal(3, root.GetMatches().Count())
 		Dim inFolder As CacheKey = SubFolder(root).GetMatches().Single()
-		Assert.Equal(6L, inFolder.__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(6L, inFolder.Size)
 		Assert.Equal(hello, ReadBack(inFolder))
 
 		Dim longName As CacheKey = Find(root, "A long file name.bin")
-		Assert.Equal(3000L, longName.__n2794b6b2e70cb33251b61e30)
-		Assert.False(longName.__n0233ea7fa203b516e3f7274e)
+		Assert.Equal(3000L, longName.Size)
+		Assert.False(longName.IsDeleted)
 		Assert.Equal(big, ReadBack(longName))
 
-		Dim deleted As CacheKey = root.GetMatches().Single(Function(c) c.__n0233ea7fa203b516e3f7274e)
+		Dim deleted As CacheKey = root.GetMatches().Single(Function(c) c.IsDeleted)
 		Assert.Equal(gone, ReadBack(deleted))
 		Assert.Equal(3L, FsRegistry.CountOf(FileSystemDefs.FsType.FAT))
 	End Sub
@@ -75,20 +75,20 @@ Public Class ScanTests
 		End Using
 		Scan(New AppInfo.SizedFileEntry(img))
 
-		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
+		Dim root As FoundFolders.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.FAT)
 		Assert.Equal(70, SubFolder(root).GetMatches().Count())
-		Assert.Equal(chain, ReadBack(root.GetMatches().Single(Function(c) c.__n2794b6b2e70cb33251b61e30 = chain.Length)))
+		Assert.Equal(chain, ReadBack(root.GetMatches().Single(Function(c) c.Size = chain.Length)))
 	End Sub
 
 	<Fact>
 	Public Sub HfsVolumeIsFoundWithItsFolderAndFiles()
 		Scan(New AppInfo.SizedFileEntry(MakeHfs(Folder("Docs"), FileOf("Docs/Hello.txt", hello), FileOf("A long file name.bin", big))))
 
-		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.Hfs)
+		Dim root As FoundFolders.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.Hfs)
 		Assert.Equal(New String() {"A long file name.bin", "Docs"}, Names(root))
 		Assert.Equal(New String() {"Hello.txt"}, Names(Find(root, "Docs")))
 		Assert.Equal(hello, ReadBack(Find(root, "Docs", "Hello.txt")))
-		Assert.Equal(3000L, Find(root, "A long file name.bin").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(3000L, Find(root, "A long file name.bin").Size)
 		Assert.Equal(big, ReadBack(Find(root, "A long file name.bin")))
 		Assert.Equal(2L, FsRegistry.CountOf(FileSystemDefs.FsType.Hfs))
 	End Sub
@@ -99,11 +99,11 @@ Public Class ScanTests
 		Dim large As Byte() = TestImages.Bytes(70000, 2)
 		Scan(New AppInfo.SizedFileEntry(MakeUfs(Folder("Docs"), FileOf("Docs/Hello.txt", hello), FileOf("A long file name.bin", big), FileOf("large.bin", large))))
 
-		Dim root As ak.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.UfsBE)
+		Dim root As FoundFolders.ExplorerItem = GlobalState.TypeHandlers(FileSystemDefs.FsType.UfsBE)
 		Assert.Equal(New String() {"A long file name.bin", "Docs", "large.bin"}, Names(root))
 		Assert.Equal(New String() {"Hello.txt"}, Names(Find(root, "Docs")))
-		Assert.Equal(6L, Find(root, "Docs", "Hello.txt").__n2794b6b2e70cb33251b61e30)
-		Assert.Equal(3000L, Find(root, "A long file name.bin").__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(6L, Find(root, "Docs", "Hello.txt").Size)
+		Assert.Equal(3000L, Find(root, "A long file name.bin").Size)
 		Assert.Equal(large, ReadBack(Find(root, "large.bin")))
 		Assert.Equal(3L, FsRegistry.CountOf(FileSystemDefs.FsType.UfsBE))
 	End Sub
@@ -132,7 +132,7 @@ Public Class ScanTests
 		Scan(New AppInfo.SizedFileEntry(img))
 
 		Dim found As CacheKey = SubFolder(GlobalState.TypeHandlers(FileSystemDefs.FsType.RAW)).GetMatches().Single()
-		Assert.Equal(100L + 100 * strips, found.__n2794b6b2e70cb33251b61e30)
+		Assert.Equal(100L + 100 * strips, found.Size)
 	End Sub
 
 	<Theory>

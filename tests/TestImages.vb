@@ -189,10 +189,10 @@ Friend Module TestImages
 	End Sub
 
 	''' <summary>The entry reached from folder by the names in path, or Nothing.</summary>
-	Friend Function Find(ByVal folder As ak.ExplorerItem, ByVal ParamArray path As String()) As CacheKey
+	Friend Function Find(ByVal folder As FoundFolders.ExplorerItem, ByVal ParamArray path As String()) As CacheKey
 		Dim item As CacheKey = folder
 		For Each name In path
-			Dim f = TryCast(item, ak.ExplorerItem)
+			Dim f = TryCast(item, FoundFolders.ExplorerItem)
 			If f Is Nothing Then Return Nothing
 			item = f.GetMatches().FirstOrDefault(Function(c) c.GetDisplayName() = name)
 		Next
@@ -200,13 +200,13 @@ Friend Module TestImages
 	End Function
 
 	''' <summary>The one folder directly in folder.</summary>
-	Friend Function SubFolder(ByVal folder As ak.ExplorerItem) As ak.ExplorerItem
-		Return folder.GetMatches().OfType(Of ak.ExplorerItem)().Single()
+	Friend Function SubFolder(ByVal folder As FoundFolders.ExplorerItem) As FoundFolders.ExplorerItem
+		Return folder.GetMatches().OfType(Of FoundFolders.ExplorerItem)().Single()
 	End Function
 
 	''' <summary>The sorted names of the entries directly in folder.</summary>
 	Friend Function Names(ByVal folder As CacheKey) As String()
-		Return DirectCast(folder, ak.ExplorerItem).GetMatches().Select(Function(c) c.GetDisplayName()).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray()
+		Return DirectCast(folder, FoundFolders.ExplorerItem).GetMatches().Select(Function(c) c.GetDisplayName()).OrderBy(Function(n) n, StringComparer.Ordinal).ToArray()
 	End Function
 
 	''' <summary>A found file's bytes, read through the driver in its slot as saving does.</summary>

@@ -66,25 +66,9 @@ Partial Friend Module AppInfo
     ''' <summary>All-zero sector standing for a member that could not be read.</summary>
     Friend ReadOnly MissingBuffer As New SectorBuffer()
 
-    Friend ReadOnly Property NoSector As SectorBuffer
-        Get
-            Return EmptyBuffer
-        End Get
-    End Property
-
-    Friend ReadOnly Property BlankSector As SectorBuffer
-        Get
-            Return EmptyBuffer
-        End Get
-    End Property
-
     ''' <summary>A new zeroed sector.</summary>
     Friend Function NewSectorBuffer() As SectorBuffer
         Return New SectorBuffer()
-    End Function
-
-    Friend Function NewSector() As SectorBuffer
-        Return NewSectorBuffer()
     End Function
 
     ''' <summary>Marks a byte range that could not be read: it reads as zeros.</summary>
@@ -92,14 +76,7 @@ Partial Friend Module AppInfo
         Array.Clear(buffer, offset, Math.Max(0, Math.Min(count, buffer.Length - offset)))
     End Sub
 
-    Friend Sub ZeroFill(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer)
-        FillUnreadable(buffer, offset, count)
-    End Sub
-
-    ''' <summary>
-    ''' A readable device of 512-byte sectors. Where a caller knows a member under several names,
-    ''' the first declared name holds it and the others call it.
-    ''' </summary>
+    ''' <summary>A readable device of 512-byte sectors.</summary>
     Friend MustInherit Class Disk
         Private _caption As String = String.Empty
         Private _path As String = String.Empty
@@ -111,10 +88,6 @@ Partial Friend Module AppInfo
         Friend Overridable Function TryReadBlock(ByVal sector As Long, ByRef block As SectorBuffer) As Boolean
             block = EmptyBuffer
             Return False
-        End Function
-
-        Friend Function TryReadSector(ByVal sector As Long, ByRef block As SectorBuffer) As Boolean
-            Return TryReadBlock(sector, block)
         End Function
 
         ''' <summary>Reads count bytes from offset bytes past sector into buffer at bufferOffset.</summary>
@@ -141,33 +114,9 @@ Partial Friend Module AppInfo
             End Get
         End Property
 
-        Friend ReadOnly Property SectorCount As Long
-            Get
-                Return Capacity
-            End Get
-        End Property
-
-        Friend ReadOnly Property TotalSectors As Long
-            Get
-                Return Capacity
-            End Get
-        End Property
-
-        Friend Function LastDataSector() As Long
-            Return Capacity
-        End Function
-
-        Friend Function GetBlockCount() As Long
-            Return Capacity
-        End Function
-
         ''' <summary>Size in bytes.</summary>
         Friend Function GetSize() As Long
             Return Capacity * 512
-        End Function
-
-        Friend Function GetTotalBytes() As Long
-            Return GetSize()
         End Function
 
         Friend Overridable Function GetName() As String
@@ -183,29 +132,10 @@ Partial Friend Module AppInfo
             End Set
         End Property
 
-        Friend Property Title As String
-            Get
-                Return Caption
-            End Get
-            Set(ByVal value As String)
-                Caption = value
-            End Set
-        End Property
-
-        Friend Sub SetCaption(ByVal value As String)
-            Caption = value
-        End Sub
-
         ''' <summary>Display name: the caption unless a layout describes itself.</summary>
         Friend Overridable ReadOnly Property Label As String
             Get
                 Return Caption
-            End Get
-        End Property
-
-        Friend ReadOnly Property Description As String
-            Get
-                Return Label
             End Get
         End Property
 
@@ -216,19 +146,9 @@ Partial Friend Module AppInfo
             End Get
         End Property
 
-        Friend ReadOnly Property Level As String
-            Get
-                Return Summary
-            End Get
-        End Property
-
         ''' <summary>Status as a number (see NodeKind).</summary>
         Friend Function StatusValue() As Integer
             Return CInt(Kind)
-        End Function
-
-        Friend Function ErrorCount() As Integer
-            Return StatusValue()
         End Function
 
         Friend Overridable ReadOnly Property Kind As NodeKind
@@ -247,18 +167,6 @@ Partial Friend Module AppInfo
             End Set
         End Property
 
-        Friend Function GetNodeKind() As NodeKind3
-            Return DeviceKind
-        End Function
-
-        Friend Sub SetKind(ByVal value As NodeKind3)
-            DeviceKind = value
-        End Sub
-
-        Friend Sub SetNodeKind(ByVal value As NodeKind3)
-            DeviceKind = value
-        End Sub
-
         ''' <summary>Adds a name/value row to a details list, indented by level.</summary>
         Friend Sub AddRow(ByVal lv As ListView, ByVal name As String, ByVal value As String, ByVal level As Integer)
             Dim item As New ListViewItem(name)
@@ -273,10 +181,6 @@ Partial Friend Module AppInfo
             Return String.Empty
         End Function
 
-        Friend Function NoteAt(ByVal sector As Long) As String
-            Return GetNote(sector)
-        End Function
-
         ''' <summary>Checks that sector holds block; returns what differs, empty when it matches.</summary>
         Friend Overridable Function DescribeAt(ByVal sector As Long, ByVal block As SectorBuffer) As String
             Dim actual As SectorBuffer = Nothing
@@ -284,14 +188,6 @@ Partial Friend Module AppInfo
                 Return String.Format("{0}: {1}", Label, sector)
             End If
             Return String.Empty
-        End Function
-
-        Friend Function VerifyBlock(ByVal sector As Long, ByVal block As SectorBuffer) As String
-            Return DescribeAt(sector, block)
-        End Function
-
-        Friend Function DescribeOffset(ByVal sector As Long, ByVal block As SectorBuffer) As String
-            Return DescribeAt(sector, block)
         End Function
 
         ''' <summary>Text map of where the blocks lie on the members.</summary>
@@ -367,10 +263,6 @@ Partial Friend Module AppInfo
         Friend Overridable Sub CollectDevices(ByVal segments As List(Of CacheModule.OffsetSegment))
         End Sub
 
-        Friend Sub CollectSegments(ByVal segments As List(Of CacheModule.OffsetSegment))
-            CollectDevices(segments)
-        End Sub
-
         Friend Overridable Sub PrependLabel()
         End Sub
 
@@ -407,12 +299,6 @@ Partial Friend Module AppInfo
     Friend ReadOnly Property MissingDisk As Disk
         Get
             Return New EmptyDevice()
-        End Get
-    End Property
-
-    Friend ReadOnly Property NullDisk As Disk
-        Get
-            Return MissingDisk
         End Get
     End Property
 
@@ -515,11 +401,11 @@ Partial Friend Module AppInfo
         item.SubItems.Add(disk.Summary)
         item.ToolTipText = disk.ToSummary()
         item.Tag = disk
-        If lv.LargeImageList IsNot Nothing AndAlso CInt(disk.GetNodeKind()) < lv.LargeImageList.Images.Count Then
-            item.ImageIndex = CInt(disk.GetNodeKind())
+        If lv.LargeImageList IsNot Nothing AndAlso CInt(disk.DeviceKind) < lv.LargeImageList.Images.Count Then
+            item.ImageIndex = CInt(disk.DeviceKind)
         End If
-        If CInt(disk.GetNodeKind()) < lv.Groups.Count Then
-            item.Group = lv.Groups(CInt(disk.GetNodeKind()))
+        If CInt(disk.DeviceKind) < lv.Groups.Count Then
+            item.Group = lv.Groups(CInt(disk.DeviceKind))
         End If
         Return item
     End Function

@@ -74,10 +74,6 @@ Friend Module AppState
         Return value.ToString(If(Math.Abs(value) < 10, "0.00", If(Math.Abs(value) < 100, "0.0", "0"))) & " " & units(unit)
     End Function
 
-    Friend Function FormatBytes(ByVal bytes As Long) As String
-        Return FormatSize(bytes)
-    End Function
-
     Friend Function WaitCursor() As Cursor
         Return Cursors.WaitCursor
     End Function
@@ -136,10 +132,6 @@ Friend Module AppState
         Finally
             handle.Free()
         End Try
-    End Sub
-
-    Friend Sub CopyToStructure(Of T)(ByVal data As Byte(), ByVal offset As UInteger, ByVal size As UInteger, ByRef target As T)
-        ReadStruct(data, offset, size, target)
     End Sub
 
     Friend Function DecodeText(ByVal bytes As Byte(), ByVal start As Integer, ByVal count As Integer, ByVal encoding As System.Text.Encoding) As String

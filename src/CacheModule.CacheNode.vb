@@ -485,7 +485,7 @@ Partial Module CacheModule
         ''' </summary>
         Friend Overrides Function TryReadBlock(ByVal address As Long, ByRef block As SectorBuffer) As Boolean
             ' Set first so that a negative address returns BlankSector.
-            block = AppInfo.BlankSector
+            block = AppInfo.EmptyBuffer
 
             If address < 0 Then Return False
 
@@ -625,10 +625,10 @@ Partial Module CacheModule
             Get
                 ' Needs at least one child. Every drive counts only up to the size of the smallest
                 ' member.
-                Dim smallest As Long = Me.Children(0).SectorCount
+                Dim smallest As Long = Me.Children(0).Capacity
 
                 For Each child In Me.Children
-                    Dim childSectors = child.SectorCount
+                    Dim childSectors = child.Capacity
                     smallest = Math.Min(smallest, childSectors)
                 Next
 

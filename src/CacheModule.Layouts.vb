@@ -92,7 +92,7 @@ Partial Friend Module CacheModule
         End Function
 
         Friend Overrides Function TryReadBlock(ByVal position As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
-            block = AppInfo.NoSector
+            block = AppInfo.EmptyBuffer
             Dim child As Integer, childOffset As Long
             If Not Locate(position, child, childOffset) Then Return False
             Return Children(child).TryReadBlock(childOffset, block)
@@ -117,12 +117,12 @@ Partial Friend Module CacheModule
 
         Friend Overrides Sub SaveState()
             MyBase.SaveState()
-            LongIO.Write(_chunk)
+            LongIO.WriteLong(_chunk)
         End Sub
 
         Friend Overrides Sub LoadState()
             MyBase.LoadState()
-            _chunk = LongIO.Read()
+            _chunk = LongIO.ReadLong()
         End Sub
 
         Friend Overrides Function TypeName() As String
@@ -150,9 +150,9 @@ Partial Friend Module CacheModule
                 AddRow(lv, StringTable.Lookup(-1732823347), Label, depth)
             Else
                 AddRow(lv, StringTable.Lookup(-1732885530), Label, depth)
-                AddRow(lv, StringTable.Lookup(-1732810944), Level(), depth)
+                AddRow(lv, StringTable.Lookup(-1732810944), Summary, depth)
                 AddRow(lv, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-                AddRow(lv, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
+                AddRow(lv, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
                 AddRow(lv, StringTable.Lookup(-1732885030), AppState.FormatSize(_chunk * 512), depth)
                 AddRow(lv, StringTable.Lookup(-1732884745), String.Empty, depth)
             End If
@@ -198,7 +198,7 @@ Partial Friend Module CacheModule
         End Function
 
         Friend Overrides Function TryReadBlock(ByVal position As Long, ByRef block As AppInfo.SectorBuffer) As Boolean
-            block = AppInfo.NoSector
+            block = AppInfo.EmptyBuffer
             Dim child As Integer, childOffset As Long
             If Not Locate(position, child, childOffset) Then Return False
             Return Children(child).TryReadBlock(childOffset, block)
@@ -242,9 +242,9 @@ Partial Friend Module CacheModule
                 AddRow(lv, StringTable.Lookup(-1732823279), Label, depth)
             Else
                 AddRow(lv, StringTable.Lookup(-1732885530), Label, depth)
-                AddRow(lv, StringTable.Lookup(-1732810944), Level(), depth)
+                AddRow(lv, StringTable.Lookup(-1732810944), Summary, depth)
                 AddRow(lv, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-                AddRow(lv, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
+                AddRow(lv, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
                 AddRow(lv, StringTable.Lookup(-1732884745), String.Empty, depth)
             End If
             MyBase.FillListView(lv, depth + 1)
@@ -259,18 +259,6 @@ Partial Friend Module CacheModule
         Friend NotInheritable Class Stripe
             Friend DataSlots As New List(Of Long)
             Friend ParitySlots As New List(Of Long)
-
-            Friend ReadOnly Property Outputs As List(Of Long)
-                Get
-                    Return DataSlots
-                End Get
-            End Property
-
-            Friend ReadOnly Property Inputs As List(Of Long)
-                Get
-                    Return ParitySlots
-                End Get
-            End Property
 
             ''' <summary>Moves a data slot that read well to the front, so it is tried first.</summary>
             Friend Sub Promote(ByVal index As Integer)
@@ -437,21 +425,13 @@ Partial Friend Module CacheModule
             _reader = New IO.BinaryReader(stream, System.Text.Encoding.UTF8, True)
         End Sub
 
-        Friend Shared Sub Write(ByVal value As Long)
+        Friend Shared Sub WriteLong(ByVal value As Long)
             _writer.Write(value)
             _writer.Flush()
         End Sub
 
-        Friend Shared Sub WriteLong(ByVal value As Long)
-            Write(value)
-        End Sub
-
-        Friend Shared Function Read() As Long
-            Return _reader.ReadInt64()
-        End Function
-
         Friend Shared Function ReadLong() As Long
-            Return Read()
+            Return _reader.ReadInt64()
         End Function
 
         Friend Shared Sub WriteString(ByVal value As String)
@@ -464,27 +444,27 @@ Partial Friend Module CacheModule
         End Function
 
         Friend Shared Sub WriteBoolean(ByVal value As Boolean)
-            Write(If(value, 1L, 0L))
+            WriteLong(If(value, 1L, 0L))
         End Sub
 
         Friend Shared Function ReadBoolean() As Boolean
-            Return Read() <> 0
+            Return ReadLong() <> 0
         End Function
 
         ''' <summary>Writes a sector-label map: count, then each key and text.</summary>
         Friend Shared Sub WriteLabels(ByVal labels As MergedDictionary(Of Long, String))
             Dim entries As New List(Of KeyValuePair(Of Long, String))(labels)
-            Write(entries.Count)
+            WriteLong(entries.Count)
             For Each entry As KeyValuePair(Of Long, String) In entries
-                Write(entry.Key)
+                WriteLong(entry.Key)
                 WriteString(entry.Value)
             Next
         End Sub
 
         Friend Shared Function ReadLabels() As MergedDictionary(Of Long, String)
             Dim result As New MergedDictionary(Of Long, String)
-            For i As Long = 1 To Read()
-                Dim key As Long = Read()
+            For i As Long = 1 To ReadLong()
+                Dim key As Long = ReadLong()
                 result.Add(key, ReadString())
             Next
             Return result
@@ -498,10 +478,6 @@ Partial Friend Module CacheModule
 
         Friend Shared Sub ShowStatus(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
             DebugLog.WriteFormatted(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, Nothing, Nothing, Nothing)
-        End Sub
-
-        Friend Shared Sub AddMessage(ByVal format As String, Optional ByVal arg0 As Object = Nothing, Optional ByVal arg1 As Object = Nothing, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing)
-            ShowStatus(format, arg0, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8)
         End Sub
 
         ''' <summary>A notice for something found but not supported.</summary>

@@ -37,7 +37,7 @@ Partial Module CacheModule
         ' An explicit base label wins. Block size is in 512-byte sectors, so 128 shows as 65536
         ' bytes.
         Return String.Format(StringTable.Lookup(-1732885600), Children.Count, _
-                             AppState.FormatBytes(_blockSize * 512), _mode.ToString(), GetSkew())
+                             AppState.FormatSize(_blockSize * 512), _mode.ToString(), GetSkew())
       End Get
     End Property
 
@@ -52,10 +52,10 @@ Partial Module CacheModule
       Else
         AddRow(lstError, StringTable.Lookup(-1732885530), Label, depth)
 
-        AddRow(lstError, StringTable.Lookup(-1732810944), Level(), depth)
+        AddRow(lstError, StringTable.Lookup(-1732810944), Summary, depth)
         AddRow(lstError, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
-        AddRow(lstError, StringTable.Lookup(-1732885030), AppState.FormatBytes(GetBlockSize() * 512), depth)
+        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
+        AddRow(lstError, StringTable.Lookup(-1732885030), AppState.FormatSize(GetBlockSize() * 512), depth)
 
         AddRow(lstError, StringTable.Lookup(-1732884745), String.Empty, depth)
       End If
@@ -101,19 +101,19 @@ Partial Module CacheModule
       MyBase.SaveState()
 
       ' The order must match LoadState: four longs after the base state.
-      LongIO.Write(_blockCount)
-      LongIO.Write(_stripeWidth)
-      LongIO.Write(_redundancy)
-      LongIO.Write(_firstIndex)
+      LongIO.WriteLong(_blockCount)
+      LongIO.WriteLong(_stripeWidth)
+      LongIO.WriteLong(_redundancy)
+      LongIO.WriteLong(_firstIndex)
     End Sub
 
     Friend Overrides Sub LoadState()
       MyBase.LoadState()
 
-      _blockCount = LongIO.Read()
-      _stripeWidth = LongIO.Read()
-      _redundancy = LongIO.Read()
-      _firstIndex = LongIO.Read()
+      _blockCount = LongIO.ReadLong()
+      _stripeWidth = LongIO.ReadLong()
+      _redundancy = LongIO.ReadLong()
+      _firstIndex = LongIO.ReadLong()
     End Sub
 
     Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
@@ -185,7 +185,7 @@ Partial Module CacheModule
       If Children.Count = 0 Then Return StringTable.Lookup(-1732885048)
 
       ' A note stored for this offset takes precedence over the computed description.
-      If Me.NoteAt(offset) <> String.Empty Then Return Me.NoteAt(offset)
+      If Me.GetNote(offset) <> String.Empty Then Return Me.GetNote(offset)
 
       Trace.Assert(Children.Count Mod StripeWidth() = 0)
       ' This uses the same mapping as TryReadBlock and describes every copy in the chosen group at
@@ -208,7 +208,7 @@ Partial Module CacheModule
     Friend Overrides Function TryReadBlock(ByVal offset As Long, _
                                            ByRef bypass As AppInfo.SectorBuffer) As Boolean
       Dim diskLoop As Integer
-      bypass = AppInfo.NoSector
+      bypass = AppInfo.EmptyBuffer
       If Children.Count = 0 Then Return False
       Trace.Assert(Children.Count Mod StripeWidth() = 0)
       Dim diskCount As Long = Children.Count \ StripeWidth()
@@ -295,7 +295,7 @@ Partial Module CacheModule
         If MyBase.Label <> String.Empty Then
           Return MyBase.Label
         End If
-        Return String.Format(StringTable.Lookup(-1732885833), Children.Count, AppState.FormatBytes(_blockCount * 512))
+        Return String.Format(StringTable.Lookup(-1732885833), Children.Count, AppState.FormatSize(_blockCount * 512))
       End Get
     End Property
 
@@ -308,10 +308,10 @@ Partial Module CacheModule
       Else
         AddRow(lstError, StringTable.Lookup(-1732885875), Label, depth)
 
-        AddRow(lstError, StringTable.Lookup(-1732810944), Level(), depth)
+        AddRow(lstError, StringTable.Lookup(-1732810944), Summary, depth)
         AddRow(lstError, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
-        AddRow(lstError, StringTable.Lookup(-1732885030), AppState.FormatBytes(BlockCount() * 512), depth)
+        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
+        AddRow(lstError, StringTable.Lookup(-1732885030), AppState.FormatSize(BlockCount() * 512), depth)
 
         AddRow(lstError, StringTable.Lookup(-1732884745), String.Empty, depth)
       End If
@@ -370,7 +370,7 @@ Partial Module CacheModule
 
     Friend Overrides Function DescribeAt(ByVal offset As Long, _
                                          ByVal bypass As AppInfo.SectorBuffer) As String
-      If Me.NoteAt(offset) <> String.Empty Then Return Me.NoteAt(offset)
+      If Me.GetNote(offset) <> String.Empty Then Return Me.GetNote(offset)
       Dim sReturn As String = String.Empty
       For partitionIndex As Integer = 0 To Children.Count - 1
         sReturn &= Children(partitionIndex).DescribeAt(offset, bypass) & StringTable.Lookup(-1732817141)
@@ -382,7 +382,7 @@ Partial Module CacheModule
 
     Friend Overrides Function TryReadBlock(ByVal offset As Long, _
                                            ByRef bypass As AppInfo.SectorBuffer) As Boolean
-      bypass = AppInfo.NoSector
+      bypass = AppInfo.EmptyBuffer
       If offset < 0 Then Return False
       If offset >= Me.Capacity Then Return False
       If Children.Count = 0 Then Return False
@@ -416,9 +416,9 @@ Partial Module CacheModule
       Else
         AddRow(lstError, StringTable.Lookup(-1732885212), Label, depth)
 
-        AddRow(lstError, StringTable.Lookup(-1732810944), Level(), depth)
+        AddRow(lstError, StringTable.Lookup(-1732810944), Summary, depth)
         AddRow(lstError, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
+        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
 
         AddRow(lstError, StringTable.Lookup(-1732884745), String.Empty, depth)
       End If
@@ -446,26 +446,26 @@ Partial Module CacheModule
       Children.Add(srcSourceBlock)
       Me.Caption = title
       ' The default caption shows the size in bytes, so 2048 sectors reads as 1048576 bytes.
-      If Me.Caption = String.Empty Then Me.Caption = String.Format(StringTable.Lookup(-1732883789), AppState.FormatBytes(length * 512), offset, Children(0).Label)
+      If Me.Caption = String.Empty Then Me.Caption = String.Format(StringTable.Lookup(-1732883789), AppState.FormatSize(length * 512), offset, Children(0).Label)
     End Sub
 
     Friend Overrides Sub SaveState()
       MyBase.SaveState()
 
-      LongIO.Write(_startOffset)
-      LongIO.Write(_length)
+      LongIO.WriteLong(_startOffset)
+      LongIO.WriteLong(_length)
     End Sub
 
     Friend Overrides Sub LoadState()
       MyBase.LoadState()
 
-      _startOffset = LongIO.Read()
-      _length = LongIO.Read()
+      _startOffset = LongIO.ReadLong()
+      _length = LongIO.ReadLong()
     End Sub
 
     Friend Overrides Function DescribeAt(ByVal offset As Long, ByVal bypass As AppInfo.SectorBuffer) As String
       If Children(0) Is Nothing Then Return StringTable.Lookup(-1732883813)
-      If Me.NoteAt(offset) <> String.Empty Then Return Me.NoteAt(offset)
+      If Me.GetNote(offset) <> String.Empty Then Return Me.GetNote(offset)
       Return Children(0).DescribeAt(_startOffset + offset, bypass)
     End Function
 
@@ -483,7 +483,7 @@ Partial Module CacheModule
     End Property
 
     Friend Overrides Function TryReadBlock(ByVal offset As Long, ByRef bypass As AppInfo.SectorBuffer) As Boolean
-      bypass = AppInfo.NoSector
+      bypass = AppInfo.EmptyBuffer
       If offset < 0 Then Return False
       If offset >= Me.Capacity Then Return False
       If Children(0) Is Nothing Then Return False
@@ -556,15 +556,15 @@ Partial Module CacheModule
     Friend Overrides Sub FillListView(ByVal lstError As System.Windows.Forms.ListView, _
                                       Optional ByVal depth As Integer = 0)
       If depth <> 0 Then
-        AddRow(lstError, String.Format(StringTable.Lookup(-1732883749), Level(), Me.StartOffset()), _
+        AddRow(lstError, String.Format(StringTable.Lookup(-1732883749), Summary, Me.StartOffset()), _
                                                                                   String.Empty, depth)
       Else
         AddRow(lstError, StringTable.Lookup(-1732883664), Label, depth)
 
-        AddRow(lstError, StringTable.Lookup(-1732810944), Level(), depth)
+        AddRow(lstError, StringTable.Lookup(-1732810944), Summary, depth)
         AddRow(lstError, StringTable.Lookup(-1732883685), CStr(Me.StartOffset()), depth)
         AddRow(lstError, StringTable.Lookup(-1732884828), CStr(Capacity), depth)
-        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(ErrorCount()), depth)
+        AddRow(lstError, StringTable.Lookup(-1732884852), CStr(StatusValue()), depth)
         AddRow(lstError, StringTable.Lookup(-1732787909), String.Empty, depth)
       End If
 
@@ -577,14 +577,14 @@ Partial Module CacheModule
       ' Failure paths call ZeroFill on the requested range before returning False. Only the
       ' starting offset is tested against Capacity.
       If offset < 0 OrElse offset >= Me.Capacity OrElse Children(0) Is Nothing Then
-        AppInfo.ZeroFill(dataBuffer, CInt(startIndexInDataBuffer), CInt(numberOfSector))
+        AppInfo.FillUnreadable(dataBuffer, CInt(startIndexInDataBuffer), CInt(numberOfSector))
         Return False
       End If
       If Children(0).Transfer(offset + _startOffset, beginSector, numberOfSector, dataBuffer, _
                               startIndexInDataBuffer) Then
         Return True
       End If
-      AppInfo.ZeroFill(dataBuffer, CInt(startIndexInDataBuffer), CInt(numberOfSector))
+      AppInfo.FillUnreadable(dataBuffer, CInt(startIndexInDataBuffer), CInt(numberOfSector))
       Return False
     End Function
     Public Function CompareTo(ByVal other As OffsetSegment) As Integer Implements System.IComparable(Of OffsetSegment).CompareTo
@@ -628,25 +628,25 @@ Partial Module CacheModule
     Friend Overrides Sub SaveState()
       MyBase.SaveState()
 
-      LongIO.Write(_size)
-      LongIO.Write(_stride)
-      LongIO.Write(_copies)
-      LongIO.Write(_offset)
-      LongIO.Write(_extent)
+      LongIO.WriteLong(_size)
+      LongIO.WriteLong(_stride)
+      LongIO.WriteLong(_copies)
+      LongIO.WriteLong(_offset)
+      LongIO.WriteLong(_extent)
       ' The read mode is stored as a number and cast back in LoadState. The order of all six
       ' values must match LoadState.
-      LongIO.Write(CInt(_loadMode))
+      LongIO.WriteLong(CInt(_loadMode))
     End Sub
 
     Friend Overrides Sub LoadState()
       MyBase.LoadState()
 
-      _size = LongIO.Read()
-      _stride = LongIO.Read()
-      _copies = LongIO.Read()
-      _offset = LongIO.Read()
-      _extent = LongIO.Read()
-      _loadMode = CType(LongIO.Read(), ReadMode)
+      _size = LongIO.ReadLong()
+      _stride = LongIO.ReadLong()
+      _copies = LongIO.ReadLong()
+      _offset = LongIO.ReadLong()
+      _extent = LongIO.ReadLong()
+      _loadMode = CType(LongIO.ReadLong(), ReadMode)
     End Sub
 
     Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
@@ -713,7 +713,7 @@ Partial Module CacheModule
       offset -= _baseOffset
       Dim srcBypasses(Children.Count - 1) As AppInfo.SectorBuffer
       For iLoop = LBound(srcBypasses) To UBound(srcBypasses)
-        srcBypasses(iLoop) = AppInfo.BlankSector
+        srcBypasses(iLoop) = AppInfo.EmptyBuffer
       Next
 
       ' One unreadable child fails the whole read, because the XOR cannot be formed from a partial
@@ -725,7 +725,7 @@ Partial Module CacheModule
       ' The fold is a plain XOR of the children only if NewSector starts zeroed. For example,
       ' bytes 0x0F and 0xF0 give 0xFF. With no children the read still succeeds and returns the
       ' new sector untouched.
-      srcBypass = AppInfo.NewSector()
+      srcBypass = AppInfo.NewSectorBuffer()
       For partitionIndex As Integer = 0 To Children.Count - 1
         ' Only the first 512 bytes are combined, so every child buffer must hold at least one
         ' 512-byte sector.
@@ -737,11 +737,11 @@ Partial Module CacheModule
     End Function
     Friend Overrides Sub SaveState()
       MyBase.SaveState()
-      LongIO.Write(_baseOffset)
+      LongIO.WriteLong(_baseOffset)
     End Sub
     Friend Overrides Sub LoadState()
       MyBase.LoadState()
-      _baseOffset = LongIO.Read()
+      _baseOffset = LongIO.ReadLong()
     End Sub
   End Class
 
@@ -769,7 +769,7 @@ Partial Module CacheModule
 
       Dim srcBypasses(_members.Length - 1) As AppInfo.SectorBuffer
       For mi = LBound(srcBypasses) To UBound(srcBypasses)
-        srcBypasses(mi) = AppInfo.BlankSector
+        srcBypasses(mi) = AppInfo.EmptyBuffer
       Next
 
       ' Members that are Nothing are the absent ones and add nothing to the XOR. Every present
@@ -780,7 +780,7 @@ Partial Module CacheModule
         End If
         If (_members(mi).TryReadBlock(offset, srcBypasses(mi)) = False) Then Return False
       Next
-      srcBypass = AppInfo.NewSector()
+      srcBypass = AppInfo.NewSectorBuffer()
       biMax = _members.Length()
       ' The left-out member rotates by one every _step sectors. With 4 members and _step 128,
       ' offset 300 gives stripe 2, (2 - 2 + 4) Mod 4 = 0, then +1 = member 1; stripe 0 leaves out
@@ -807,11 +807,11 @@ Partial Module CacheModule
     Friend Overrides Sub SaveState()
       Dim miMirrorIndex As Integer
       MyBase.SaveState()
-      LongIO.Write(_origin)
-      LongIO.Write(_step)
+      LongIO.WriteLong(_origin)
+      LongIO.WriteLong(_step)
       ' The member count is written before the members, so a reader knows how many follow. Each
       ' member is a presence flag, then its type and state, so an absent (Nothing) one is a flag.
-      LongIO.Write(_members.Length)
+      LongIO.WriteLong(_members.Length)
       For miMirrorIndex = 0 To _members.Length - 1
         LongIO.WriteBoolean(_members(miMirrorIndex) IsNot Nothing)
         If (_members(miMirrorIndex) IsNot Nothing) Then AppInfo.WriteDisk(_members(miMirrorIndex))
@@ -820,9 +820,9 @@ Partial Module CacheModule
     Friend Overrides Sub LoadState()
       Dim mMaxIndex, miMirrorIndex As Integer
       MyBase.LoadState()
-      _origin = LongIO.Read()
-      _step = LongIO.Read()
-      mMaxIndex = CInt(LongIO.Read())
+      _origin = LongIO.ReadLong()
+      _step = LongIO.ReadLong()
+      mMaxIndex = CInt(LongIO.ReadLong())
       ReDim _members(mMaxIndex - 1)
       For miMirrorIndex = 0 To mMaxIndex - 1
         If (LongIO.ReadBoolean()) Then _members(miMirrorIndex) = AppInfo.ReadDisk()
@@ -858,7 +858,7 @@ Partial Module CacheModule
     End Property
 
     Friend Overrides Function TryReadBlock(ByVal offset As Long, ByRef bypass As AppInfo.SectorBuffer) As Boolean
-      bypass = AppInfo.NoSector
+      bypass = AppInfo.EmptyBuffer
       Return False
     End Function
 

@@ -72,7 +72,7 @@ Partial Friend Module CacheModule
         Public Sub New(ByVal size As Long, ByVal extent As Long, ByVal offset As Long, ByVal mode As ReadMode, Optional ByVal stride As Long = 1, Optional ByVal copies As Long = 1, Optional ByVal subtitle As String = "")
             MyBase.New()
             ReDim _parityBuffer(-1)
-            Me.Title = subtitle
+            Me.Caption = subtitle
             If size <= 0 Then
                 size = 1
             End If
@@ -228,9 +228,9 @@ Partial Friend Module CacheModule
                 BufferUtil.XorInPlace(rebuilt, block.Data)
                 Array.Copy(parityBlock.Data, parityCopy.Data, parityCopy.Data.Length)
                 BufferUtil.XorInPlace(parityCopy.Data, rebuilt)
-                result = Children(CInt(dataChild)).VerifyBlock(childOffset, block)
+                result = Children(CInt(dataChild)).DescribeAt(childOffset, block)
                 If (result = String.Empty) Then
-                    result = Children(CInt(parityChild)).VerifyBlock(childOffset, parityCopy)
+                    result = Children(CInt(parityChild)).DescribeAt(childOffset, parityCopy)
                     If result <> String.Empty Then
                         result = StringTable.Lookup(-1732886445) & result
                     End If
@@ -238,7 +238,7 @@ Partial Friend Module CacheModule
                     result = StringTable.Lookup(-1732886349) & result
                 End If
             ElseIf (dataOk = True And parityOk = False) Then
-                result = Children(CInt(dataChild)).VerifyBlock(childOffset, block)
+                result = Children(CInt(dataChild)).DescribeAt(childOffset, block)
                 result = result & StringTable.Lookup(-1732886380)
             ElseIf (dataOk = False And parityOk = True) Then
                 Dim ownBlock As AppInfo.SectorBuffer = Nothing
@@ -249,7 +249,7 @@ Partial Friend Module CacheModule
                     BufferUtil.XorInPlace(ownRebuilt, block.Data)
                     Array.Copy(parityBlock.Data, ownParity.Data, ownParity.Data.Length)
                     BufferUtil.XorInPlace(ownParity.Data, ownRebuilt)
-                    result = Children(CInt(parityChild)).VerifyBlock(childOffset, ownParity)
+                    result = Children(CInt(parityChild)).DescribeAt(childOffset, ownParity)
                 Else
 
                     result = StringTable.Lookup(-1732886215)
@@ -397,7 +397,7 @@ Partial Friend Module CacheModule
 
         Friend Overrides Sub FillListView(ByVal lv As ListView, Optional ByVal strarraycount As Integer = 0)
             If strarraycount = 0 Then
-                AddRow(lv, StringTable.Lookup(-1732882811), Description, strarraycount)
+                AddRow(lv, StringTable.Lookup(-1732882811), Label, strarraycount)
                 AddRow(lv, StringTable.Lookup(-1732810944), Summary, strarraycount)
                 AddRow(lv, StringTable.Lookup(-1732884828), CStr(Capacity), strarraycount)
                 AddRow(lv, StringTable.Lookup(-1732884852), CStr(StatusValue()), strarraycount)
@@ -423,7 +423,7 @@ Partial Friend Module CacheModule
                 AddRow(lv, StringTable.Lookup(-1732884745), String.Empty, strarraycount)
                 MyBase.FillListView(lv, strarraycount + 1)
             Else
-                AddRow(lv, StringTable.Lookup(-1732823255), Description, strarraycount)
+                AddRow(lv, StringTable.Lookup(-1732823255), Label, strarraycount)
                 MyBase.FillListView(lv, strarraycount + 1)
             End If
         End Sub
@@ -459,7 +459,7 @@ Partial Friend Module CacheModule
             _cachedText = String.Empty
             _chunkCount = chunkCount
             _layout = layout
-            Me.Title = subtitle
+            Me.Caption = subtitle
         End Sub
 
         Friend Overrides Sub SaveState()
@@ -656,7 +656,7 @@ Partial Friend Module CacheModule
 
         Friend Overrides ReadOnly Property Summary() As String
             Get
-                Return String.Format(StringTable.Lookup(-1732884349), AppState.FormatSize(CountAvailable() * 512), AppState.FormatSize(GetTotalBytes()))
+                Return String.Format(StringTable.Lookup(-1732884349), AppState.FormatSize(CountAvailable() * 512), AppState.FormatSize(GetSize()))
             End Get
         End Property
     End Class

@@ -7,7 +7,7 @@ Module DiskLayout
 
     Private Function ReadRangeTable(ByVal data As Byte(), ByVal offset As Integer) As ClusterRangeTable
         Dim table As New ClusterRangeTable
-        AppState.CopyToStructure(data, CUInt(offset), CUInt(Marshal.SizeOf(table)), table)
+        AppState.ReadStruct(data, CUInt(offset), CUInt(Marshal.SizeOf(table)), table)
         Return table
     End Function
 
@@ -68,14 +68,14 @@ Module DiskLayout
             Select Case data2(0)
                 Case 1
                     If data2.Length < 70 Then Return
-                    AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(nodeRecord)), nodeRecord)
+                    AppState.ReadStruct(data2, 0UI, CUInt(Marshal.SizeOf(nodeRecord)), nodeRecord)
                     If Not nodeRecord.HasValidCounts() OrElse nodeRecord.GetRecordSize() <= 2 Then Return
                     Dim folder As FoundFolders.ExplorerItem = GetFolder(nodeRecord.GetRecordSize())
                     folder.SetDisplayName(name)
                     folder.SetParentFolder(GetFolder(parentId))
                 Case 2
                     If data2.Length < 102 Then Return
-                    AppState.CopyToStructure(data2, 0UI, CUInt(Marshal.SizeOf(masterRecord)), masterRecord)
+                    AppState.ReadStruct(data2, 0UI, CUInt(Marshal.SizeOf(masterRecord)), masterRecord)
                     If Not masterRecord.IsValid() Then Return
                     Dim fileId As Long = masterRecord.GetSectorCount()
                     Dim key As CacheKey = Nothing
@@ -185,7 +185,7 @@ Module DiskLayout
             Dim treeCnt As Long
 
             If sect < 4000 Then
-                AppState.CopyToStructure(currentVolume.Data, 0UI, CUInt(Marshal.SizeOf(header)), header)
+                AppState.ReadStruct(currentVolume.Data, 0UI, CUInt(Marshal.SizeOf(header)), header)
                 If header.IsValidVolume(currentVolume) Then
 
                     FileDiagnostics.ReportObject(FileEnums.FileType.AnyObject, sect)

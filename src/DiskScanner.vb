@@ -98,14 +98,14 @@ Friend Module DiskScanner
                 ' With no known length, each member is read whole from sector 0 and its stored
                 ' offset is ignored.
                 If Not volumeLength = 0I Then offset = volumeSets.Item(setKey).Item(slot).ByteOffset
-                If volumeLength = 0I Then span = drive.TotalSectors
+                If volumeLength = 0I Then span = drive.Capacity
             Else
                 drive = New AppInfo.EmptyDevice
             End If
 
             volume.AddChild(New CacheModule.OffsetSegment(offset, span, drive, String.Format(StringTable.Lookup(-1732826154), slot)))
 
-            DebugLog.WriteFormatted(StringTable.Lookup(-1732827075), slot, span, offset, drive.Description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.WriteFormatted(StringTable.Lookup(-1732827075), slot, span, offset, drive.Label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
 
         Return (volume)
@@ -170,7 +170,7 @@ Friend Module DiskScanner
         For slot As Integer = 0I To entries.Values(0I).SlotCount - 1I
             If entries.ContainsKey(slot) Then
                 volume.AddChild(New CacheModule.OffsetSegment(volumeSets(setKey).Item(slot).ByteOffset, volumeLength, volumeSets(setKey).Item(slot).Device, StringTable.Lookup(-1732827067) + CStr(slot)))
-                DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, volumeLength, volumeSets(setKey).Item(slot).ByteOffset, volumeSets(setKey).Item(slot).Device.Description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, volumeLength, volumeSets(setKey).Item(slot).ByteOffset, volumeSets(setKey).Item(slot).Device.Label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
                 volume.AddChild(New CacheModule.OffsetSegment(0L, volumeLength, AppInfo.MissingDisk, StringTable.Lookup(-1732827008)))
                 missing += 1
@@ -209,10 +209,10 @@ Friend Module DiskScanner
                     For column As Long = 0I To diskCount - 3I
                         Dim band As New CacheModule.ParityGroup.Stripe
                         target = row * diskCount + ((first + column) Mod diskCount)
-                        band.Outputs.Add(target)
+                        band.DataSlots.Add(target)
                         For block As Long = row * diskCount To row * diskCount + diskCount - 1I
                             If Not block = target AndAlso Not block = skipped Then
-                                band.Inputs.Add(block)
+                                band.ParitySlots.Add(block)
                             End If
                         Next
                         stripes.Add(band)
@@ -246,10 +246,10 @@ Friend Module DiskScanner
                         ' the second target of row 2 becomes 11 instead of 9. Inputs leave out
                         ' only the target and P, so Q is read as an input.
                         If target = parityQ Or target = parityP Then target += 2I
-                        band.Outputs.Add(target)
+                        band.DataSlots.Add(target)
                         For block As Long = rowIndex * diskCount To rowIndex * diskCount + diskCount - 1I
                             If Not block = target AndAlso Not block = parityP Then
-                                band.Inputs.Add(block)
+                                band.ParitySlots.Add(block)
                             End If
                         Next
                         stripes.Add(band)
@@ -270,10 +270,10 @@ Friend Module DiskScanner
                         Dim target As Long
                         target = row * diskCount + ((first + column) Mod diskCount)
 
-                        band.Outputs.Add(target)
+                        band.DataSlots.Add(target)
                         For block As Long = row * diskCount To row * diskCount + diskCount - 1I
                             If Not block = target AndAlso Not block = skipped Then
-                                band.Inputs.Add(block)
+                                band.ParitySlots.Add(block)
                             End If
                         Next
                         stripes.Add(band)
@@ -297,10 +297,10 @@ Friend Module DiskScanner
                         Dim target As Long
                         target = row * diskCount + ((start + column) Mod diskCount)
                         If target = parityQ Or target = parityP Then target += 2I
-                        band.Outputs.Add(target)
+                        band.DataSlots.Add(target)
                         For block As Long = row * diskCount To row * diskCount + diskCount - 1I
                             If Not block = target AndAlso Not block = parityP Then
-                                band.Inputs.Add(block)
+                                band.ParitySlots.Add(block)
                             End If
                         Next
                         stripes.Add(band)
@@ -317,7 +317,7 @@ Friend Module DiskScanner
         For slot As Int32 = 0I To entries.Values((0I)).SlotCount - 1I
             If entries.ContainsKey(slot) Then
                 volume.AddChild(New CacheModule.OffsetSegment(volumeSets(setKey).Item(slot).ByteOffset, volumeLength, volumeSets(setKey).Item(slot).Device, StringTable.Lookup(-1732826830) + CStr(slot)))
-                DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, volumeLength, volumeSets(setKey).Item(slot).ByteOffset, volumeSets(setKey).Item(slot).Device.Description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, volumeLength, volumeSets(setKey).Item(slot).ByteOffset, volumeSets(setKey).Item(slot).Device.Label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
                 volume.AddChild(New CacheModule.OffsetSegment(0L, volumeLength, AppInfo.MissingDisk, StringTable.Lookup(-1732826854)))
                 missing += 1I
@@ -356,7 +356,7 @@ Friend Module DiskScanner
             If entries.ContainsKey(slot) Then
                 drive = volumeSets(setKey).Item(slot).Device
                 If Not volumeLength = 0I Then offset = volumeSets(setKey).Item(slot).ByteOffset
-                If volumeLength = 0I Then span = drive.TotalSectors
+                If volumeLength = 0I Then span = drive.Capacity
                 If entries.Values((0I)).ChunkSize > 0 Then
                     ' Spans are cut to whole chunks (md's rounding). With chunk size 128, 1000
                     ' becomes 896 and 1024 stays 1024.
@@ -368,7 +368,7 @@ Friend Module DiskScanner
             End If
             volume.AddChild(New CacheModule.OffsetSegment(offset, span, drive, StringTable.Lookup(-1732826768) + CStr(slot)))
 
-            DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, span, offset, drive.Description, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.WriteFormatted(StringTable.Lookup(-1732826963), slot, span, offset, drive.Label, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
 
         Return volume
@@ -405,8 +405,8 @@ Friend Module DiskScanner
                     volume.AddChild(New CacheModule.OffsetSegment(volumeSets(setKey).Item(slot).ByteOffset, volumeLength, volumeSets(setKey).Item(slot).Device, StringTable.Lookup(-1732826636) + CStr(slot)))
                     DebugLog.WriteFormatted(StringTable.Lookup(-1732827075), slot, volumeLength, volumeSets(setKey).Item(slot).ByteOffset, volumeSets(setKey).Item(slot).Device.Suffix, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    volume.AddChild(New CacheModule.OffsetSegment(0L, volumeSets(setKey).Item(slot).Device.TotalSectors, volumeSets(setKey).Item(slot).Device, StringTable.Lookup(-1732826636) + CStr(slot)))
-                    DebugLog.WriteFormatted(StringTable.Lookup(-1732826659), slot, volumeSets(setKey).Item(slot).Device.TotalSectors, 0, volumeSets(setKey).Item(slot).Device.Suffix, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    volume.AddChild(New CacheModule.OffsetSegment(0L, volumeSets(setKey).Item(slot).Device.Capacity, volumeSets(setKey).Item(slot).Device, StringTable.Lookup(-1732826636) + CStr(slot)))
+                    DebugLog.WriteFormatted(StringTable.Lookup(-1732826659), slot, volumeSets(setKey).Item(slot).Device.Capacity, 0, volumeSets(setKey).Item(slot).Device.Suffix, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 volume.AddChild(New CacheModule.OffsetSegment(0L, volumeLength, AppInfo.MissingDisk, StringTable.Lookup(-1732823508)))
@@ -451,7 +451,7 @@ Friend Module DiskScanner
             Dim regions As New List(Of Long)
             regions.Add(0I)
             ' Only the first and last 131072 sectors of each disk are searched for headers.
-            regions.Add(current.TotalSectors - 131072)
+            regions.Add(current.Capacity - 131072)
 
             Dim hits As New List(Of Long)
             For Each regionStart As Long In regions
@@ -585,8 +585,8 @@ Friend Module DiskScanner
                     caption &= StringTable.Lookup(-1732817773) & volume.Children.Count & StringTable.Lookup(-1732823175)
                     If missing > 0I Then caption &= StringTable.Lookup(-1732817773) & missing & StringTable.Lookup(-1732823190)
                 End If
-                volume.SetCaption(caption)
-                volume.SetNodeKind(AppInfo.NodeKind3.ft_datablock)
+                volume.Caption = caption
+                volume.DeviceKind = AppInfo.NodeKind3.ft_datablock
                 result.Add(volume)
             End If
             entries = Nothing

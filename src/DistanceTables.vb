@@ -51,7 +51,7 @@ Partial Friend Module DistanceTables
             If cluster < 2 Then Return False
 
             If cluster > _
-                (GlobalState.ActiveHost.LastDataSector() _
+                (GlobalState.ActiveHost.Capacity _
                     - FirstDataSector()) _
                 / SectorsPerCluster() + 2 Then Return False
 
@@ -104,7 +104,7 @@ Partial Friend Module DistanceTables
             DebugLog.WriteLine(StringTable.Lookup(-1732790181))
 
             clusterCount = _
-                (GlobalState.ActiveHost.LastDataSector() _
+                (GlobalState.ActiveHost.Capacity _
                     - FirstDataSector()) _
                 \ SectorsPerCluster() + 2
             If clusterCount < 0 Then
@@ -189,7 +189,7 @@ Partial Friend Module DistanceTables
                 Dim scanLimit As Int64
                 scanLimit = _
                     CLng(Math.Min( _
-                        GlobalState.ActiveHost.LastDataSector() _
+                        GlobalState.ActiveHost.Capacity _
                             * 1.05 / 128, 131072 _
                         ) * 3)
 
@@ -206,7 +206,7 @@ Partial Friend Module DistanceTables
                 For sector = 0 To scanLimit
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If GlobalState.ActiveHost.TryReadSector(sector, buffer) Then
+                    If GlobalState.ActiveHost.TryReadBlock(sector, buffer) Then
                         For entry = 0 To 255
                             shortEntries(entry) = _
                                 System.BitConverter.ToUInt16(buffer.Data, (entry * 2))
@@ -307,7 +307,7 @@ Partial Friend Module DistanceTables
                         CLng(Math.Min( _
                             CDbl(shortSpan), _
                             Math.Min( _
-                                CDbl(GlobalState.ActiveHost.LastDataSector()), _
+                                CDbl(GlobalState.ActiveHost.Capacity), _
                                 65536) _
                             / 256))
                 Else
@@ -316,7 +316,7 @@ Partial Friend Module DistanceTables
                         CLng(Math.Min( _
                             CDbl(longSpan), _
                             Math.Min( _
-                                CDbl(GlobalState.ActiveHost.LastDataSector()), _
+                                CDbl(GlobalState.ActiveHost.Capacity), _
                                 16777216) _
                             / 128))
                 End If
@@ -348,7 +348,7 @@ Partial Friend Module DistanceTables
 
                     If GlobalState.IsRunning Then Exit Sub
 
-                    If Not GlobalState.ActiveHost.TryReadSector( _
+                    If Not GlobalState.ActiveHost.TryReadBlock( _
                         fatSector, buffer) _
                         Then
                         Continue For

@@ -89,8 +89,8 @@ Friend Module DuplicateScanner
 			Trace.Assert(Not volume Is Nothing, StringTable.GetString(-1732807576))
 			Dim nodeSegments As New List(Of CacheModule.OffsetSegment)
 			Dim volumeSegments As New List(Of CacheModule.OffsetSegment)
-			node.CollectSegments(nodeSegments)
-			volume.CollectSegments(volumeSegments)
+			node.CollectDevices(nodeSegments)
+			volume.CollectDevices(volumeSegments)
 			DebugLog.WriteLine(StringTable.GetString(-1732807586))
 			Trace_Partition(nodeSegments)
 			DebugLog.WriteLine(StringTable.GetString(-1732807593))
@@ -171,37 +171,37 @@ Friend Module DuplicateScanner
 		ADDITEMSTOVIEW(ALIST, SizeFilters.GenerateListOfSingleFiles(ScanState.Items, _allItems_, False))
 		' The result is OR-ed in after each step, so one interruption stays reported to the
 		' caller.
-		modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+		modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 		ActionScope.Start(StringTable.GetString(-1732807387), False, True, Nothing)
 		ADDITEMSTOVIEW(ALIST, SizeFilters.GenerateListOfSameNameFiles(ScanState.Items, _allItems_))
-		modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+		modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 		ActionScope.Start(StringTable.GetString(-1732807297), False, True, Nothing)
 		ADDITEMSTOVIEW(ALIST, SizeFilters.GenerateListOfDirectories(ScanState.Items))
-		modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+		modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 		If bMultiDir Then
 
 			ActionScope.Start(StringTable.GetString(-1732807349), False, True, Nothing)
 			ADDITEMSTOVIEW(ALIST, TypeScanner.GenerateListOfFCDs(ScanState.Items, Nothing))
-			modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+			modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 			ActionScope.Start(StringTable.GetString(-1732807263), False, True, Nothing)
 			' The recovered list feeds the next two generators, and the collected list feeds the
 			' last one, so these steps must stay in this order.
 			Dim recoveredItems As List(Of AppInfo.Disk) = DiskScanner.RecoverVolumes(ScanState.Items, _allItems_, Nothing)
 			ADDITEMSTOVIEW(ALIST, recoveredItems)
-			modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+			modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 			ActionScope.Start(StringTable.GetString(-1732807172), False, True, Nothing)
 			Dim collectedItems As List(Of AppInfo.Disk) = PackageLoader.CollectNodes(ScanState.Items, _allItems_, recoveredItems, Nothing)
 			ADDITEMSTOVIEW(ALIST, collectedItems)
-			modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+			modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 
 			ActionScope.Start(StringTable.GetString(-1732807208), False, True, Nothing)
 			ADDITEMSTOVIEW(ALIST, ExtraScanner.GenerateListOfExtras(ScanState.Items, _allItems_, recoveredItems, collectedItems, Nothing))
-			modifiedList_ = modifiedList_ Or ActionScope.WasInterrupted()
+			modifiedList_ = modifiedList_ Or ActionScope.IsCancelled()
 		End If
 	End Sub
 
@@ -254,7 +254,7 @@ Friend Module DuplicateScanner
 		For Each l As ListViewItem In ALIST.Items
 			Dim item As AppInfo.Disk = DirectCast(l.Tag, AppInfo.Disk)
 			' 800 MiB is 838,860,800 bytes.
-			If item.GetNodeKind() = AppInfo.NodeKind3.PhysicalDisk AndAlso item.GetSize() > 800L * 1024 * 1024 Then
+			If item.DeviceKind = AppInfo.NodeKind3.PhysicalDisk AndAlso item.GetSize() > 800L * 1024 * 1024 Then
 				isThereALargeDisk = True
 			End If
 		Next
@@ -267,7 +267,7 @@ Friend Module DuplicateScanner
 			Dim item As AppInfo.Disk = DirectCast(ALIST.Items(index).Tag, AppInfo.Disk)
 			' 12 MiB is 12,582,912 bytes. Small disks are dropped only when a disk over 800 MiB
 			' exists.
-			If isThereALargeDisk AndAlso item.GetNodeKind() = AppInfo.NodeKind3.PhysicalDisk AndAlso item.GetSize() < 12L * 1024 * 1024 Then
+			If isThereALargeDisk AndAlso item.DeviceKind = AppInfo.NodeKind3.PhysicalDisk AndAlso item.GetSize() < 12L * 1024 * 1024 Then
 				ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808136), True)
 				ALIST.Items.RemoveAt(index)
 			ElseIf isThereALargeDisk AndAlso item.GetName() = StringTable.GetString(-1732808172) AndAlso item.GetSize() < 12L * 1024 * 1024 Then
@@ -276,7 +276,7 @@ Friend Module DuplicateScanner
 			Else
 				' Each check drops a removable or floppy entry within 5% of the byte count. For
 				' example, 1,024,000 covers 972,800 to 1,075,200 bytes.
-				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
+				If item.DeviceKind = AppInfo.NodeKind3.RemovableDisk Or item.DeviceKind = AppInfo.NodeKind3.Floppy Then
 					Dim deviationFrom200K As Double = Math.Abs(item.GetSize() / 204800 - 1)
 					If deviationFrom200K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
@@ -285,7 +285,7 @@ Friend Module DuplicateScanner
 					End If
 				End If
 
-				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
+				If item.DeviceKind = AppInfo.NodeKind3.RemovableDisk Or item.DeviceKind = AppInfo.NodeKind3.Floppy Then
 					Dim deviationFrom400K As Double = Math.Abs(item.GetSize() / 409600 - 1)
 					If deviationFrom400K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
@@ -294,7 +294,7 @@ Friend Module DuplicateScanner
 					End If
 				End If
 
-				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
+				If item.DeviceKind = AppInfo.NodeKind3.RemovableDisk Or item.DeviceKind = AppInfo.NodeKind3.Floppy Then
 					Dim deviationFrom700K As Double = Math.Abs(item.GetSize() / 716800 - 1)
 					If deviationFrom700K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
@@ -303,7 +303,7 @@ Friend Module DuplicateScanner
 					End If
 				End If
 
-				If item.GetNodeKind() = AppInfo.NodeKind3.RemovableDisk Or item.GetNodeKind() = AppInfo.NodeKind3.Floppy Then
+				If item.DeviceKind = AppInfo.NodeKind3.RemovableDisk Or item.DeviceKind = AppInfo.NodeKind3.Floppy Then
 					Dim deviationFrom1000K As Double = Math.Abs(item.GetSize() / 1024000 - 1)
 					If deviationFrom1000K < 0.05 Then
 						ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732808106), True)
@@ -328,7 +328,7 @@ Friend Module DuplicateScanner
 					' Drive letters are excluded. Other sized entries are compared as one segment
 					' spanning offset 0 to their size.
 					If TypeOf item Is AppInfo.SizedFileEntry AndAlso Not TypeOf item Is AppInfo.CharNode Then
-						Dim segment As New CacheModule.OffsetSegment(0L, item.TotalSectors, item, String.Empty)
+						Dim segment As New CacheModule.OffsetSegment(0L, item.Capacity, item, String.Empty)
 						If CONTAININTOLIST(segment) Then
 							ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732807960), True)
 							ALIST.Items.RemoveAt(index)
@@ -405,7 +405,7 @@ Friend Module DuplicateScanner
 		Nothing)
 
 		' An interruption in the final stage also counts, not only those in the generator steps.
-		interrupted = interrupted Or ActionScope.WasInterrupted()
+		interrupted = interrupted Or ActionScope.IsCancelled()
 
 		If interrupted Then
 			ListViewHelper.ShowStatus(StringTable.GetString(-1732807856), (Now.Subtract(startTime)).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,

@@ -234,7 +234,7 @@ Friend Module FatVolumeHelper
             Dim fatLength, clusterEstimate As Long
             Dim start As Long = Math.Min(first, second)
             fatLength = fatSize
-            Dim lastSector As Long = GlobalState.ActiveHost.Capacity() - 1
+            Dim lastSector As Long = GlobalState.ActiveHost.Capacity - 1
             Dim span As Long = 128 * fatLength
             ' The estimate assumes two FAT copies of fatLength sectors and 128 entries per FAT
             ' sector, with clusters numbered from 2. For fatLength 10, start 32 and lastSector

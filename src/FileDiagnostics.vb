@@ -69,7 +69,7 @@ Friend Module FileDiagnostics
                 Return
             End If
             Dim source As New PreviewWriter.IRandomAccessSource
-            Dim reach As Long = Math.Min(MaxObjectBytes, (GlobalState.ActiveHost.GetBlockCount() - sectorNumber) * 512)
+            Dim reach As Long = Math.Min(MaxObjectBytes, (GlobalState.ActiveHost.Capacity - sectorNumber) * 512)
             source.AddRun(0, reach, sectorNumber * 512, reach, PreviewWriter.RunKind.Any, 0)
             Dim size As Long = -1
             Select Case type

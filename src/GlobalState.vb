@@ -143,7 +143,7 @@ Friend Module GlobalState
 		''' <summary>Sectors of GlobalState.ActiveHost, 0 with no disk open.</summary>
 		Friend Shared Function GetDiskSize() As Long
 			If ActiveHost Is Nothing Then Return 0
-			Return ActiveHost.GetBlockCount()
+			Return ActiveHost.Capacity
 		End Function
 	End Class
 End Module

@@ -19,23 +19,23 @@ Friend NotInheritable Class IntervalSet
   Friend Sub Save()
 
     ' Marker written first; Load asserts it before reading the count.
-    LongIO.Write(9626517791733640L)
-    LongIO.Write(list.Count)
+    LongIO.WriteLong(9626517791733640L)
+    LongIO.WriteLong(list.Count)
     For i As Integer = 0 To list.Count - 1
-      LongIO.Write(list(i))
+      LongIO.WriteLong(list(i))
     Next i
 
   End Sub
 
   Friend Shared Function Load() As IntervalSet
 
-    Trace.Assert(LongIO.Read() = 9626517791733640L)
-    Dim n As Integer = CInt(LongIO.Read())
+    Trace.Assert(LongIO.ReadLong() = 9626517791733640L)
+    Dim n As Integer = CInt(LongIO.ReadLong())
     Dim il As New IntervalSet
     il.CachedValue = -1
     il.list.Capacity = n
     For i As Integer = 0 To n - 1
-      il.list.Add(LongIO.Read())
+      il.list.Add(LongIO.ReadLong())
     Next i
     Return il
 

@@ -582,9 +582,9 @@ Partial Friend Module CacheModule
             ' Only the top level shows the full detail rows. Nested calls add just the label row
             ' before passing on the next index.
             If index = 0 Then
-                AddRow(LV, StringTable.GetString(-1732884036), Label(), index)
-                AddRow(LV, StringTable.GetString(-1732810944), Summary(), index)
-                AddRow(LV, StringTable.GetString(-1732884056), CStr(Capacity()), index)
+                AddRow(LV, StringTable.GetString(-1732884036), Label, index)
+                AddRow(LV, StringTable.GetString(-1732810944), Summary, index)
+                AddRow(LV, StringTable.GetString(-1732884056), CStr(Capacity), index)
                 AddRow(LV, StringTable.GetString(-1732884089), CStr(CountAvailable()), index)
                 AddRow(LV, StringTable.GetString(-1732884852), CStr(StatusValue()), index)
                 AddRow(LV, StringTable.GetString(-1732883995), GetLevelName(), index)
@@ -593,7 +593,7 @@ Partial Friend Module CacheModule
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                AddRow(LV, StringTable.GetString(-1732884144), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732884144), Label, index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -637,7 +637,7 @@ Partial Friend Module CacheModule
 
             LongIO.WriteLabels(Labels)
 
-            LongIO.Write(NamedParts.Count)
+            LongIO.WriteLong(NamedParts.Count)
             Dim _item As KeyValuePair(Of String, AppInfo.Disk)
             Dim _parent As Integer
             Dim _child As Integer
@@ -653,10 +653,10 @@ Partial Friend Module CacheModule
                         _parent = _child
                     End If
                 Next
-                LongIO.Write(_parent)
+                LongIO.WriteLong(_parent)
             Next
 
-            LongIO.Write(PartNames.Count)
+            LongIO.WriteLong(PartNames.Count)
             For _parent = 0 To PartNames.Count - 1
                 LongIO.WriteString(PartNames(_parent))
             Next
@@ -669,18 +669,18 @@ Partial Friend Module CacheModule
 
             Labels = LongIO.ReadLabels()
 
-            Dim _count As Integer = LongIO.Read()
+            Dim _count As Integer = LongIO.ReadLong()
             Dim _loop As Integer
             ' Dictionary.Add throws on a name that is already present, so this expects NamedParts
             ' and PartNames to be empty before loading.
             For _loop = 0 To _count - 1
                 Dim _vol As String = LongIO.ReadString()
-                Dim _idx As Integer = LongIO.Read
+                Dim _idx As Integer = LongIO.ReadLong
 
                 NamedParts.Add(_vol, Children(_idx))
             Next
 
-            _count = LongIO.Read
+            _count = LongIO.ReadLong
             For _loop = 0 To _count - 1
                 PartNames.Add(LongIO.ReadString)
             Next
@@ -747,7 +747,7 @@ Partial Friend Module CacheModule
 
         ' Return the raid group name
         Friend Overrides Function TypeName() As String
-            Return If(Caption() <> String.Empty, Caption() & StringTable.GetString(-1732811493), String.Empty) & StringTable.GetString(-1732813309) & Children.Count & StringTable.GetString(-1732884811)
+            Return If(Caption <> String.Empty, Caption & StringTable.GetString(-1732811493), String.Empty) & StringTable.GetString(-1732813309) & Children.Count & StringTable.GetString(-1732884811)
         End Function
 
         ''' <summary>
@@ -766,15 +766,15 @@ Partial Friend Module CacheModule
         Friend Overrides Sub FillListView(LV As ListView, Optional ByVal index As Integer = 0)
             If index = 0 Then
 
-                AddRow(LV, StringTable.GetString(-1732884922), Label(), index)
-                AddRow(LV, StringTable.GetString(-1732810944), Summary(), index)
-                AddRow(LV, StringTable.GetString(-1732884828), CStr(Capacity()), index)
+                AddRow(LV, StringTable.GetString(-1732884922), Label, index)
+                AddRow(LV, StringTable.GetString(-1732810944), Summary, index)
+                AddRow(LV, StringTable.GetString(-1732884828), CStr(Capacity), index)
                 AddRow(LV, StringTable.GetString(-1732884852), CStr(StatusValue()), index)
                 AddRow(LV, StringTable.GetString(-1732884745), String.Empty, index)
 
                 MyBase.FillListView(LV, index + 1)
             Else
-                AddRow(LV, StringTable.GetString(-1732884922), Label(), index)
+                AddRow(LV, StringTable.GetString(-1732884922), Label, index)
 
                 MyBase.FillListView(LV, index + 1)
             End If
@@ -860,18 +860,18 @@ Partial Friend Module CacheModule
             MyBase.SaveState()
 
             ' LoadState reads these three values back in the same order.
-            LongIO.Write(_blockSize)
-            LongIO.Write(_mode)
-            LongIO.Write(_byteCount)
+            LongIO.WriteLong(_blockSize)
+            LongIO.WriteLong(_mode)
+            LongIO.WriteLong(_byteCount)
 
         End Sub
 
         Friend Overrides Sub LoadState()
             MyBase.LoadState()
 
-            _blockSize = LongIO.Read()
-            _mode = LongIO.Read()
-            _byteCount = LongIO.Read()
+            _blockSize = LongIO.ReadLong()
+            _mode = LongIO.ReadLong()
+            _byteCount = LongIO.ReadLong()
         End Sub
 
         Friend Overrides ReadOnly Property Kind() As AppInfo.NodeKind
@@ -1042,8 +1042,8 @@ Partial Friend Module CacheModule
 
             Dim _display As String
 
-            _display = Children(_directions_through_HD1).DescribeOffset(_start_sector_in_HD1, block)
-            _display += StringTable.GetString(-1732817141) & Children(_direction_through_HD2).DescribeOffset(_start_sector_in_HD2, block)
+            _display = Children(_directions_through_HD1).DescribeAt(_start_sector_in_HD1, block)
+            _display += StringTable.GetString(-1732817141) & Children(_direction_through_HD2).DescribeAt(_start_sector_in_HD2, block)
             Return _display.Trim
 
         End Function

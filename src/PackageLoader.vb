@@ -58,7 +58,7 @@ Friend Module PackageLoader
             Call ParseMetadata(descriptor, parsedNodes, groupName)
             Dim parsed As AppInfo.Disk
             For Each parsed In parsedNodes
-                Call parsed.SetKind(AppInfo.NodeKind3.LogicalVolume)
+                parsed.DeviceKind = AppInfo.NodeKind3.LogicalVolume
 
                 ' Builds the group, separator, volume path; an unnamed volume gets the group name
                 ' alone.
@@ -121,7 +121,7 @@ Friend Module PackageLoader
             Dim key As String = labelText
             ' Segment runs from the volume start to the end of the disk. Example: 1000000 sectors
             ' with start 2048 gives 997952.
-            segment = New CacheModule.OffsetSegment(volumeStart, disk.TotalSectors() - volumeStart, disk, StringTable.GetString(-1732836718) + labelText)
+            segment = New CacheModule.OffsetSegment(volumeStart, disk.Capacity - volumeStart, disk, StringTable.GetString(-1732836718) + labelText)
             _guiFiles(key) = segment
             ' The data-area list starts right after the 32-byte text and 8-byte size.
             ' ReadRangeList advances tableOffset past each list, including its terminator, so the
@@ -185,7 +185,7 @@ Friend Module PackageLoader
                     If (location.ByteOffset > area.ByteLength OrElse location.ByteLength > area.ByteLength - location.ByteOffset) Then Continue For
 
                     Try
-                        Dim availableBytes As Long = (disk.TotalSectors() - metadataSector) * 512
+                        Dim availableBytes As Long = (disk.Capacity - metadataSector) * 512
                         ' The read must not run past the end of the disk. Example: from sector
                         ' 2056 on a 1000000-sector disk, 997944 * 512 bytes remain.
                         If (CLng(location.ByteOffset) + CLng(location.ByteLength) > availableBytes) Then Continue For
@@ -494,7 +494,7 @@ NextSector:
                         Dim leg As AppInfo.Disk = Nothing
                         ' A missing leg gets a placeholder, so unlike a stripe it never drops the
                         ' segment.
-                        If (Not (_guiFiles.TryGetValue(item, leg))) Then leg = AppInfo.NullDisk
+                        If (Not (_guiFiles.TryGetValue(item, leg))) Then leg = AppInfo.MissingDisk
                         ' Legs are not divided: each covers extentCount * extentSize.
                         Dim legSegment As CacheModule.OffsetSegment = New CacheModule.OffsetSegment(legOffset, extentCount * extentSize, leg, item)
 
@@ -546,13 +546,13 @@ NextSector:
             Next
 
             ' A volume whose segments were all skipped has no sectors and is dropped.
-            If (composite.TotalSectors() > 0) Then Return composite
+            If (composite.Capacity > 0) Then Return composite
             Return Nothing
 
         Catch ex As Exception
 
             DebugLog.WriteFormatted(StringTable.GetString(-1732833758), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            ListViewHelper.AddMessage(StringTable.GetString(-1732833758), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ListViewHelper.ShowStatus(StringTable.GetString(-1732833758), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return Nothing
 
         End Try

@@ -49,7 +49,7 @@ Friend Module BlockWriter
     ''' <summary>The whole scan, on the scan thread.</summary>
     Private Sub Run()
         Dim disk As AppInfo.Disk = GlobalState.ActiveHost
-        Dim total As Long = disk.GetBlockCount()
+        Dim total As Long = disk.Capacity
         SyncLock _lock
             _pending.Clear()
             _queue.Clear()
@@ -222,20 +222,8 @@ Friend Module ActionScope
         _window = Nothing
     End Sub
 
-    Friend Sub Begin(ByVal title As String, ByVal modal As Boolean, ByVal cancellable As Boolean, ByVal owner As Object)
-        Start(title, modal, cancellable, owner)
-    End Sub
-
     Friend Function IsCancelled() As Boolean
         Return _cancelled OrElse AppState.IsShuttingDown
-    End Function
-
-    Friend Function WasCancelled() As Boolean
-        Return IsCancelled()
-    End Function
-
-    Friend Function WasInterrupted() As Boolean
-        Return IsCancelled()
     End Function
 
     Friend Sub Finish()

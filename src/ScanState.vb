@@ -58,7 +58,7 @@ Friend Module ScanState
 		Friend Sub New(ByVal path As String)
 			SetPath(path)
 			Caption = path
-			SetNodeKind(AppInfo.NodeKind3.PhysicalDisk)
+			DeviceKind = AppInfo.NodeKind3.PhysicalDisk
 			Open()
 		End Sub
 	End Class

@@ -8,7 +8,7 @@ Friend Module SizeFilters
 
 	Private Function ReadSector(ByVal disk As AppInfo.Disk, ByVal sector As Long) As Byte()
 		Dim block As AppInfo.SectorBuffer = Nothing
-		If sector < 0 OrElse sector >= disk.TotalSectors OrElse Not disk.TryReadBlock(sector, block) Then Return Nothing
+		If sector < 0 OrElse sector >= disk.Capacity OrElse Not disk.TryReadBlock(sector, block) Then Return Nothing
 		Return block.Data
 	End Function
 
@@ -21,10 +21,10 @@ Friend Module SizeFilters
 	''' cut at the end.
 	''' </summary>
 	Private Sub AddSegment(ByVal result As List(Of AppInfo.Disk), ByVal disk As AppInfo.Disk, ByVal start As Long, ByVal length As Long, ByVal title As String)
-		If start <= 0 OrElse length <= 0 OrElse start >= disk.TotalSectors Then Return
-		length = Math.Min(length, disk.TotalSectors - start)
+		If start <= 0 OrElse length <= 0 OrElse start >= disk.Capacity Then Return
+		length = Math.Min(length, disk.Capacity - start)
 		Dim segment As New CacheModule.OffsetSegment(start, length, disk, title)
-		segment.SetNodeKind(AppInfo.NodeKind3.LogicalVolume)
+		segment.DeviceKind = AppInfo.NodeKind3.LogicalVolume
 		result.Add(segment)
 	End Sub
 

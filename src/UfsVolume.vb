@@ -194,7 +194,7 @@ Friend MustInherit Class UfsVolume
                     Dim groupPosition As Long = groupSector * _geometry.ChunkBlocks + partitionStart
                     ' Positions only grow with the group index, so once one passes this limit
                     ' every later group would too.
-                    If groupPosition > GlobalState.ActiveHost.Capacity() Then
+                    If groupPosition > GlobalState.ActiveHost.Capacity Then
                         Exit For
                     End If
                     BlockWriter.QueueSector(groupPosition)
@@ -675,12 +675,12 @@ Friend MustInherit Class UfsVolume
                 End If
                 For k As Integer = 0 To CInt(SlotCount - 1)
                     ' For example, a limit of 1000000 allows slot values up to 1100000.
-                    If GetPrimarySlot(k) > GlobalState.ActiveHost.Capacity() * 1.1 Then
+                    If GetPrimarySlot(k) > GlobalState.ActiveHost.Capacity * 1.1 Then
                         Return False
                     End If
                 Next
                 For m As Integer = 0 To 2
-                    If GetSecondarySlot(m) > GlobalState.ActiveHost.Capacity() * 1.1 Then
+                    If GetSecondarySlot(m) > GlobalState.ActiveHost.Capacity * 1.1 Then
                         Return False
                     End If
                 Next

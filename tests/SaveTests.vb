@@ -33,7 +33,7 @@ Public Class SaveTests
 	''' <summary>Saves keys into target as savefound does; returns {count, total}.</summary>
 	Private Function Save(ByVal ParamArray keys As CacheKey()) As Long()
 		Dim count As Integer, total As Long
-		ActionScope.Begin("save test", False, True, Nothing)
+		ActionScope.Start("save test", False, True, Nothing)
 		form.savekeys(keys, target, count, total)
 		ActionScope.Finish()
 		Return New Long() {count, total}
@@ -72,13 +72,13 @@ Public Class SaveTests
 	<Fact>
 	Public Sub ACancelledSaveStops()
 		Dim count As Integer, total As Long
-		ActionScope.Begin("save test", False, True, Nothing)
+		ActionScope.Start("save test", False, True, Nothing)
 		Dim window As Form = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.Text = "save test")
 		Dim cancel As Button = window.Controls.OfType(Of Button)().Single()
 		' The click is handled at the first event pump, after the first file is written.
 		window.BeginInvoke(New MethodInvoker(AddressOf cancel.PerformClick))
 		form.savekeys({Find(root, "first file.bin"), Find(root, "second file.txt")}, target, count, total)
-		Assert.True(ActionScope.WasCancelled())
+		Assert.True(ActionScope.IsCancelled())
 		ActionScope.Finish()
 
 		Assert.Equal(1, count)

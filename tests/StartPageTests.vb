@@ -54,12 +54,12 @@ Public Class StartPageTests
 		Assert.Equal(2, listed.Count)
 		Dim disk = Assert.Single(listed.OfType(Of ScanState.PhysicalDrive)())
 		Assert.Equal(HostDrives.PhysicalDrivePath(0), disk.GetPath())
-		Assert.Equal(AppInfo.NodeKind3.PhysicalDisk, disk.GetNodeKind())
+		Assert.Equal(AppInfo.NodeKind3.PhysicalDisk, disk.DeviceKind)
 		Dim part = Assert.Single(listed.OfType(Of CacheModule.OffsetSegment)())
 		Assert.Same(disk, part.Children(0))
 		Assert.Equal(64L, part.StartOffset())
 		Assert.Equal(1024L, part.Capacity)
-		Assert.Equal(AppInfo.NodeKind3.LogicalVolume, part.GetNodeKind())
+		Assert.Equal(AppInfo.NodeKind3.LogicalVolume, part.DeviceKind)
 	End Sub
 
 	<Fact>

@@ -146,18 +146,18 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function ReadInt64() As Long
         FillBuffer(8)
-        Dim num As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
-        Dim num2 As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
-        ' num is unsigned, so widening it to Long adds no sign bits that would overwrite the high
-        ' half taken from num2.
-        Return CLng(num2) << 32 Or num
+        Dim low As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
+        Dim high As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
+        ' low is unsigned, so widening it to Long adds no sign bits that would overwrite the high
+        ' half taken from high.
+        Return CLng(high) << 32 Or low
     End Function
 
     Public Function ReadUInt64() As ULong
         FillBuffer(8)
-        Dim num As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
-        Dim num2 As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
-        Return CULng(num2) << 32 Or num
+        Dim low As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
+        Dim high As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
+        Return CULng(high) << 32 Or low
     End Function
 
     Public Function ReadSingle() As Single
@@ -172,9 +172,9 @@ Friend NotInheritable Class BinaryValueReader
 
     Public Function ReadDouble() As Double
         FillBuffer(8)
-        Dim num As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
-        Dim num2 As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
-        Return BitConverter.Int64BitsToDouble(CLng(num2) << 32 Or num)
+        Dim low As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
+        Dim high As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
+        Return BitConverter.Int64BitsToDouble(CLng(high) << 32 Or low)
     End Function
 
     Private Shared Function MakeDecimal(ByVal lo As Integer, ByVal mid As Integer, ByVal hi As Integer, ByVal flags As Integer) As Decimal

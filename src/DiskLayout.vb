@@ -172,8 +172,8 @@ Module DiskLayout
             pendingExtents.Clear()
         End Sub
 
-        Friend Overrides Sub ScanSectors(ByVal sect As Long, ByVal obj As AppInfo.SectorBuffer)
-            currentVolume = obj
+        Friend Overrides Sub ScanSectors(ByVal sect As Long, ByVal sector As AppInfo.SectorBuffer)
+            currentVolume = sector
 
             Dim i As Integer
             Dim j As Integer
@@ -462,14 +462,14 @@ Module DiskLayout
         Friend Function GetTotalSectors() As Long
             Return GetVolumeSizeInBytes() \ 512
         End Function
-        Friend Function GetFatTable(ByVal obj As AppInfo.SectorBuffer) As ClusterRangeTable
-            Return ReadRangeTable(obj.Data, 150)
+        Friend Function GetFatTable(ByVal sector As AppInfo.SectorBuffer) As ClusterRangeTable
+            Return ReadRangeTable(sector.Data, 150)
         End Function
-        Friend Function GetRootTable(ByVal obj As AppInfo.SectorBuffer) As ClusterRangeTable
-            Return ReadRangeTable(obj.Data, 134)
+        Friend Function GetRootTable(ByVal sector As AppInfo.SectorBuffer) As ClusterRangeTable
+            Return ReadRangeTable(sector.Data, 134)
         End Function
 
-        Friend Function IsValidVolume(ByVal obj As AppInfo.SectorBuffer) As Boolean
+        Friend Function IsValidVolume(ByVal sector As AppInfo.SectorBuffer) As Boolean
             If Signature <> &H4442 Then Return False
             If WhereNextAllocationBlock = 0 Then Return False
 
@@ -488,7 +488,7 @@ Module DiskLayout
             '
             ' Check file extents
             '
-            If GetFatTable(obj).IsConsistent() = False Then Return False
+            If GetFatTable(sector).IsConsistent() = False Then Return False
 
             Return True
         End Function

@@ -68,7 +68,7 @@
         ''' <summary>
         ''' Only sets the flag. No resources are held, so nothing else happens on dispose.
         ''' </summary>
-        Protected Sub Dispose3(ByVal disposing As Boolean)
+        Protected Sub Dispose(ByVal disposing As Boolean)
             If Not disposedValue Then
                 If disposing Then
 
@@ -79,7 +79,7 @@
 
         ' Этот код добавлен Visual Basic для правильной реализации шаблона высвобождаемого класса.
         Public Sub Dispose() Implements IDisposable.Dispose
-            Dispose3(True)
+            Dispose(True)
             GC.SuppressFinalize(Me)
         End Sub
 

@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class MergedDictionary(Of T0, T1)
         ''' Only sets the flag. Nothing is released, so Dispose does not change how the enumerator
         ''' behaves.
         ''' </summary>
-        Protected Sub Dispose2(ByVal disposing As Boolean)
+        Protected Sub Dispose(ByVal disposing As Boolean)
             If Not disposedValue Then
                 If disposing Then
 
@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class MergedDictionary(Of T0, T1)
 #Region " IDisposable Support "
         ' Этот код добавлен Visual Basic для правильной реализации шаблона высвобождаемого класса.
         Public Sub Dispose() Implements IDisposable.Dispose
-            Dispose2(True)
+            Dispose(True)
             GC.SuppressFinalize(Me)
         End Sub
 

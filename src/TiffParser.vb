@@ -229,10 +229,10 @@ Module TiffParser
                 ' Offsets and lengths are paired by index, and unmatched extras are ignored.
                 Dim pairCount As Integer = Math.Min(lengths.Count, offsets.Count)
                 If (pairCount > 0) Then
-                    For num As Integer = 0 To (pairCount - 1)
+                    For strip As Integer = 0 To (pairCount - 1)
                         Dim stripEnd As Long
-                        If offsets(num) < 8 Then Return AppState.ParseResult.Invalid
-                        stripEnd = (lengths(num) + offsets(num))
+                        If offsets(strip) < 8 Then Return AppState.ParseResult.Invalid
+                        stripEnd = (lengths(strip) + offsets(strip))
                         If stripEnd > fileSize Then
                             Return AppState.ParseResult.Invalid
                         End If

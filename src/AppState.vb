@@ -93,7 +93,7 @@ Friend Module AppState
     End Function
 
     Friend Function SwapUInt16(ByVal value As UInt16) As UInt16
-        Return CUShort(((value And &HFFUS) << 8) Or (value >> 8))
+        Return ((value And &HFFUS) << 8) Or (value >> 8)
     End Function
 
     Friend Function SwapUInt32(ByVal value As UInt32) As UInt32

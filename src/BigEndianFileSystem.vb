@@ -15,7 +15,7 @@ Friend NotInheritable Class BigEndianFileSystem
     Public Sub New()
         SetFileSystemType(FileSystemDefs.FsType.UfsBE)
 
-        _imageStream = 1
+        _imageStream = AppState.ByteOrderMode.BigEndian
         _geometry = New DefaultConverter()
         _backupGeometry = New DefaultConverter()
         _primaryHeader = New UInt32Swapper()

@@ -366,10 +366,10 @@ Partial Module CacheModule
                 Return False
             End If
 
-            Dim sectorsIn, blocksInTrack, blockLocationInDataBlock, wsmBytesInThisRound, wspSectorInBlock As Long
+            Dim stripeIndex, blocksInTrack, blockLocationInDataBlock, wsmBytesInThisRound, wspSectorInBlock As Long
             Dim slot As Long = 0
 
-            Dim anyError As Boolean = True
+            Dim ok As Boolean = True
             While length > 0
 
                 ' The logical block picks a stripe (blockIndex Mod GroupCount) and a cycle
@@ -381,21 +381,21 @@ Partial Module CacheModule
 
                 '' identify the MODULO block, remaining div by num of disks = the stripe
                 Dim cycle = blockIndex \ Me.GroupCount
-                sectorsIn = blockIndex Mod Me.GroupCount
+                stripeIndex = blockIndex Mod Me.GroupCount
 
                 '' if number of bytes is larger than whats remaining in a modulo cycle
 
                 wsmBytesInThisRound = Math.Min(((Me.ChunkSize - blockLocationInDataBlock) * 512) - offset, length)
-                Trace.Assert(sectorsIn < Me.Stripes.Count, StringTable.Lookup(-1732884706) & sectorsIn & StringTable.Lookup(-1732816061) & Me.Stripes.Count)
+                Trace.Assert(stripeIndex < Me.Stripes.Count, StringTable.Lookup(-1732884706) & stripeIndex & StringTable.Lookup(-1732816061) & Me.Stripes.Count)
 
                 Dim dataRead = False
                 ' A slot encodes row * Children.Count + drive within one cycle of StripeCount
                 ' rows. Example with 4 drives, StripeCount 3 and ChunkSize 128: slot 6 is drive 2,
                 ' row 1. In cycle 2 that row becomes 1 + 3 * 2 = 7, so the read starts at sector 7
                 ' * 128 = 896 plus the position within the chunk.
-                For i = 0 To Me.Stripes(CInt(sectorsIn)).DataSlots.Count - 1
+                For i = 0 To Me.Stripes(CInt(stripeIndex)).DataSlots.Count - 1
 
-                    slot = Me.Stripes(CInt(sectorsIn)).DataSlots(i)
+                    slot = Me.Stripes(CInt(stripeIndex)).DataSlots(i)
 
                     ''physical drive number
                     Dim driveIndex = slot Mod Me.Children.Count
@@ -414,7 +414,7 @@ Partial Module CacheModule
                     ' The first data slot that reads wins and is passed to Promote. The remaining
                     ' slots are not tried for this round.
                     If Me.Children(CInt(driveIndex)).Transfer(wspSectorInBlock, offset, wsmBytesInThisRound, buffer, bufferOffset, True, 0UI) Then
-                        Me.Stripes(CInt(sectorsIn)).Promote(i)
+                        Me.Stripes(CInt(stripeIndex)).Promote(i)
                         dataRead = True
                         Exit For
                     End If
@@ -422,7 +422,7 @@ Partial Module CacheModule
 
                 ' When no data slot reads, the chunk is rebuilt as the XOR of all parity slots at
                 ' the same offset, starting from a cleared range.
-                If dataRead = False AndAlso Me.Stripes(CInt(sectorsIn)).ParitySlots.Count > 0 Then
+                If dataRead = False AndAlso Me.Stripes(CInt(stripeIndex)).ParitySlots.Count > 0 Then
 
                     ''MUST REBUILD
 
@@ -432,9 +432,9 @@ Partial Module CacheModule
                     ' wsmBytesInThisRound may be stale, but they are never XORed.
                     If Me._parityBuffer.Length < wsmBytesInThisRound Then ReDim _parityBuffer(CInt(wsmBytesInThisRound - 1))
 
-                    For paritySlotIndex = 0 To Me.Stripes(CInt(sectorsIn)).ParitySlots.Count - 1
+                    For paritySlotIndex = 0 To Me.Stripes(CInt(stripeIndex)).ParitySlots.Count - 1
 
-                        slot = Me.Stripes(CInt(sectorsIn)).ParitySlots(paritySlotIndex)
+                        slot = Me.Stripes(CInt(stripeIndex)).ParitySlots(paritySlotIndex)
 
                         ''physical drive number
                         Dim driveIndex = slot Mod Me.Children.Count
@@ -451,7 +451,7 @@ Partial Module CacheModule
                         ' rounds still run.
                         If Me.Children(CInt(driveIndex)).Transfer(wspSectorInBlock, offset, wsmBytesInThisRound, Me._parityBuffer, 0, True, 0UI) = False Then
                             AppInfo.FillUnreadable(buffer, CInt(bufferOffset), CInt(wsmBytesInThisRound))
-                            anyError = False
+                            ok = False
                             Exit For
                         End If
 
@@ -462,7 +462,7 @@ Partial Module CacheModule
                 ElseIf dataRead = False Then
                     ' No data slot read and there is no parity to rebuild from.
                     AppInfo.FillUnreadable(buffer, CInt(bufferOffset), CInt(wsmBytesInThisRound))
-                    anyError = False
+                    ok = False
                 End If
                 length -= wsmBytesInThisRound
                 If length > 0 Then
@@ -477,7 +477,7 @@ Partial Module CacheModule
                 End If
             End While
             ' True unless a round could be neither read nor rebuilt.
-            Return anyError
+            Return ok
         End Function
 
         ''' <summary>
@@ -781,13 +781,13 @@ Partial Module CacheModule
                     If Me.Stripes(CInt(stripeIndex)).ParitySlots.Count <> Me.Stripes(CInt(stripeIndex - firstStripe)).ParitySlots.Count Then Return False
 
                     For p = 0 To Me.Stripes(CInt(stripeIndex)).DataSlots.Count - 1
-                        If Me.Stripes(CInt(stripeIndex)).DataSlots(CInt(p)) - reStartTrack <> Me.Stripes(CInt(stripeIndex - firstStripe)).DataSlots(CInt(p)) Then
+                        If Me.Stripes(CInt(stripeIndex)).DataSlots(p) - reStartTrack <> Me.Stripes(CInt(stripeIndex - firstStripe)).DataSlots(p) Then
                             Return False
                         End If
                     Next
 
                     For p = 0 To Me.Stripes(CInt(stripeIndex)).ParitySlots.Count - 1
-                        If Me.Stripes(CInt(stripeIndex)).ParitySlots(CInt(p)) - reStartTrack <> Me.Stripes(CInt(stripeIndex - firstStripe)).ParitySlots(CInt(p)) Then
+                        If Me.Stripes(CInt(stripeIndex)).ParitySlots(p) - reStartTrack <> Me.Stripes(CInt(stripeIndex - firstStripe)).ParitySlots(p) Then
                             Return False
                         End If
                     Next

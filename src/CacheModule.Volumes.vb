@@ -730,7 +730,7 @@ Partial Module CacheModule
         ' Only the first 512 bytes are combined, so every child buffer must hold at least one
         ' 512-byte sector.
         For xorIndex As Integer = 0 To 512 - 1
-          srcBypass.Data(xorIndex) = CByte(srcBypass.Data(xorIndex) Xor srcBypasses(partitionIndex).Data(xorIndex))
+          srcBypass.Data(xorIndex) = srcBypass.Data(xorIndex) Xor srcBypasses(partitionIndex).Data(xorIndex)
         Next
       Next
       Return True
@@ -798,7 +798,7 @@ Partial Module CacheModule
         ' The result is the XOR of every present member except iBase.
         If (mi <> iBase) Then
           For li = 0 To 512 - 1
-            srcBypass.Data(li) = CByte(srcBypass.Data(li) Xor srcBypasses(mi).Data(li))
+            srcBypass.Data(li) = srcBypass.Data(li) Xor srcBypasses(mi).Data(li)
           Next
         End If
       Next

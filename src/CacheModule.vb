@@ -395,13 +395,13 @@ Partial Friend Module CacheModule
             End Get
         End Property
 
-        Friend Overrides Sub FillListView(ByVal lv As ListView, Optional ByVal strarraycount As Integer = 0)
-            If strarraycount = 0 Then
-                AddRow(lv, StringTable.Lookup(-1732882811), Label, strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732810944), Summary, strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732884828), CStr(Capacity), strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732884852), CStr(StatusValue()), strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732885030), AppState.FormatSize(Size() * 512), strarraycount)
+        Friend Overrides Sub FillListView(ByVal lv As ListView, Optional ByVal level As Integer = 0)
+            If level = 0 Then
+                AddRow(lv, StringTable.Lookup(-1732882811), Label, level)
+                AddRow(lv, StringTable.Lookup(-1732810944), Summary, level)
+                AddRow(lv, StringTable.Lookup(-1732884828), CStr(Capacity), level)
+                AddRow(lv, StringTable.Lookup(-1732884852), CStr(StatusValue()), level)
+                AddRow(lv, StringTable.Lookup(-1732885030), AppState.FormatSize(Size() * 512), level)
                 Dim parityPlacement As String = StringTable.Lookup(-1732882844)
                 If Offset() = 1 Then
                     parityPlacement = StringTable.Lookup(-1732882832)
@@ -410,21 +410,21 @@ Partial Friend Module CacheModule
                 If LoadMode() = ReadMode.Async Then
                     modeText = StringTable.Lookup(-1732882739)
                 End If
-                AddRow(lv, StringTable.Lookup(-1732882641), CStr(Extent()), strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732882672), parityPlacement, strarraycount)
-                AddRow(lv, StringTable.Lookup(-1732882565), modeText, strarraycount)
+                AddRow(lv, StringTable.Lookup(-1732882641), CStr(Extent()), level)
+                AddRow(lv, StringTable.Lookup(-1732882672), parityPlacement, level)
+                AddRow(lv, StringTable.Lookup(-1732882565), modeText, level)
 
                 If Stride() = 1 Then
-                    AddRow(lv, StringTable.Lookup(-1732882583), StringTable.Lookup(-1732882943), strarraycount)
+                    AddRow(lv, StringTable.Lookup(-1732882583), StringTable.Lookup(-1732882943), level)
                 Else
-                    AddRow(lv, StringTable.Lookup(-1732882583), CStr(Stride()), strarraycount)
-                    AddRow(lv, StringTable.Lookup(-1732882604), CStr(Copies()), strarraycount)
+                    AddRow(lv, StringTable.Lookup(-1732882583), CStr(Stride()), level)
+                    AddRow(lv, StringTable.Lookup(-1732882604), CStr(Copies()), level)
                 End If
-                AddRow(lv, StringTable.Lookup(-1732884745), String.Empty, strarraycount)
-                MyBase.FillListView(lv, strarraycount + 1)
+                AddRow(lv, StringTable.Lookup(-1732884745), String.Empty, level)
+                MyBase.FillListView(lv, level + 1)
             Else
-                AddRow(lv, StringTable.Lookup(-1732823255), Label, strarraycount)
-                MyBase.FillListView(lv, strarraycount + 1)
+                AddRow(lv, StringTable.Lookup(-1732823255), Label, level)
+                MyBase.FillListView(lv, level + 1)
             End If
         End Sub
     End Class

@@ -11,7 +11,7 @@ Friend MustInherit Class ScanBase
     Protected scanComplete As Boolean = False
     Protected runOffsets As New List(Of Long)
 
-    Friend MustOverride Sub ScanSectors(ByVal sect As Long, ByVal obj As AppInfo.SectorBuffer)
+    Friend MustOverride Sub ScanSectors(ByVal sect As Long, ByVal sector As AppInfo.SectorBuffer)
 
     Friend NotOverridable Overrides Sub OnSectorRead(ByVal sectorNumber As Long, ByVal sector As AppInfo.SectorBuffer)
         ScanSectors(sectorNumber, sector)

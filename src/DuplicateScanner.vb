@@ -110,9 +110,9 @@ Friend Module DuplicateScanner
 		Trace.Assert(Not ALIST Is Nothing, StringTable.GetString(-1732807604))
 		Trace.Assert(Not items Is Nothing, StringTable.GetString(-1732807614))
 
-		For Each item_ As AppInfo.Disk In items
-			Trace.Assert(Not item_ Is Nothing, StringTable.GetString(-1732807493))
-			ALIST.Items.Add(AppInfo.GetListViewItem(item_, ALIST))
+		For Each disk As AppInfo.Disk In items
+			Trace.Assert(Not disk Is Nothing, StringTable.GetString(-1732807493))
+			ALIST.Items.Add(AppInfo.GetListViewItem(disk, ALIST))
 		Next
 	End Sub
 
@@ -160,9 +160,9 @@ Friend Module DuplicateScanner
 		' entries. The first element is the program path.
 		Dim args As String() = Environment.GetCommandLineArgs()
 
-		For Each code1 As String In args
-			code1 = code1.ToLower()
-			If code1 = StringTable.GetString(-1732807437) Or code1 = StringTable.GetString(-1732807457) Then
+		For Each arg As String In args
+			arg = arg.ToLower()
+			If arg = StringTable.GetString(-1732807437) Or arg = StringTable.GetString(-1732807457) Then
 				Return
 			End If
 		Next
@@ -239,12 +239,12 @@ Friend Module DuplicateScanner
 			itemsFilter(item.ToConfigText()) = New IntervalSet()
 		Next
 
-		Dim item__ As AppInfo.Disk
+		Dim disk As AppInfo.Disk
 
 		For Each l As ListViewItem In ALIST.Items
-			item__ = DirectCast(l.Tag, AppInfo.Disk)
-			If TypeOf item__ Is CacheModule.CacheNode Then
-				TALLYSEGMENTS(DirectCast(item__, CacheModule.CacheNode), itemsFilter)
+			disk = DirectCast(l.Tag, AppInfo.Disk)
+			If TypeOf disk Is CacheModule.CacheNode Then
+				TALLYSEGMENTS(DirectCast(disk, CacheModule.CacheNode), itemsFilter)
 			End If
 		Next
 
@@ -346,12 +346,12 @@ Friend Module DuplicateScanner
 		Dim FILES As New AppState.ByteSet(Of String)
 		index = 0
 		Do While index < ALIST.Items.Count
-			Dim item___ As AppInfo.Disk = DirectCast(ALIST.Items(index).Tag, AppInfo.Disk)
-			If FILES.Contains(item___.ToConfigText()) Then
+			Dim item As AppInfo.Disk = DirectCast(ALIST.Items(index).Tag, AppInfo.Disk)
+			If FILES.Contains(item.ToConfigText()) Then
 				ListViewHelper.MarkRemoved(ALIST.Items(index), ALIST, StringTable.GetString(-1732807992), True)
 				ALIST.Items.RemoveAt(index)
 			Else
-				FILES.Add(item___.ToConfigText())
+				FILES.Add(item.ToConfigText())
 				index += 1
 			End If
 		Loop

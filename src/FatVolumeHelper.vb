@@ -110,14 +110,14 @@ Friend Module FatVolumeHelper
         Public Sub LoadFrom(ByVal sector As AppInfo.SectorBuffer)
             For n = LBound(_entries) To UBound(_entries)
                 ' The raw copy is made first, so both views always describe the same 32 bytes.
-                Array.Copy(sector.Data, n * 32, _shortNameEntries(n)._rawBytes, 0, 32)
-                sector.ReadStruct(n * 32, 32, _entries(n))
+                Array.Copy(sector.Data, n * DirectoryEntry.GetEntrySize(), _shortNameEntries(n)._rawBytes, 0, DirectoryEntry.GetEntrySize())
+                sector.ReadStruct(n * DirectoryEntry.GetEntrySize(), DirectoryEntry.GetEntrySize(), _entries(n))
             Next
         End Sub
 
         Public Sub LoadFrom(ByVal data As Byte())
             For n = LBound(_entries) To UBound(_entries)
-                Array.Copy(data, n * 32, _shortNameEntries(n)._rawBytes, 0, 32)
+                Array.Copy(data, n * DirectoryEntry.GetEntrySize(), _shortNameEntries(n)._rawBytes, 0, DirectoryEntry.GetEntrySize())
                 AppState.ReadStruct(data, CUInt(n * 32), 32UI, _entries(n))
             Next
         End Sub
@@ -128,27 +128,27 @@ Friend Module FatVolumeHelper
         ''' fails.
         ''' </summary>
         Friend Function IsWellFormed() As Boolean
-            Dim uiValidAfterNull As Integer = 0
-            Dim bNullWasEncountered = False
+            Dim volumeLabelCount As Integer = 0
+            Dim emptySeen = False
 
-            Dim bEntryValidateIsNull = False
+            Dim hasEntry = False
             For i = LBound(_entries) To UBound(_entries)
                 If Not _entries(i).IsValid() Then _
                     Return False
                 If _entries(i).IsVolumeLabel() Then
-                    uiValidAfterNull += 1
+                    volumeLabelCount += 1
                 End If
                 If _entries(i).IsEmpty() Then
-                    bNullWasEncountered = True
+                    emptySeen = True
                 Else
-                    If bNullWasEncountered Then _
+                    If emptySeen Then _
                         Return False
-                    bEntryValidateIsNull = True
+                    hasEntry = True
                 End If
             Next
-            If uiValidAfterNull > 1 Then _
+            If volumeLabelCount > 1 Then _
                 Return False
-            Return bEntryValidateIsNull
+            Return hasEntry
         End Function
 
         ''' <summary>
@@ -324,7 +324,7 @@ Friend Module FatVolumeHelper
                     Return
                 End If
             Next
-            sector.ReadStruct(0, 32, _firstEntry)
+            sector.ReadStruct(0, DirectoryEntry.GetEntrySize(), _firstEntry)
             If Not _firstEntry.IsValid() Then
                 Return
             End If
@@ -382,7 +382,7 @@ Friend Module FatVolumeHelper
                     Try
                         ' This assumes 512-byte sectors, so sector 100, entry 3 gives 51200 + 96 =
                         ' 51296.
-                        entryOffset = sectorNumber * 512 + entryIndex * 32
+                        entryOffset = sectorNumber * 512 + entryIndex * DirectoryEntry.GetEntrySize()
                         If entry.IsFileEntry() Then
                             ' Entries passing IsFileEntry become items looked up by first cluster
                             ' and parented to parentItem. Entry 0 and entry 1 with their special

@@ -82,7 +82,7 @@ Friend NotInheritable Class BinaryValueReader
         If Not stream.CanSeek Then
             Return -1
         End If
-        Dim s As Long = stream.Position()
+        Dim s As Long = stream.Position
         Dim value As Integer = ReadCharCode()
         stream.Position = s ' restore the stream back to where we were
         Return value
@@ -149,7 +149,7 @@ Friend NotInheritable Class BinaryValueReader
         Dim low As UInteger = readBuffer(0) Or CUInt(readBuffer(1)) << 8 Or CUInt(readBuffer(2)) << 16 Or CUInt(readBuffer(3)) << 24
         Dim high As UInteger = readBuffer(4) Or CUInt(readBuffer(5)) << 8 Or CUInt(readBuffer(6)) << 16 Or CUInt(readBuffer(7)) << 24
         ' low is unsigned, so widening it to Long adds no sign bits that would overwrite the high
-        ' half taken from high.
+        ' half.
         Return CLng(high) << 32 Or low
     End Function
 
@@ -290,7 +290,7 @@ Friend NotInheritable Class BinaryValueReader
             If (isPlainStream) Then
                 Dim plainStream As ByteStream = stream
                 ' The position is taken before SkipBytes is called, and the chars are decoded straight
-                ' from plainStream.GetBuffer at that position, without a copy into charBytes.
+                ' from plainStream.GetBuffer() at that position, without a copy into charBytes.
                 Dim pos As Integer = plainStream.Position
 
                 numBytes = plainStream.SkipBytes(numBytes)
@@ -299,7 +299,7 @@ Friend NotInheritable Class BinaryValueReader
                     ' be below count.
                     Return (count - charsRemaining)
                 End If
-                i = charDecoder.GetChars(plainStream.GetBuffer, pos, numBytes, buffer, bufferIndex)
+                i = charDecoder.GetChars(plainStream.GetBuffer(), pos, numBytes, buffer, bufferIndex)
             Else
 
                 numBytes = stream.Read(charBytes, 0, numBytes)

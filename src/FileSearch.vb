@@ -117,11 +117,11 @@ Partial Friend Module FileSearch
             End If
             If _hasWildcards Then
 
-                Return WildcardMatch(item.GetDisplayName, _pattern)
+                Return WildcardMatch(item.GetDisplayName(), _pattern)
 
 
             Else
-                Return (item.GetDisplayName.ToLower.IndexOf(_pattern.ToLower) >= 0)
+                Return (item.GetDisplayName().ToLower.IndexOf(_pattern.ToLower) >= 0)
 
             End If
         End Function
@@ -190,7 +190,7 @@ Partial Friend Module FileSearch
         End Property
         Public ReadOnly Property MatchCount() As Integer
             Get
-                Return _matches.Count()
+                Return _matches.Count
             End Get
         End Property
         Public Sub BindNode(ByVal node As TreeNode) Implements ITreeBinder.BindNode
@@ -209,7 +209,7 @@ Partial Friend Module FileSearch
             Get
                 Dim total As Long = 0
                 For Each match In GetMatches()
-                    total += match.Size()
+                    total += match.Size
                 Next
                 Return total
             End Get
